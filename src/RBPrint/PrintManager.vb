@@ -100,6 +100,16 @@ Partial Public Class PrintManager
     }
 
     ''' <summary>
+    ''' The user whose print relations are used; read through currentUser.
+    ''' </summary>
+    Private Shared _currentUser As Users
+
+    ''' <summary>
+    ''' The current user's print relations, loaded once by InitializeData.
+    ''' </summary>
+    Private Shared _printRelationList As List(Of PrintRelation)
+
+    ''' <summary>
     ''' Cached after the first non-Nothing result. While getCurrentUser returns Nothing, each access
     ''' asks again.
     ''' </summary>
@@ -212,6 +222,71 @@ Partial Public Class PrintManager
         Catch ex As Exception
             Return Nothing
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Druckt ein Objekt oder eine Liste von Objekten, die von BaseClassData abgeleitet sind, oder erstellt daraus eine PDF (auch per E-Mail oder Fax).
+    ''' Print, Copy and Special go to every print relation of the current user for the document; a
+    ''' relation named "...Copy" uses the copy report name when one exists. Without a relation the
+    ''' system default report goes to the report's own printer. After a successful output the printed
+    ''' date named in printedFieldName is stamped on the objects.
+    ''' </summary>
+    ''' <param name="documentName">Name des Dokuments für designation der PrintRelation</param>
+    ''' <param name="printType">Ausgabe: Drucker, PDF, E-Mail oder Fax</param>
+    ''' <param name="dataToPrint">Objekt oder Liste von Objekten</param>
+    ''' <param name="printCopy">Nach dem Druck eine Kopie mit dem Kopie-Report drucken</param>
+    ''' <param name="parArray">Weitere Parameter</param>
+    ''' <param name="addParArrToBaseObjectParam">PDF: IDs und Typ vor die weiteren Parameter setzen</param>
+    ''' <param name="showFile">PDF: Datei nach dem Speichern öffnen</param>
+    ''' <returns>True, wenn das Dokument ausgegeben wurde</returns>
+    Public Shared Function PrintDocument(ByVal documentName As ReportName, ByVal printType As PrintType, ByVal dataToPrint As Object, Optional ByVal printCopy As Boolean = False, Optional ByVal parArray() As Object = Nothing, Optional ByVal addParArrToBaseObjectParam As Boolean = False, Optional ByVal showFile As Boolean = False) As Boolean
+        If IsNothing(dataToPrint) Then
+            Return False
+        End If
+
+        Dim printed As Boolean = False
+        Try
+            Dim lstObjectsToPrint As List(Of BaseClassData) = getObjectListFromParameter(dataToPrint)
+            If lstObjectsToPrint.Count = 0 Then
+                LogManager.logError(Nothing, "Cannot print object(s). Object type is neither derived from BaseClassData, not a list of BaseClassdata objects, or an empty list.", True, True)
+                Return False
+            End If
+
+            Select Case printType
+                Case PrintType.PDF
+                    printed = Not IsNothing(CreatePDF(documentName, dataToPrint, PDFExportType.SaveOnly, parArray, showFile, addParArrToBaseObjectParam))
+                Case PrintType.EMail
+                    printed = Not IsNothing(CreatePDF(documentName, dataToPrint, PDFExportType.CreateMail, parArray, showFile, addParArrToBaseObjectParam))
+                Case PrintType.Fax
+                    printed = Not IsNothing(CreatePDF(documentName, dataToPrint, PDFExportType.CreateFaxMail, parArray, showFile, addParArrToBaseObjectParam))
+                Case Else
+                    Dim printRelations As List(Of PrintRelation) = getPrintRelations(documentName)
+                    If printRelations.Count = 0 Then
+                        ' A relation without paths makes ActualPrintDocument use the system default
+                        ' report, one copy, on the report's own printer.
+                        LogManager.logDebug("No printrelation for " & documentName.ToString() & " found, using the default report.", True, Nothing)
+                        printRelations.Add(New PrintRelation())
+                    End If
+                    For Each printRel As PrintRelation In printRelations
+                        Dim relationDocument As ReportName = documentName
+                        Dim isCopyRelation As Boolean = Not IsNothing(printRel.reportPath) AndAlso String.Equals(printRel.reportPath.UNCDescription, documentName.ToString() & "Copy", StringComparison.CurrentCultureIgnoreCase)
+                        Dim copyDocument As ReportName
+                        If isCopyRelation AndAlso [Enum].TryParse(Of ReportName)(documentName.ToString() & "Copy", copyDocument) Then
+                            relationDocument = copyDocument
+                        End If
+                        If ActualPrintDocument(printRel, relationDocument, dataToPrint, parArray, printCopy AndAlso Not isCopyRelation) Then
+                            printed = True
+                        End If
+                    Next
+            End Select
+
+            If printed AndAlso printedFieldName.ContainsKey(documentName) Then
+                SetPrintedDateByCommand(lstObjectsToPrint, printedFieldName(documentName))
+            End If
+        Catch ex As Exception
+            LogManager.logError(ex, "Could not print document " & documentName.ToString() & ".", True, True)
+        End Try
+        Return printed
     End Function
 
     ''' <summary>
