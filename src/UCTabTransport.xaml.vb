@@ -14,6 +14,7 @@ Public Class UCTabTransport
     Inherits BaseTabGalveTo
 
     Private isInit As Boolean = True
+    Private _siteList As List(Of Site) = Nothing
 
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
