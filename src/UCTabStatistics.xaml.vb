@@ -1222,7 +1222,7 @@ allowedRead:
             Dim controlTypes As Type() = {GetType(TextBox), GetType(DatePicker), GetType(ComboBox), GetType(CheckBox), GetType(RadioButton)}
             For Each ct In controlTypes
                 Dim filters As List(Of Object) = VisualTreeHelpers.FindChildren(panelFilters, ct)
-                For Each filter In filters
+                For Each filter As Object In filters
                     If TypeOf (filter) Is TextBox Then
                         If CObj(txtLimitTopCount).Equals(CObj(filter)) Then
                             ' The Top box returns to 100 instead of empty, so the next load stays
@@ -1369,7 +1369,7 @@ allowedRead:
     ''' Hide all filters.
     ''' </summary>
     Private Sub hideFilters()
-        For Each filter In panelFilters.Children
+        For Each filter As Object In panelFilters.Children
             If TypeOf (filter) Is StackPanel Then
                 CType(filter, StackPanel).Visibility = Windows.Visibility.Collapsed
             End If
@@ -1468,7 +1468,7 @@ formatApplied:
                 Dim filterFound As Boolean = False ' für Vorkommnisse von Ranges Filter auf verschiedene Spalten würde diese Variable nicht deren Existenz verweigern
                 ' sondern Anzahl der Filter
                 For Each col In dg.Columns
-                    For Each filter In panelFilters.Children
+                    For Each filter As Object In panelFilters.Children
                         If TypeOf filter Is StackPanel Then
                             ' Filter rows are matched on the untranslated column name, so this
                             ' must happen before the header is translated below. Rows with an
@@ -1551,7 +1551,7 @@ formatApplied:
                         If Not noGrid Then
                             If Not IsNothing(panelFilters) AndAlso panelFilters.IsVisible Then
 
-                                For Each filter In panelFilters.Children
+                                For Each filter As Object In panelFilters.Children
                                     If TypeOf filter Is StackPanel AndAlso CType(filter, Panel).IsVisible AndAlso Not String.IsNullOrEmpty(CType(filter, StackPanel).Tag.ToString) Then
 
                                         Dim stackPanelTag As String = CType(filter, Panel).Tag
