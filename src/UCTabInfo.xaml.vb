@@ -12,6 +12,7 @@ Imports GalveTo.HelperClasses
 
 Public Class UCTabInfo : Inherits L0BasicTabContent
     Public Overrides ReadOnly Property L0RootNameSpace As String = Nothing
+    Private ReadOnly Property defaultRootNameSpace As String = ObjectCreationManager.defaultRootNameSpace
 
     Private Delegate Sub loadGUIContextDelegate()
 
@@ -38,7 +39,7 @@ Public Class UCTabInfo : Inherits L0BasicTabContent
         If Not Me.Dispatcher.CheckAccess() Then
             Try
                 Me.Dispatcher.Invoke(New loadGUIContextDelegate(AddressOf refreshContent), DispatcherPriority.Normal)
-            Catch tiex As Threading.ThreadInterruptedException
+            Catch tiex As System.Threading.ThreadInterruptedException
 
             End Try
             Exit Sub
@@ -77,7 +78,7 @@ Public Class UCTabInfo : Inherits L0BasicTabContent
                 timedifText = "Zeitdifferenz: " & Math.Round(Math.Abs(timedif)) & " Sekunden"
             End If
 
-            lblDatabase.Content = DataBaseManager.getDBName(c.IWiWaConnectionString) & " (" & If(Not isOnline, "offline", "online") & ") "
+            lblDatabase.Content = DataBaseManager.DBName(c.IWiWaConnectionString) & " (" & If(Not isOnline, "offline", "online") & ") "
             lblServertime.Content = timedifText
             tbVersionInfo.Text = SystemOptionsManager.SystemMessage
             tbVersionHistory.Text = SystemOptionsManager.SystemMessageHistory
