@@ -41,6 +41,7 @@ Public Class UCTabDashboard
     End Property
     Private Event PendingTasksLoaded()
     Private extensiveDashboardPermission As Boolean = False
+    Private currentUser As Users
     ''' <summary>
     ''' These entries are matched against the ListBoxItem names in the XAML by Name string.
     ''' </summary>
@@ -114,7 +115,7 @@ Public Class UCTabDashboard
         ' Only the selected tab is refreshed. The overview loads on a background thread, while the
         ' stock location and article charts are drawn on the calling thread. The other charts are
         ' drawn only on navigation.
-        If Me.tabDashboard.IsVisible AndAlso Me.tabDashboard.IsSelected Then
+        If Me.IsVisible AndAlso Me.tabDashboard.IsSelected Then
             ' Only one loader thread runs at a time. A refresh that arrives while it is still
             ' running is dropped, not queued.
             If IsNothing(thAsyncLoadTasks) OrElse Not thAsyncLoadTasks.IsAlive Then
@@ -127,15 +128,18 @@ Public Class UCTabDashboard
                                                  End Sub)
                 thAsyncLoadTasks.Start()
             End If
-        ElseIf Me.tabStockLocationPlot.IsVisible AndAlso Me.tabStockLocationPlot.IsSelected Then
+        ElseIf Me.IsVisible AndAlso Me.tabStockLocationPlot.IsSelected Then
             plotStockLocationsToUI()
-        ElseIf Me.tabArticlePlot.IsVisible AndAlso Me.tabArticlePlot.IsSelected Then
+        ElseIf Me.IsVisible AndAlso Me.tabArticlePlot.IsSelected Then
             plotArticlesToUI()
         End If
         LogManager.logInfo("Dashboard wird aktualisiert..", True, True)
         ' This is set even when no tab matched above, so the hourly check in doInit counts from
         ' this call.
         lastReloadTime = DateTime.Now
+    End Sub
+    Protected Overrides Sub refreshContent()
+        Me.loadData()
     End Sub
     Public Sub HandleRibbonButtonEvent(sender As Object, ByVal e As RoutedEventArgs)
         If Not IsNothing(sender) AndAlso TypeOf (sender) Is RibbonButtonDranoLor Then
@@ -180,11 +184,15 @@ Public Class UCTabDashboard
             Try
                 ' Nothing is adapted while the tab is hidden.
                 If Not Me.IsVisible Then Exit Sub
-                For Each tmpRibbonButtonController As System.Windows.Controls.Ribbon.RibbonRadioButton In Me.Item("Dashboard")
-                    If tmpRibbonButtonController.Name = "rbbtnDashboardOverview" Then
-                        tmpRibbonButtonController.IsChecked = tabDashboard.IsSelected
-                    End If
-                Next
+                Try
+                    For Each tmpRibbonButtonController As System.Windows.Controls.Ribbon.RibbonRadioButton In Me("Dashboard")
+                        If tmpRibbonButtonController.Name = "rbbtnDashboardOverview" Then
+                            tmpRibbonButtonController.IsChecked = tabDashboard.IsSelected
+                        End If
+                    Next
+                Catch ex As Exception
+                    LogManager.logError(ex, "Failed adapting Dashboard Ribbonmenu")
+                End Try
                 ' Nothing means loadTasks has not run yet; the ribbon button state above is still
                 ' updated.
                 If IsNothing(_currentProductionPlates) Then Exit Sub
