@@ -11,8 +11,8 @@ Public Class UCStatisticsChart
 
     Private initialization As Boolean = True
     Private constDateColLabel As String = "Zeitraum"
-    Private _lineColors As List(Of Color) = New List(Of Color) From {Drawing.Color.Black, Drawing.Color.Gray, Drawing.Color.DarkGreen, Drawing.Color.DarkRed,
-        Drawing.Color.Blue, Drawing.Color.Violet, Drawing.Color.Red, Drawing.Color.Green, Drawing.Color.Orange, Drawing.Color.Gold}
+    Private _lineColors As List(Of Color) = New List(Of Color) From {System.Drawing.Color.Black, System.Drawing.Color.Gray, System.Drawing.Color.DarkGreen, System.Drawing.Color.DarkRed,
+        System.Drawing.Color.Blue, System.Drawing.Color.Violet, System.Drawing.Color.Red, System.Drawing.Color.Green, System.Drawing.Color.Orange, System.Drawing.Color.Gold}
     Public Sub New()
 
         ' This call is required by the designer.
@@ -123,7 +123,7 @@ Public Class UCStatisticsChart
                                 .Label = "Aufträge pro Monat",
                                 .BorderWidth = If(smallPreviewFormat = True, 2, 3),
                                 .ChartType = Windows.Forms.DataVisualization.Charting.SeriesChartType.Line,
-                                .Color = If(_lineColors.Count <= series, New Drawing.Color, _lineColors(series))}
+                                .Color = If(_lineColors.Count <= series, New System.Drawing.Color, _lineColors(series))}
                         dataSeriesChart.LegendText = _dataSeriesInfoList(series).label
                         .Series.Add(dataSeriesChart)
                         Dim position As Integer = 0
