@@ -48,10 +48,15 @@ Namespace ScottPlot
       ''' <summary>Asks for a file name and writes the control as it is shown to a PNG file.</summary>
       Public Sub SaveAsImage()
          Dim dialog As New Microsoft.Win32.SaveFileDialog With {.FileName = "ScottPlot.png", .Filter = "PNG|*.png", .DefaultExt = ".png"}
-         If dialog.ShowDialog() <> True Then Return
+         If Not dialog.ShowDialog().GetValueOrDefault() Then Return
          Dim dpi As DpiScale = VisualTreeHelper.GetDpi(Me)
          Dim bitmap As New RenderTargetBitmap(CInt(Math.Ceiling(Me.ActualWidth * dpi.DpiScaleX)), CInt(Math.Ceiling(Me.ActualHeight * dpi.DpiScaleY)), dpi.PixelsPerInchX, dpi.PixelsPerInchY, PixelFormats.Pbgra32)
-         bitmap.Render(Me)
+         ' Drawn through a VisualBrush so the control's position in its parent does not shift the image.
+         Dim snapshot As New DrawingVisual
+         Using dc As DrawingContext = snapshot.RenderOpen()
+            dc.DrawRectangle(New VisualBrush(Me), Nothing, New Rect(0, 0, Me.ActualWidth, Me.ActualHeight))
+         End Using
+         bitmap.Render(snapshot)
          Dim encoder As New PngBitmapEncoder
          encoder.Frames.Add(BitmapFrame.Create(bitmap))
          Using stream As New IO.FileStream(dialog.FileName, IO.FileMode.Create)
