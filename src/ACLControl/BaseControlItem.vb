@@ -1,6 +1,6 @@
 Imports System.Collections.Specialized
 Imports System.Configuration
-Imports HelperClasses
+Imports GalveTo.HelperClasses
 
 Namespace ACLControl
 ''' <summary>

@@ -1,5 +1,5 @@
 Imports System.Configuration
-Imports HelperClasses
+Imports GalveTo.HelperClasses
 
 Namespace ACLControl
 ''' <summary>

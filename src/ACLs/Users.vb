@@ -1,4 +1,4 @@
-Imports GalveTo.ACLManager
+Imports GalveTo.ACLs.ACLManager
 Imports GalveTo.ACLs
 Imports GalveTo.DBs.GalveToDB
 
@@ -24,10 +24,6 @@ Namespace ACLs
         Private _eMail As String
         Private _loginToken As String
         Private _isInactive As Boolean
-        Private _createTime As Date
-        Private _modifyTime As Date
-        Private _modifiedByString As String
-        Private _createdByString As String
         ''' <summary>
         ''' The 300-second default only survives the parameterless and GUI constructors. The row
         ''' constructor overwrites it.
@@ -204,6 +200,18 @@ Namespace ACLs
                     ' The ID change also notifies translatedDocumentName, so bindings on that name
                     ' refresh.
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("translatedDocumentName"))
+                End If
+            End Set
+        End Property
+
+        Public Overrides Property name As String
+            Get
+                Return _name
+            End Get
+            Set(value As String)
+                If Not Object.Equals(_name, value) Then
+                    _name = value
+                    OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("name"))
                 End If
             End Set
         End Property
