@@ -95,7 +95,7 @@ Public Class UCTabUsers
         If Not IsNothing(Me.selectedUser) Then
             ' With a user selected, only groups whose UserGroup indexer yields False for that user
             ' are offered. With no user, every group is listed.
-            lboxAllGroups.ItemsSource = ACLManager.userGroupList(Me.RootNameSpace).FindAll(Function(x) x(Me.selectedUser) = False)
+            lboxAllGroups.ItemsSource = ACLManager.userGroupList(Me.RootNameSpace).FindAll(Function(x) x.isUserAssignedToGroup(Me.selectedUser) = False)
         Else
             lboxAllGroups.ItemsSource = ACLManager.userGroupList(Me.RootNameSpace)
         End If
