@@ -75,7 +75,10 @@ Partial Public Class UserGroup
     ''' </summary>
     ''' ''' <returns name="ID">The ID of the created/updated record in the DB</returns>
     Public Overrides Function Save() As Integer?
-        Return Save(Me)
+        Dim result As Integer? = Save(Me)
+        ' Member assignments and ACL entries are not written with the group, so they are written here.
+        If result.HasValue AndAlso Not isDeleted Then ACLManager.saveDependentObjects(_userToGroupAssignments) : ACLManager.saveDependentObjects(ACLList)
+        Return result
     End Function
     Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Return DirectCast(DataBaseManager.DataBase(Me.rootNameSpace), BaseDB).writeThatObject(Me, useCurrentConn)

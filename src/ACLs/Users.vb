@@ -88,7 +88,10 @@ Namespace ACLs
 
         Public Overloads Overrides Function Save() As Integer?
             ' Routed through the base Save with this object typed as BaseClassData.
-            Return Save(CType(Me, BaseClassData))
+            Dim result As Integer? = Save(CType(Me, BaseClassData))
+            ' Group assignments and ACL entries are no positions, so they are written here.
+            If result.HasValue Then ACLManager.saveDependentObjects(_userToGroupAssignments) : ACLManager.saveDependentObjects(ACLList)
+            Return result
         End Function
 
 
