@@ -130,6 +130,19 @@ Public Class ACL
             If(IsNothing(aclResource), "", aclResource.translatedResource) & If(isDenied, " verweigert", " erlaubt")
     End Sub
 
+    ''' <summary>
+    ''' The description, once generated, follows the name in lists and grids.
+    ''' </summary>
+    Public Overrides ReadOnly Property translatedDocumentName As String
+        Get
+            Return MyBase.translatedDocumentName & If(String.IsNullOrEmpty(description), "", ": " & description)
+        End Get
+    End Property
+
+    Public Overrides Function ToString() As String
+        Return translatedDocumentName
+    End Function
+
 #Region "GUI Properties"
     Public Property aclID As Integer?
         Get
@@ -317,6 +330,7 @@ Public Class ACL
             If Not Object.Equals(_description, value) Then
                 _description = value
                 OnPropertyChanged(Me, New PropertyChangedEventArgs("description"))
+                OnPropertyChanged(Me, New PropertyChangedEventArgs("translatedDocumentName"))
             End If
         End Set
     End Property
