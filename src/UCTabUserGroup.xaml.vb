@@ -139,33 +139,36 @@ Public Class UCTabUserGroup
         End Get
     End Property
 
+    ' Kept, so the handlers L2 adds and the ribbon's presses reach the same buttons.
+    Private ReadOnly _buttonDetailNew As New Button, _buttonDetailEdit As New Button, _buttonDetailCancel As New Button, _buttonDetailSave As New Button, _buttonDetailCopy As New Button
+
     Public Overrides ReadOnly Property buttonDetailNew As Button
         Get
-            Return New Button
+            Return _buttonDetailNew
         End Get
     End Property
 
     Public Overrides ReadOnly Property buttonDetailEdit As Button
         Get
-            Return New Button
+            Return _buttonDetailEdit
         End Get
     End Property
 
     Public Overrides ReadOnly Property buttonDetailCancel As Button
         Get
-            Return New Button
+            Return _buttonDetailCancel
         End Get
     End Property
 
     Public Overrides ReadOnly Property buttonDetailSave As Button
         Get
-            Return New Button
+            Return _buttonDetailSave
         End Get
     End Property
 
     Public Overrides ReadOnly Property buttonDetailCopy As Button
         Get
-            Return New Button
+            Return _buttonDetailCopy
         End Get
     End Property
 

@@ -392,6 +392,8 @@ Public Class UCTabUsers
                         selectedACL.BeginEdit(Me.baseObject)
                         If selectedACL.Delete() Then
                             If selectedACL.Save() Then
+                                selectedUser.ACLList.Remove(selectedACL)
+                                dgACLs.Items.Refresh()
                             End If
                         End If
                         ' Detail edit mode ends after a confirmed delete, whether Delete or Save
