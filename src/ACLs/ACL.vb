@@ -116,6 +116,22 @@ Public Class ACL
     End Property
 
     ''' <summary>
+    ''' The ID of the owner: usersID for a user entry, userGroupID for a group entry.
+    ''' </summary>
+    Public Overrides Property referencedID As Integer?
+        Get
+            Return If(isUserACL, usersID, userGroupID)
+        End Get
+        Set(value As Integer?)
+            If isUserACL Then
+                usersID = value
+            Else
+                userGroupID = value
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Fills description from owner, operation, resource and grant or deny, e.g.
     ''' "Gruppe Default: Bearbeiten - Platte erlaubt".
     ''' </summary>

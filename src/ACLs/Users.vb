@@ -18,7 +18,6 @@ Namespace ACLs
             End Get
         End Property
         Private _usersID As Nullable(Of Integer)
-        Private _name As String
         Private _surName As String
         Private _position As String
         Private _eMail As String
@@ -203,18 +202,6 @@ Namespace ACLs
                     ' The ID change also notifies translatedDocumentName, so bindings on that name
                     ' refresh.
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("translatedDocumentName"))
-                End If
-            End Set
-        End Property
-
-        Public Overrides Property name As String
-            Get
-                Return _name
-            End Get
-            Set(value As String)
-                If Not Object.Equals(_name, value) Then
-                    _name = value
-                    OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("name"))
                 End If
             End Set
         End Property
