@@ -1,4 +1,4 @@
-Imports GalveTo.ACLManager
+Imports GalveTo.ACLs.ACLManager
 Imports GalveTo.ACLs
 Imports GalveTo.DBs.GalveToDB
 
@@ -18,16 +18,11 @@ Namespace ACLs
             End Get
         End Property
         Private _usersID As Nullable(Of Integer)
-        Private _name As String
         Private _surName As String
         Private _position As String
         Private _eMail As String
         Private _loginToken As String
         Private _isInactive As Boolean
-        Private _createTime As Date
-        Private _modifyTime As Date
-        Private _modifiedByString As String
-        Private _createdByString As String
         ''' <summary>
         ''' The 300-second default only survives the parameterless and GUI constructors. The row
         ''' constructor overwrites it.
@@ -92,7 +87,10 @@ Namespace ACLs
 
         Public Overloads Overrides Function Save() As Integer?
             ' Routed through the base Save with this object typed as BaseClassData.
-            Return Save(CType(Me, BaseClassData))
+            Dim result As Integer? = Save(CType(Me, BaseClassData))
+            ' Group assignments and ACL entries are no positions, so they are written here.
+            If result.HasValue Then ACLManager.saveDependentObjects(_userToGroupAssignments) : ACLManager.saveDependentObjects(ACLList)
+            Return result
         End Function
 
 
