@@ -28,7 +28,7 @@ Public Class ArticleGroup
     Sub New(createNewGuiObject As Boolean)
         If createNewGuiObject Then
             Try
-                CreateNewGUIObject()
+                Me.CreateNewGUIObject()
             Catch ex As Exception
                 LogManager.logError(ex, "Error creating new GUI object. ", True, True)
             End Try

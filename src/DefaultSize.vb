@@ -31,7 +31,7 @@ Public Class DefaultSize
 
         If createNewGuiObject Then
             Try
-                CreateNewGUIObject(True)
+                Me.CreateNewGUIObject(True)
             Catch ex As Exception
                 LogManager.logError(ex, "Error creating new GUI object. ", True, True)
             End Try
@@ -72,7 +72,7 @@ Public Class DefaultSize
     Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Dim defaultSizeDB As BaseDB = DBs.DataBaseManager.DataBase(RootNameSpace)
 
-        Return Nothing
+        Return defaultSizeDB.writeThatObject(Me, useCurrentConn)
     End Function
 
     ''' <summary>

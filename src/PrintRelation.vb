@@ -69,7 +69,7 @@ Public Class PrintRelation : Inherits BaseClassData
 
     Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Dim myDB As BaseDB = DBs.DataBaseManager.DataBase(RootNameSpace)
-        Throw New Exception("Printrelation speichern ist aktuell nicht implementiert.")
+        Return myDB.writeThatObject(Me, useCurrentConn)
     End Function
 
 

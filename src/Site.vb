@@ -60,6 +60,7 @@ Public Class Site : Inherits BaseClassData
 
     Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Dim myDB As BaseDB = DBs.DataBaseManager.DataBase(RootNameSpace)
+        Return myDB.writeThatObject(Me, useCurrentConn)
     End Function
 
     ''' <summary>

@@ -32,7 +32,7 @@ Public Class UNCPath
     Sub New(createNewGuiObject As Boolean)
         If createNewGuiObject Then
             Try
-                CreateNewGUIObject()
+                Me.CreateNewGUIObject()
             Catch ex As Exception
                 LogManager.logError(ex, "Error creating new GUI object. ", True, True)
             End Try
@@ -71,7 +71,7 @@ Public Class UNCPath
 
     Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Dim db As BaseDB = GalveTo.DBs.DataBaseManager.DataBase(RootNameSpace)
-        Throw New Exception("UNCPath speichern ist momentan nicht implementiert")
+        Return db.writeThatObject(Me, useCurrentConn)
     End Function
 
     Public Overrides Sub CreateNewGUIObject(Optional resetAll As Boolean = True)

@@ -44,7 +44,7 @@ Namespace ACLs
         Public Sub New(createNewGuiObject As Boolean)
             If createNewGuiObject Then
                 Try
-                    CreateNewGUIObject(True)
+                    Me.CreateNewGUIObject(True)
                 Catch ex As Exception
                     logError(ex, "Error creating new GUI object. ", True, True)
                 End Try
