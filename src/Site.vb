@@ -4,6 +4,7 @@ Imports System.ComponentModel
 ''' A production site, identified by ID and named by name. The shared columns are read by the base
 ''' constructor.
 ''' </summary>
+<Serializable()>
 Public Class Site : Inherits BaseClassData
     Public Overrides ReadOnly Property tableName As String
         Get
