@@ -4,6 +4,7 @@ Imports System.ComponentModel
 ''' A production site, identified by ID and named by name. The shared columns are read by the base
 ''' constructor.
 ''' </summary>
+<Serializable()>
 Public Class Site : Inherits BaseClassData
     Public Overrides ReadOnly Property tableName As String
         Get
@@ -60,6 +61,7 @@ Public Class Site : Inherits BaseClassData
 
     Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
         Dim myDB As BaseDB = DBs.DataBaseManager.DataBase(RootNameSpace)
+        Return myDB.writeThatObject(Me, useCurrentConn)
     End Function
 
     ''' <summary>
