@@ -121,8 +121,8 @@ Public Class UCRibbon
     ''' Only tagged tabs are hidden. A tab with several tags is collapsed once per key.
     ''' </summary>
     Public Sub hideRibbonTabs()
-        For Each tab In RibbonTabs.Values
-            For Each ribtab In tab
+        For Each tabList In RibbonTabs.Values
+            For Each ribtab In tabList
                 ribtab.Visibility = Visibility.Collapsed
             Next
         Next
