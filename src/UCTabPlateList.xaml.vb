@@ -8,6 +8,8 @@ Partial Public Class UCTabPlateList
     Inherits BaseTabGalveTo
 
     Private isInit As Boolean = True
+    Private _locationList As List(Of StockLocation)
+    Private _articleList As List(Of Article)
 
     Protected Overrides ReadOnly Property _topFilterElement As Grid
         Get

@@ -7,6 +7,7 @@ Public Class UCTabProduction
     Inherits BaseTabGalveTo
 
     Private isInit As Boolean = True
+    Private _locationList As List(Of StockLocation)
 
     Protected Overrides ReadOnly Property dgForTabItem As DataGrid
         Get

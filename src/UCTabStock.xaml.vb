@@ -8,6 +8,8 @@ Public Class UCTabStock
 
     Public WithEvents testTimer As Timer
     Dim isInit As Boolean = True
+    Private _locationList As List(Of StockLocation)
+    Private _articleList As List(Of Article)
     Protected Overrides ReadOnly Property _topFilterElement As Grid
         Get
             Return gridFilters

@@ -10,6 +10,7 @@ Partial Public Class windowEditMaterialType
     ''' Stays None when the window is closed through the title bar rather than OK or Cancel.
     ''' </summary>
     Private _result As MessageBoxResult
+    Private _materialType As MaterialType
 
     Public Sub New()
         InitializeComponent()

@@ -9,6 +9,7 @@ Partial Public Class windowReturnPlate
     
     Private _initialIsChecked As Boolean = False
     Private _initialSelected As String = ""
+    Private _plateList As List(Of Plate)
 
     Private Sub UCTabProduction_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         txtRemainderLength.Focus()

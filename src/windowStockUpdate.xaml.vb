@@ -5,6 +5,7 @@ Partial Public Class windowStockUpdate
 
     Private _initialIsChecked As Boolean = False
     Private _initialSelected As String = ""
+    Private _selectedPlate As Plate
     Public Sub New(ByVal store As Boolean, ByVal tmpUpdate As Plate)
         MyBase.New()
         InitializeComponent()

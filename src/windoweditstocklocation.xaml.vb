@@ -59,7 +59,8 @@ Public Class windowEditStockLocation
                     WHERE Name = '" & Me.txtNewStockLocation.Text.ToUpper.Trim(" ").Replace("'", "''") & "'"
 
             Dim stockLocations As List(Of StockLocation) = ObjectCreationManager.GetObjectsByQuery(GetType(StockLocation), query, Configs.GalveToConfig.RootNameSpace, "", IsolationLevel.ReadCommitted).Cast(Of StockLocation).ToList
-            Return stockLocations.Count > 0
+            ' In edit mode the edited location itself does not count as a duplicate.
+            Return stockLocations.Where(Function(x) IsNothing(Me.stockLocation) OrElse x.ID <> Me.stockLocation.ID).Count > 0
         Catch
             LogManager.logInfo("StockLocationExists Error", True, True)
 
@@ -152,7 +153,7 @@ Public Class windowEditStockLocation
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
 
         'Prüfen, dass Stellplatz nicht schon existiert
-        If stockLocationExists() > 0 Then
+        If stockLocationExists() Then
             ' The window closes before the message appears, and result keeps its default value.
             LogManager.logInfo("Stellplatzname bereits vergeben.", True, True)
             Me.closeWindow()
