@@ -1,0 +1,80 @@
+Imports System.IO
+
+''' <summary>
+''' Writes the program's log: one file per day, %LOCALAPPDATA%\GalveTo\Log\GalveTo_yyyy-MM-dd.log.
+''' Every method is reachable unqualified. showMessageBox decides whether the user also sees the
+''' message in a message box; writeToLogFile whether the line goes into the log file. Debug lines
+''' are written only while debug logging is on (GalveToConfig.logDebug or DataBaseManager.logDebug),
+''' access debug lines only while GalveToConfig.LogACLDebug is on.
+''' </summary>
+Public Module LogManager
+
+    Private ReadOnly logLock As New Object
+    Private ReadOnly logFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "GalveTo", "Log")
+
+    Public Sub logError(ByVal ex As Exception, ByVal message As String, Optional ByVal showMessageBox As Boolean = False, Optional ByVal writeToLogFile As Boolean = True)
+        If writeToLogFile Then writeLine("ERROR", message & If(IsNothing(ex), "", Environment.NewLine & ex.ToString))
+        If showMessageBox Then showBox(message & If(IsNothing(ex), "", Environment.NewLine & ex.Message), "Fehler", 2)
+    End Sub
+
+    Public Sub logFatalError(ByVal ex As Exception, ByVal message As String, Optional ByVal showMessageBox As Boolean = True)
+        writeLine("FATAL", message & If(IsNothing(ex), "", Environment.NewLine & ex.ToString))
+        If showMessageBox Then showBox(message & If(IsNothing(ex), "", Environment.NewLine & ex.Message), "Schwerer Fehler", 2)
+    End Sub
+
+    Public Sub logInfo(ByVal message As String, Optional ByVal showMessageBox As Boolean = False, Optional ByVal writeToLogFile As Boolean = True)
+        If writeToLogFile Then writeLine("INFO", message)
+        If showMessageBox Then showBox(message, "Info", 0)
+    End Sub
+
+    Public Sub logInfoMessageBox(ByVal message As String, Optional ByVal caption As String = "Info", Optional ByVal showMessageBox As Boolean = True, Optional ByVal writeToLogFile As Boolean = True)
+        If writeToLogFile Then writeLine("INFO", caption & ": " & message)
+        If showMessageBox Then showBox(message, caption, 0)
+    End Sub
+
+    Public Sub logDebug(ByVal message As String, Optional ByVal writeToLogFile As Boolean = True, Optional ByVal sender As Object = Nothing)
+        If writeToLogFile AndAlso (Configs.GalveToConfig.logDebug OrElse DBs.DataBaseManager.logDebug) Then
+            writeLine("DEBUG", If(IsNothing(sender), "", sender.GetType.Name & ": ") & message)
+        End If
+    End Sub
+
+    Public Sub logAccessDebug(ByVal message As String, Optional ByVal writeToLogFile As Boolean = True, Optional ByVal sender As Object = Nothing)
+        If writeToLogFile AndAlso Configs.GalveToConfig.LogACLDebug Then
+            writeLine("ACCESS", If(IsNothing(sender), "", sender.GetType.Name & ": ") & message)
+        End If
+    End Sub
+
+    Public Sub logAccessDenied(ByVal ex As UnauthorizedAccessException, ByVal message As String, Optional ByVal showMessageBox As Boolean = True)
+        writeLine("DENIED", Environment.UserName & ": " & message & If(IsNothing(ex), "", Environment.NewLine & ex.ToString))
+        If showMessageBox Then showBox(message, "Zugriff verweigert", 1)
+    End Sub
+
+    Private Sub writeLine(ByVal level As String, ByVal message As String)
+        Try
+            SyncLock logLock
+                Directory.CreateDirectory(logFolder)
+                File.AppendAllText(Path.Combine(logFolder, "GalveTo_" & DateTime.Now.ToString("yyyy-MM-dd") & ".log"),
+                                   DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & " [" & level & "] " & message & Environment.NewLine)
+            End SyncLock
+            Debug.WriteLine(level & ": " & message)
+        Catch
+            ' A log that cannot be written must not stop the program.
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' kind: 0 information, 1 warning, 2 error. Kept apart so that writing the log needs no WPF.
+    ''' </summary>
+    Private Sub showBox(ByVal message As String, ByVal caption As String, ByVal kind As Integer)
+        Try
+            Dim image As MessageBoxImage = If(kind = 2, MessageBoxImage.Error, If(kind = 1, MessageBoxImage.Warning, MessageBoxImage.Information))
+            If Not IsNothing(Application.Current) AndAlso Not Application.Current.Dispatcher.CheckAccess Then
+                Application.Current.Dispatcher.Invoke(Sub() MessageBox.Show(message, caption, MessageBoxButton.OK, image))
+            Else
+                MessageBox.Show(message, caption, MessageBoxButton.OK, image)
+            End If
+        Catch
+        End Try
+    End Sub
+
+End Module
