@@ -213,7 +213,7 @@ Public Class CsvHelper
 
                 ' A missing header cell keeps its generic name. Duplicate header names make the
                 ' rename throw.
-                If val <> DBNull.Value Then
+                If Not IsDBNull(val) Then
                     column.ColumnName = DirectCast(val, String)
                 End If
             Next
