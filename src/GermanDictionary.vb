@@ -28,7 +28,7 @@ Public Class GermanDictionary
         {"Views", "Ansichten"}, {"Dashboard", "Dashboard"}, {"Dashboard_Extensive", "Dashboard (erweitert)"},
         {"AutoUpdater", "Automatische Aktualisierung"}, {"ManualUpdater", "Manuelle Aktualisierung"},
         {"Cost", "Kosten"}, {"PrintRelation", "Druckzuordnung"}, {"UNCPath", "Pfad"},
-        {"archived", "archiviert"}, {"transport", "im Transport"}, {"complete", "abgeschlossen"},
+        {"archived", "archiviert"}, {"complete", "abgeschlossen"},
         {"reservedComment", "Reservierung"}, {"deletedComment", "Löschgrund"}, {"comment", "Kommentar"},
         {"foreignMaterial", "Fremdmaterial"}, {"isInactive", "inaktiv"},
         {"name", "Name"}, {"surName", "Nachname"}, {"description", "Beschreibung"},

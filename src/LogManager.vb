@@ -63,18 +63,24 @@ Public Module LogManager
     End Sub
 
     ''' <summary>
-    ''' kind: 0 information, 1 warning, 2 error. Kept apart so that writing the log needs no WPF.
+    ''' kind: 0 information, 1 warning, 2 error. The WPF part is a method of its own, so that logging
+    ''' also works where WPF cannot be loaded (the message box is then left out).
     ''' </summary>
     Private Sub showBox(ByVal message As String, ByVal caption As String, ByVal kind As Integer)
         Try
-            Dim image As MessageBoxImage = If(kind = 2, MessageBoxImage.Error, If(kind = 1, MessageBoxImage.Warning, MessageBoxImage.Information))
-            If Not IsNothing(Application.Current) AndAlso Not Application.Current.Dispatcher.CheckAccess Then
-                Application.Current.Dispatcher.Invoke(Sub() MessageBox.Show(message, caption, MessageBoxButton.OK, image))
-            Else
-                MessageBox.Show(message, caption, MessageBoxButton.OK, image)
-            End If
+            showWpfMessageBox(message, caption, kind)
         Catch
         End Try
+    End Sub
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Sub showWpfMessageBox(ByVal message As String, ByVal caption As String, ByVal kind As Integer)
+        Dim image As MessageBoxImage = If(kind = 2, MessageBoxImage.Error, If(kind = 1, MessageBoxImage.Warning, MessageBoxImage.Information))
+        If Not IsNothing(Application.Current) AndAlso Not Application.Current.Dispatcher.CheckAccess Then
+            Application.Current.Dispatcher.Invoke(Sub() MessageBox.Show(message, caption, MessageBoxButton.OK, image))
+        Else
+            MessageBox.Show(message, caption, MessageBoxButton.OK, image)
+        End If
     End Sub
 
 End Module

@@ -138,7 +138,22 @@ Namespace Configs
         End Function
 
         Private Shared Function configTypes() As List(Of Type)
-            Return GetType(ConfigManager).Assembly.GetTypes.Where(Function(t) GetType(IConfig).IsAssignableFrom(t) AndAlso t.IsClass AndAlso Not t.IsAbstract).ToList
+            Dim types As IEnumerable(Of Type)
+            Try
+                types = GetType(ConfigManager).Assembly.GetTypes
+            Catch ex As ReflectionTypeLoadException
+                ' Where some types cannot be loaded (e.g. without WPF) the loadable ones still count.
+                types = ex.Types.Where(Function(t) Not IsNothing(t))
+            End Try
+            Return types.Where(Function(t) isConfigType(t)).ToList
+        End Function
+
+        Private Shared Function isConfigType(ByVal t As Type) As Boolean
+            Try
+                Return t.IsClass AndAlso Not t.IsAbstract AndAlso GetType(IConfig).IsAssignableFrom(t)
+            Catch
+                Return False
+            End Try
         End Function
 
         Private Shared Function getSharedValue(ByVal configType As Type, ByVal propertyName As String) As Object
