@@ -16,7 +16,10 @@ Public Class UCUserGalveToConf
     End Sub
 
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        
+        BDEConnectionDialog.caption = "Verbindung zur GalveTo-Datenbank"
+        BDEConnectionDialog.connectionString = GalveToConfig.ConnectionString
+        DranoLorConnectionDialog.caption = "Verbindung zur WiWa-Datenbank"
+        DranoLorConnectionDialog.connectionString = GalveToConfig.WiWaConnectionString
     End Sub
 
     Public Overrides Function saveConfig() As Boolean
@@ -25,6 +28,8 @@ Public Class UCUserGalveToConf
         If GalveToConfig.isDefaultConfig Then
             GalveToConfig.isDefaultConfig = False
         End If
+        GalveToConfig.ConnectionString = BDEConnectionDialog.connectionString
+        GalveToConfig.WiWaConnectionString = DranoLorConnectionDialog.connectionString
         Return ConfigManager.saveConfig(GetType(GalveToConfig))
     End Function
 
