@@ -91,6 +91,16 @@ Public Class windowOptions
 
     End Sub
 
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+        ' The window stays open when the config control could not save.
+        If IsNothing(configUC) OrElse configUC.saveConfig() Then Me.Close()
+    End Sub
+
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
+        If Not IsNothing(configUC) Then configUC.reloadConfig()
+        Me.Close()
+    End Sub
+
 #End Region
 
 End Class
