@@ -3,7 +3,8 @@ Imports System.IO
 ''' <summary>
 ''' Writes the program's log: one file per day, %LOCALAPPDATA%\GalveTo\Log\GalveTo_yyyy-MM-dd.log.
 ''' Every method is reachable unqualified. showMessageBox decides whether the user also sees the
-''' message in a message box; writeToLogFile whether the line goes into the log file. Debug lines
+''' message (in a message box; for logInfo in a short notice); writeToLogFile whether the line goes
+''' into the log file. Debug lines
 ''' are written only while debug logging is on (GalveToConfig.logDebug or DataBaseManager.logDebug),
 ''' access debug lines only while GalveToConfig.LogACLDebug is on.
 ''' </summary>
@@ -22,9 +23,13 @@ Public Module LogManager
         If showMessageBox Then showBox(message & If(IsNothing(ex), "", Environment.NewLine & ex.Message), "Schwerer Fehler", 2)
     End Sub
 
+    ''' <summary>
+    ''' Infos come after every load and action, so the user sees them in a small notice in the corner
+    ''' of the screen that takes no focus and goes away by itself, not in a message box to be confirmed.
+    ''' </summary>
     Public Sub logInfo(ByVal message As String, Optional ByVal showMessageBox As Boolean = False, Optional ByVal writeToLogFile As Boolean = True)
         If writeToLogFile Then writeLine("INFO", message)
-        If showMessageBox Then showBox(message, "Info", 0)
+        If showMessageBox Then showInfo(message)
     End Sub
 
     Public Sub logInfoMessageBox(ByVal message As String, Optional ByVal caption As String = "Info", Optional ByVal showMessageBox As Boolean = True, Optional ByVal writeToLogFile As Boolean = True)
@@ -71,6 +76,48 @@ Public Module LogManager
             showWpfMessageBox(message, caption, kind)
         Catch
         End Try
+    End Sub
+
+    Private Sub showInfo(ByVal message As String)
+        Try
+            showWpfInfo(message)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The notice window (Object, so that the module needs no WPF); closed after 4 seconds.
+    ''' </summary>
+    Private infoNotice As Object
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Sub showWpfInfo(ByVal message As String)
+        If IsNothing(Application.Current) Then Return
+        If Not Application.Current.Dispatcher.CheckAccess Then
+            Application.Current.Dispatcher.BeginInvoke(Sub() showInfo(message))
+            Return
+        End If
+        Dim notice As Window = TryCast(infoNotice, Window)
+        If IsNothing(notice) Then
+            notice = New Window With {.WindowStyle = WindowStyle.None, .ResizeMode = ResizeMode.NoResize, .ShowActivated = False, .Topmost = True,
+                                      .ShowInTaskbar = False, .SizeToContent = SizeToContent.WidthAndHeight,
+                                      .Content = New TextBlock With {.Margin = New Thickness(12), .MaxWidth = 400, .TextWrapping = TextWrapping.Wrap}}
+            If Not IsNothing(Application.Current.MainWindow) AndAlso Application.Current.MainWindow.IsVisible Then notice.Owner = Application.Current.MainWindow
+            Dim timer As New Threading.DispatcherTimer With {.Interval = TimeSpan.FromSeconds(4), .Tag = notice}
+            AddHandler timer.Tick, Sub(sender As Object, e As EventArgs)
+                                       CType(sender, Threading.DispatcherTimer).Stop()
+                                       infoNotice = Nothing
+                                       notice.Close()
+                                   End Sub
+            notice.Tag = timer
+            infoNotice = notice
+        End If
+        CType(notice.Content, TextBlock).Text = message
+        notice.Show()
+        notice.Left = SystemParameters.WorkArea.Right - notice.ActualWidth - 10
+        notice.Top = SystemParameters.WorkArea.Bottom - notice.ActualHeight - 10
+        CType(notice.Tag, Threading.DispatcherTimer).Stop()
+        CType(notice.Tag, Threading.DispatcherTimer).Start()
     End Sub
 
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
