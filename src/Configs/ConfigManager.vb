@@ -30,19 +30,24 @@ Namespace Configs
         ''' <summary>
         ''' One entry per config class, the stored automatic choice marked as selected.
         ''' </summary>
-        Public Shared ReadOnly Property mandatorList As List(Of MandatorConfig)
-            Get
-                Dim autoSelected As String = ""
-                Dim autoFile As String = Path.Combine(userConfigFolder, autoSelectedMandatorFile)
-                If File.Exists(autoFile) Then autoSelected = File.ReadAllText(autoFile).Trim
-                Dim list As New List(Of MandatorConfig)
-                For Each configType As Type In configTypes()
-                    Dim name As String = CStr(getSharedValue(configType, "RootNameSpace"))
-                    list.Add(New MandatorConfig With {.Name = name, .IsSelected = String.Equals(name, autoSelected, StringComparison.OrdinalIgnoreCase)})
-                Next
-                Return list
-            End Get
-        End Property
+        Public Shared Function getMandatorList() As List(Of MandatorConfig)
+            Dim autoSelected As String = ""
+            Dim autoFile As String = Path.Combine(userConfigFolder, autoSelectedMandatorFile)
+            If File.Exists(autoFile) Then autoSelected = File.ReadAllText(autoFile).Trim
+            Dim list As New List(Of MandatorConfig)
+            For Each configType As Type In configTypes()
+                Dim name As String = CStr(getSharedValue(configType, "RootNameSpace"))
+                list.Add(New MandatorConfig With {.Name = name, .IsSelected = String.Equals(name, autoSelected, StringComparison.OrdinalIgnoreCase)})
+            Next
+            Return list
+        End Function
+
+        ''' <summary>
+        ''' Loads the settings of the chosen mandator (its root namespace's config).
+        ''' </summary>
+        Public Shared Sub setMandator(ByVal name As String)
+            getConfig(name)
+        End Sub
 
         ''' <summary>
         ''' Remembers the mandator to select automatically next time; "" forgets the choice.
