@@ -12,9 +12,25 @@ Imports System.Linq
 Namespace DBs
 Partial Public Class DataBaseManager
 
-    Public Shared Property logDebug As Boolean
-
 #Region "new Generic DB Functions"
+
+    ''' <summary>
+    ''' Reads the table lists of both connections into dsData ("TableList_" &amp; TableName and
+    ''' "TableList_WiWa"); FindInTableList and GetExtraFields resolve tables against them.
+    ''' </summary>
+    Private Shared Sub ReadTableLists(RootNameSpace As String)
+        Dim DB = DBDictionary(RootNameSpace)
+        Dim lists As New Dictionary(Of String, String) From {{"TableList_" & DB.TableName, DB.Config.ConnectionString}, {"TableList_WiWa", DB.Config.WiWaConnectionString}}
+        For Each l In lists
+            If String.IsNullOrEmpty(l.Value) Then Continue For
+            Dim tl As DataTable = getTableList(l.Value)
+            If IsNothing(tl) Then Continue For
+            tl.TableName = l.Key
+            If DB.dsData.Tables.Contains(l.Key) Then DB.dsData.Tables.Remove(l.Key)
+            If Not IsNothing(tl.DataSet) Then tl.DataSet.Tables.Remove(tl)
+            DB.dsData.Tables.Add(tl)
+        Next
+    End Sub
 
     ''' <summary>
     ''' Tracks state per RootNameSpace, so several namespaces can be initialised independently. A
@@ -67,7 +83,7 @@ Partial Public Class DataBaseManager
 
         ' The XML snapshot is written only when a local copy is requested, online mode is not
         ' forced, and the database answers.
-        If createLocal AndAlso Not _forceOnlineMode AndAlso IsDataBaseOnline(DBDictionary(RootNameSpace).Config.ConnectionString) Then
+        If Not _forceOnlineMode AndAlso IsDataBaseOnline(DBDictionary(RootNameSpace).Config.ConnectionString) Then
 
             DataSetToXML(DBDictionary(RootNameSpace).dsData, RootNameSpace)
 

@@ -271,6 +271,11 @@ Partial Public Class DataBaseManager
     Public Enum DataBaseType
         Standard
         WiWa
+        SQLServerOnline = Standard
+        SQLServer = Standard
+        BDE = Standard
+        MySQLWiCluster = WiWa
+        SQLServerWWS = WiWa
     End Enum
 #End Region
 End Class

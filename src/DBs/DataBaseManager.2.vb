@@ -9,14 +9,14 @@ Imports ScottPlot
 Namespace DBs
 Partial Public Class DataBaseManager
 
-    Public Shared Property logDebug As Boolean
-
 #Region "VariableDefinitions"
 
-    Private Shared Property tmeTestIfStillOnline As Timers.Timer
-    Private Shared Property tmeRetry As Timers.Timer
 #End Region
     Public Sub New()
+    End Sub
+    Shared Sub New()
+        AddHandler connectionStringOffline, AddressOf SetOfflineMode
+        AddHandler connectionStringOnline, AddressOf SetOnlineMode
     End Sub
 #Region "SetDBFramework"
 
@@ -38,7 +38,7 @@ Partial Public Class DataBaseManager
             If dbNames.Count = 0 Then
                 Throw New Exception("DB Classes haven't been found in Namespace GalveTo.DBs (must end with 'DB')")
             End If
-            For Each dbName In dbNames.ToList
+            For Each dbName As Type In dbNames.ToList
                 If IsNothing(DBDictionary) Then
                     DBDictionary = New Dictionary(Of String, Object)
                 End If
@@ -81,7 +81,7 @@ Partial Public Class DataBaseManager
 
 #Region "OnlineOfflineModeMehrererDBs"
 
-    Private Sub SetOfflineMode(ByVal connectionString As String) Handles Me.connectionStringOffline
+    Private Shared Sub SetOfflineMode(ByVal connectionString As String)
         ' Started only when not already running, so repeated offline reports do not restart the
         ' five minute countdown.
         If Not tmeRetry.Enabled Then
@@ -107,7 +107,7 @@ Partial Public Class DataBaseManager
         End If
     End Sub
 
-    Private Sub SetOnlineMode(ByVal ConnectionString As String) Handles Me.connectionStringOnline
+    Private Shared Sub SetOnlineMode(ByVal ConnectionString As String)
         ' Started only when not already running, so repeated online reports do not restart the one
         ' minute countdown.
         If Not tmeTestIfStillOnline.Enabled Then

@@ -135,7 +135,7 @@ Partial Public Class DataBaseManager
 #Region "TmeTestIfStillOnline_Tick und TmeRetry_Tick"
 
 
-    Private Shared Sub TmeTestIfStillOnline_Tick()
+    Private Shared Sub TmeTestIfStillOnline_Tick() Handles tmeTestIfStillOnline.Elapsed
         ' The timer stays stopped during the pass, so the next interval starts only after all
         ' checks have finished.
         tmeTestIfStillOnline.Stop()
@@ -154,7 +154,7 @@ Partial Public Class DataBaseManager
         tmeTestIfStillOnline.Start()
     End Sub
 
-    Private Shared Sub TmeRetry_Tick()
+    Private Shared Sub TmeRetry_Tick() Handles tmeRetry.Elapsed
         tmeRetry.Stop()
         Try
             ' Same restart rule as the online pass. A string moved to the online list during the
@@ -282,7 +282,17 @@ Partial Public Class DataBaseManager
     End Function
 
     Private Shared Function DataSetToXML(ByVal dataSet As DataSet, ByVal RootNameSpace As String, ByVal dataBasePath As String) As Boolean
-
+        If IsNothing(dataSet) OrElse String.IsNullOrEmpty(dataBasePath) Then Return False
+        Try
+            If Not IO.Directory.Exists(IO.Path.GetDirectoryName(dataBasePath)) Then
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(dataBasePath))
+            End If
+            ' Read back by XMLtoDataSet(RootNameSpace, targetDataSet, dataBasePath) with ReadSchema.
+            dataSet.WriteXml(dataBasePath, XmlWriteMode.WriteSchema)
+            Return True
+        Catch ex As Exception
+            LogManager.logFatalError(ex, "Konnte Offline-Abfragen für RNS '" & RootNameSpace & "' nicht speichern: " & dataBasePath, True)
+        End Try
         Return False
     End Function
 

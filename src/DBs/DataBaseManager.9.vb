@@ -35,7 +35,6 @@ Partial Public Class DataBaseManager
     End Function
 #End Region
 
-    Private Delegate Sub RefreshDataSetDelegate(RootNameSpace As String, newData As DataSet)
     Friend Shared Sub RefreshDataSet(ByVal RootNameSpace As String, ByVal newData As DataSet)
         ' Off the UI thread, the call re-posts itself to the dispatcher and returns without
         ' waiting. The cached tables feed the controls, so the merge only ever runs on the UI
@@ -142,7 +141,7 @@ Partial Public Class DataBaseManager
     ''' Das Data Set leer zurueck gegeben wenn es keine neuen Daten gibt. Ansonsten ist es mit Daten gefuellt.
     ''' </summary>
     ''' <param name="GetLoadDuringStartups">Legt fest ob man grundsaetzlich alle Initial Tabellen holt oder nur die welche mit "load during startup" versehen sind.</param>
-    Friend Shared Function GetRefreshedData(RootNameSpace As String, GetLoadDuringStartups As Boolean) As DataSet
+    Friend Overloads Shared Function GetRefreshedData(RootNameSpace As String, GetLoadDuringStartups As Boolean) As DataSet
         Dim dataToRet As New DataSet
         ' Refresh queries are serialised here. RefreshLock must be set before the first call,
         ' because SyncLock on Nothing throws.
