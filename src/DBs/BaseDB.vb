@@ -147,11 +147,17 @@ Public MustInherit Class BaseDB
 
 #Region "Write"
 
+    ''' <summary>Writes the record; returns its (new) ID, or Nothing when the write failed.</summary>
     Public Function writeThatObject(obj As BaseClassData, Optional useCurrentConn As Boolean = False) As Integer?
-        Return WriteObject(obj, useCurrentConn, True)
+        Return writeIt(obj, useCurrentConn, True)
     End Function
 
+    ''' <summary>Writes the record; returns 1 (one record written), or Nothing when the write failed.</summary>
     Public Function WriteObject(obj As BaseClassData, Optional useCurrentConn As Boolean = False, Optional updateLocalData As Boolean = True) As Integer?
+        Return If(writeIt(obj, useCurrentConn, updateLocalData).HasValue, 1, CType(Nothing, Integer?))
+    End Function
+
+    Private Function writeIt(obj As BaseClassData, useCurrentConn As Boolean, updateLocalData As Boolean) As Integer?
         If IsNothing(obj) Then Return Nothing
         Dim cmd As SqlCommand = Nothing
         Try
@@ -177,6 +183,7 @@ Public MustInherit Class BaseDB
                 End Using
             End If
             If updateLocalData Then updateLocalRow(obj, cmd, newID)
+            obj.AcceptChanges()
             Return newID
         Catch ex As Exception
             LogManager.logError(ex, "Fehler beim Schreiben von " & obj.tableName & ": " & If(IsNothing(cmd), "", cmd.CommandText), True, True)
@@ -187,12 +194,21 @@ Public MustInherit Class BaseDB
     Private Function executeWrite(obj As BaseClassData, cmd As SqlCommand, conn As SqlConnection, trans As SqlTransaction) As Integer?
         cmd.Connection = conn
         cmd.Transaction = trans
+        Dim newID As Integer
         If obj.ID.HasValue Then
             cmd.ExecuteNonQuery()
-            Return obj.ID
+            newID = obj.ID.Value
+        Else
+            newID = CInt(cmd.ExecuteScalar())
+            setKey(obj, newID)
         End If
-        Dim newID As Integer = CInt(cmd.ExecuteScalar())
-        setKey(obj, newID)
+        ' The extra fields ("<Table>_Extra", key "<Table>_ExtraID" = the record's ID) go in the same transaction.
+        If obj.extraFieldTableAvailable AndAlso Not IsNothing(obj.extraFieldRow) Then
+            obj.extraFieldRow.EndEdit()
+            Dim extraRow As DataRow = obj.extraFieldRow.Row
+            extraRow(extraRow.Table.TableName & "ID") = newID
+            DataBaseManager.SaveExtraFields(extraRow, obj.tableName, New SqlCommand With {.Connection = conn, .Transaction = trans}, RootNameSpace)
+        End If
         Return newID
     End Function
 
@@ -236,7 +252,7 @@ Public MustInherit Class BaseDB
     Public Function WriteObjects(objList As List(Of BaseClassData), Optional useTransaction As Boolean = True) As Boolean
         If IsNothing(objList) OrElse objList.Count = 0 Then Return False
         If Not useTransaction Then
-            Return objList.All(Function(o) WriteObject(o, False, True).HasValue)
+            Return objList.All(Function(o) writeIt(o, False, True).HasValue)
         End If
         Dim cmds As New List(Of KeyValuePair(Of BaseClassData, SqlCommand))
         Try
@@ -255,6 +271,7 @@ Public MustInherit Class BaseDB
                     _currentTrans.Commit()
                     For i As Integer = 0 To cmds.Count - 1
                         updateLocalRow(cmds(i).Key, cmds(i).Value, IDs(i))
+                        cmds(i).Key.AcceptChanges()
                     Next
                     Return True
                 Catch
