@@ -431,25 +431,17 @@ Public Class ObjectCreationManager
 #Region "StockRotation"
 
     ''' <summary>
-    ''' Records a stock movement of the plate (type, from oldLocation to newLocation or, when
-    ''' Nothing, to the plate's current location) and saves it.
+    ''' Records a stock movement of the plate (type, stock location it came from) and saves it; the
+    ''' plate's own record holds the location it moved to.
     ''' </summary>
-    Public Shared Function createAndSaveStockRotation(plate As Plate, rotationType As ObjectType.StockRotationTypes, oldLocation As StockLocation, newLocation As StockLocation) As StockRotation
+    Public Shared Function createAndSaveStockRotation(plate As Plate, rotationType As ObjectType.StockRotationTypes, fromLocation As StockLocation, Optional toLocation As StockLocation = Nothing) As StockRotation
         Try
-            Dim db As BaseDB = DataBaseManager.DataBase(plate.RootNameSpace)
-            Dim row As DataRow = DataBaseManager.getTableDef(GalveToDB.TAB.StockRotation, plate.RootNameSpace).NewRow
-            Dim values As New Dictionary(Of String, Object) From {
-                {"PlateID", plate.ID}, {"ArticleID", BaseDB.getPropertyValue(plate, "ArticleID", Nothing)},
-                {"RotationTypeID", ObjectType.getStockRotationType(rotationType).ID},
-                {"SourceStockLocationID", If(IsNothing(oldLocation), Nothing, oldLocation.ID)},
-                {"TargetStockLocationID", If(IsNothing(newLocation), plate.stockLocationID, newLocation.ID)},
-                {"SiteID", BaseDB.getPropertyValue(plate, "SiteID", Nothing)}}
-            For Each v In values
-                If row.Table.Columns.Contains(v.Key) Then row(v.Key) = If(IsNothing(v.Value), DBNull.Value, v.Value)
-            Next
-            Dim rotation As StockRotation = CType(Activator.CreateInstance(GetType(StockRotation), row), StockRotation)
+            Dim rotation As New StockRotation(True)
             rotation.RootNameSpace = plate.RootNameSpace
-            If db.writeThatObject(rotation).HasValue Then Return rotation
+            rotation.plate = plate
+            rotation.rotationType = ObjectType.getStockRotationType(rotationType)
+            rotation.fromStockLocation = fromLocation
+            If rotation.Save() > 0 Then Return rotation
         Catch ex As Exception
             LogManager.logError(ex, "Lagerbewegung für " & If(IsNothing(plate), "", plate.translatedDocumentName) & " konnte nicht gespeichert werden.", True, True)
         End Try

@@ -16,13 +16,11 @@ Namespace DBs
             Public Const ArticleTrackingNumber As String = "ArticleTrackingNumber"
             Public Const DefaultSize As String = "DefaultSize"
             Public Const Dictionary As String = "Dictionary"
-            Public Const ItemValidation As String = "ItemValidation"
             Public Const Mandate As String = "Mandate"
             Public Const MaterialType As String = "MaterialType"
             Public Const ObjectType As String = "ObjectType"
             Public Const Plate As String = "Plate"
             Public Const PrintRelation As String = "PrintRelation"
-            Public Const Relation As String = "Relation"
             Public Const Site As String = "Site"
             Public Const State As String = "State"
             Public Const StockLocation As String = "StockLocation"
@@ -58,7 +56,6 @@ Namespace DBs
             New DataBaseManager.queryStruct With {.tableName = TAB.PrintRelation, .loadDuringStartup = True, .RefreshTable = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.DefaultSize, .loadDuringStartup = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.Dictionary, .loadDuringStartup = True},
-            New DataBaseManager.queryStruct With {.tableName = TAB.ItemValidation, .loadDuringStartup = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.MaterialType, .loadDuringStartup = True, .RefreshTable = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.ArticleGroup, .loadDuringStartup = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.Article, .loadDuringStartup = True, .RefreshTable = True},
@@ -66,17 +63,15 @@ Namespace DBs
             New DataBaseManager.queryStruct With {.tableName = TAB.Plate, .RefreshTable = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.Transport, .RefreshTable = True},
             New DataBaseManager.queryStruct With {.tableName = TAB.StockRotation, .doNotSaveInLocalObjectList = True},
-            New DataBaseManager.queryStruct With {.tableName = TAB.ArticleTrackingNumber},
-            New DataBaseManager.queryStruct With {.tableName = TAB.Relation}
+            New DataBaseManager.queryStruct With {.tableName = TAB.ArticleTrackingNumber}
         }
 
         Public Shared specialQueries As New List(Of DataBaseManager.queryStruct)
 
         Private Shared ReadOnly tableTranslations As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
             {TAB.Article, "Artikel"}, {TAB.ArticleGroup, "Artikelgruppe"}, {TAB.ArticleTrackingNumber, "Artikel-Seriennummer"},
-            {TAB.DefaultSize, "Standardmaß"}, {TAB.Dictionary, "Wörterbuch"}, {TAB.ItemValidation, "Feldprüfung"},
-            {TAB.MaterialType, "Materialtyp"}, {TAB.ObjectType, "Objekttyp"}, {TAB.Plate, "Platte"},
-            {TAB.PrintRelation, "Druckzuordnung"}, {TAB.Relation, "Verknüpfung"}, {TAB.Site, "Standort"},
+            {TAB.DefaultSize, "Standardmaß"}, {TAB.Dictionary, "Wörterbuch"}, {TAB.MaterialType, "Materialtyp"}, {TAB.ObjectType, "Objekttyp"}, {TAB.Plate, "Platte"},
+            {TAB.PrintRelation, "Druckzuordnung"}, {TAB.Site, "Standort"},
             {TAB.State, "Status"}, {TAB.StockLocation, "Lagerort"}, {TAB.StockRotation, "Lagerbewegung"},
             {TAB.SysOpt, "Systemoption"}, {TAB.Transport, "Transport"}, {TAB.UNCPath, "Pfad"},
             {TAB.Users, "Benutzer"}, {TAB.UserGroup, "Benutzergruppe"}, {TAB.ACL, "Berechtigung"},
