@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports GalveTo.Configs
 Imports GalveTo.DBs
@@ -67,7 +66,7 @@ Public Class ObjectCreationManager
         SyncLock listLock
             If IsNothing(tableTypes) Then
                 tableTypes = New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
-                For Each t As Type In Assembly.GetExecutingAssembly.GetTypes.Where(Function(x) x.IsClass AndAlso Not x.IsAbstract AndAlso x.IsSubclassOf(GetType(BaseClassData)))
+                For Each t As Type In DataBaseManager.getLoadableTypes.Where(Function(x) x.IsClass AndAlso Not x.IsAbstract AndAlso x.IsSubclassOf(GetType(BaseClassData)))
                     Try
                         Dim tn As String = getTableName(t)
                         If Not String.IsNullOrEmpty(tn) AndAlso Not tableTypes.ContainsKey(tn) Then tableTypes.Add(tn, t)

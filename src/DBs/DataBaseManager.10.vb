@@ -216,6 +216,7 @@ Partial Public Class DataBaseManager
                         ' and the list functions use the same test.
                         If ConnectionString.StartsWith("Provider") Then
                             'Connection for oledb
+                            If IsNothing(oleConnection) Then oleConnection = New System.Data.OleDb.OleDbConnection() : oleCmd = New System.Data.OleDb.OleDbCommand() : oleAdapter = New System.Data.OleDb.OleDbDataAdapter
                             If oleConnection.State <> ConnectionState.Open Then
                                 oleConnection.ConnectionString = ConnectionString
                                 oleCmd.Connection = oleConnection
@@ -321,7 +322,7 @@ Partial Public Class DataBaseManager
                                        "SQL-Query: " & SQLCommand & Environment.NewLine, True)
                 Finally
                     'Close all connections
-                    oleConnection.Close()
+                    If Not IsNothing(oleConnection) Then oleConnection.Close()
                     ' Both connections are closed after every call, whichever kind was used. No
                     ' connection stays open between calls.
                     sqlCon.Close()
@@ -383,6 +384,7 @@ Partial Public Class DataBaseManager
                         Dim restrict() As String = {Nothing, Nothing, tableName, Nothing}
                         If ConnectionString.StartsWith("Provider") Then
                             'Connection for oledb
+                            If IsNothing(oleConnection) Then oleConnection = New System.Data.OleDb.OleDbConnection() : oleCmd = New System.Data.OleDb.OleDbCommand() : oleAdapter = New System.Data.OleDb.OleDbDataAdapter
                             If oleConnection.State <> ConnectionState.Open Then
                                 oleConnection.ConnectionString = ConnectionString
                                 oleCmd.Connection = oleConnection
@@ -408,7 +410,7 @@ Partial Public Class DataBaseManager
                     LogManager.logFatalError(ex, "Could not retrieve Column Names of specified DataBase '" & tableName & "'." & Environment.NewLine, True)
                 Finally
                     sqlCon.Close()
-                    oleConnection.Close()
+                    If Not IsNothing(oleConnection) Then oleConnection.Close()
                 End Try
 
             Else

@@ -32,7 +32,7 @@ Partial Public Class DataBaseManager
         Try
             ' A DB class must be in namespace GalveTo.DBs, end with "DB", have a parameterless
             ' constructor and a RootNameSpace property; BaseClassDB is excluded.
-            Dim dbNames = (From ClassTypes As Type In System.Reflection.Assembly.GetExecutingAssembly.GetTypes Where ClassTypes.IsClass = True And ClassTypes.Namespace = "GalveTo.DBs" And ClassTypes.Name.EndsWith("DB") And ClassTypes.Name <> "BaseClassDB" Select ClassTypes)
+            Dim dbNames = (From ClassTypes As Type In getLoadableTypes() Where ClassTypes.IsClass = True And ClassTypes.Namespace = "GalveTo.DBs" And ClassTypes.Name.EndsWith("DB") And ClassTypes.Name <> "BaseClassDB" Select ClassTypes)
             ' The throw is caught below and logged as fatal; DBDictionary then stays Nothing and
             ' every getter calls FillDictionaries again.
             If dbNames.Count = 0 Then
@@ -77,6 +77,16 @@ Partial Public Class DataBaseManager
             LogManager.logFatalError(ex, "Fehler beim Laden der Datenbanken. ", True)
         End Try
     End Sub
+    ''' <summary>
+    ''' The types of this assembly; types whose base class cannot be loaded (WPF on Mono) are left out.
+    ''' </summary>
+    Friend Shared Function getLoadableTypes() As Type()
+        Try
+            Return System.Reflection.Assembly.GetExecutingAssembly.GetTypes
+        Catch ex As System.Reflection.ReflectionTypeLoadException
+            Return ex.Types.Where(Function(t) Not IsNothing(t)).ToArray
+        End Try
+    End Function
 #End Region
 
 #Region "OnlineOfflineModeMehrererDBs"

@@ -203,7 +203,7 @@ Partial Public Class DataBaseManager
         If Filter <> "" Then
             tmpWhere = " WHERE " & Filter
         End If
-        Dim CurrentDataTable As New Table
+        Dim CurrentDataTable As New DataTable
         If DBDictionary(RootNameSpace).dsData.Tables.Contains(tableName) AndAlso DBDictionary(RootNameSpace).dsData.Tables(tableName).Rows.Count > 0 And FetchNext <= 0 Then
             If Filter <> "" Then
                 DBDictionary(RootNameSpace).dsData.Tables.Remove(tableName)

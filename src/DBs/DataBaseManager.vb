@@ -32,12 +32,13 @@ Namespace DBs
         Public Const BACKSLASH As Char = "\"
 
         'Database to Read Information from and Add Data to
-        Shared oleConnection As System.Data.OleDb.OleDbConnection = New System.Data.OleDb.OleDbConnection()
-        Shared oleCmd As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand()
+        ' Made on first use of an OLE DB connection string (Mono has no OLE DB, so not at type init).
+        Shared oleConnection As System.Data.OleDb.OleDbConnection
+        Shared oleCmd As System.Data.OleDb.OleDbCommand
         Shared oleDBReader As System.Data.OleDb.OleDbDataReader
 
         'Query used to write Information in DB
-        Shared oleAdapter As New System.Data.OleDb.OleDbDataAdapter
+        Shared oleAdapter As System.Data.OleDb.OleDbDataAdapter
 
         ''' <summary>
         ''' Both default paths end with a backslash. Values assigned through DBPath or SQLFilePath
