@@ -129,7 +129,7 @@ Public MustInherit Class BaseDB
     Public Function getWriteCommand(obj As BaseClassData, Optional deleteIt As Boolean = False) As SqlCommand
         Dim scheme As String = CStr(DataBaseManager.getDBScheme(obj.tableName, RootNameSpace))
         If deleteIt Then Return BuildDeleteCommand(obj, scheme)
-        Dim layout As DataTable = getTableLayout(obj.tableName)
+        Dim layout As DataTable = getTableLayout(obj.tableName, scheme)
         If IsNothing(layout) Then Return Nothing
         If obj.ID.HasValue Then
             Return BuildUpdateCommand(obj, layout, scheme)
@@ -138,9 +138,15 @@ Public MustInherit Class BaseDB
         End If
     End Function
 
-    Protected Function getTableLayout(tableName As String) As DataTable
+    ''' <summary>The table from dsData, else its columns read with SELECT TOP 0 (no rows enter dsData).</summary>
+    Protected Function getTableLayout(tableName As String, scheme As String) As DataTable
         If dsData.Tables.Contains(tableName) Then Return dsData.Tables(tableName)
-        Return DataBaseManager.getTableDef(tableName, RootNameSpace)
+        Dim layout As New DataSet
+        DataBaseManager.DBtoDataSet("SELECT TOP 0 * FROM " & scheme & "." & tableName, tableName, RootNameSpace, writeConnectionString, layout)
+        If layout.Tables.Contains(tableName) Then Return layout.Tables(tableName)
+        ' Offline the table comes from the snapshot into dsData.
+        If dsData.Tables.Contains(tableName) Then Return dsData.Tables(tableName)
+        Return Nothing
     End Function
 
 #End Region
