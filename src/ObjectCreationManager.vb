@@ -7,7 +7,7 @@ Imports GalveTo.DBs
 ''' Builds the records (BaseClassData) from the rows DataBaseManager holds in dsData, by their
 ''' New(DataRow) constructors, and keeps them per RootNameSpace, type and ID.
 ''' </summary>
-Public Class ObjectCreationManager
+Public Module ObjectCreationManager
 
     Public Enum LoadSource
         ''' <summary>Object list first, then dsData, then the database.</summary>
@@ -37,17 +37,17 @@ Public Class ObjectCreationManager
         StockValuation
     End Enum
 
-    Public Shared Event ObjectAddedOrChanged(addedOrChangedObject As BaseClassData)
-    Public Shared Event ObjectListAddedOrChanged(addedObjectList As List(Of BaseClassData))
+    Public Event ObjectAddedOrChanged(addedOrChangedObject As BaseClassData)
+    Public Event ObjectListAddedOrChanged(addedObjectList As List(Of BaseClassData))
 
     ''' <summary>Rows fetched per "load more" step of getObjectList.</summary>
     Private Const fetchNextItems As Integer = 500
 
-    Private Shared objectLists As New Dictionary(Of String, Dictionary(Of Type, Dictionary(Of Integer, BaseClassData)))
-    Private Shared tableTypes As Dictionary(Of String, Type)
-    Private Shared ReadOnly listLock As New Object
+    Private objectLists As New Dictionary(Of String, Dictionary(Of Type, Dictionary(Of Integer, BaseClassData)))
+    Private tableTypes As Dictionary(Of String, Type)
+    Private ReadOnly listLock As New Object
 
-    Public Shared ReadOnly Property defaultRootNameSpace As String
+    Public ReadOnly Property defaultRootNameSpace As String
         Get
             Return GalveToConfig.RootNameSpace
         End Get
@@ -56,12 +56,12 @@ Public Class ObjectCreationManager
 #Region "Types and tables"
 
     ''' <summary>Table name of a record type (read from an instance made without its constructor).</summary>
-    Public Shared Function getTableName(objectType As Type) As String
+    Public Function getTableName(objectType As Type) As String
         Dim obj As BaseClassData = CType(FormatterServices.GetUninitializedObject(objectType), BaseClassData)
         Return obj.tableName
     End Function
 
-    Public Shared Function getTypeByTableName(tableName As String) As Type
+    Public Function getTypeByTableName(tableName As String) As Type
         If String.IsNullOrEmpty(tableName) Then Return Nothing
         SyncLock listLock
             If IsNothing(tableTypes) Then
@@ -80,7 +80,7 @@ Public Class ObjectCreationManager
         Return Nothing
     End Function
 
-    Private Shared Function objectList(RootNameSpace As String, objectType As Type) As Dictionary(Of Integer, BaseClassData)
+    Private Function objectList(RootNameSpace As String, objectType As Type) As Dictionary(Of Integer, BaseClassData)
         SyncLock listLock
             If Not objectLists.ContainsKey(RootNameSpace) Then objectLists.Add(RootNameSpace, New Dictionary(Of Type, Dictionary(Of Integer, BaseClassData)))
             If Not objectLists(RootNameSpace).ContainsKey(objectType) Then objectLists(RootNameSpace).Add(objectType, New Dictionary(Of Integer, BaseClassData))
@@ -88,7 +88,7 @@ Public Class ObjectCreationManager
         End SyncLock
     End Function
 
-    Private Shared Function checkRNS(RootNameSpace As String) As String
+    Private Function checkRNS(RootNameSpace As String) As String
         Return If(String.IsNullOrEmpty(RootNameSpace), defaultRootNameSpace, RootNameSpace)
     End Function
 
@@ -96,7 +96,7 @@ Public Class ObjectCreationManager
 
 #Region "Create objects"
 
-    Private Shared Function buildObject(row As DataRow, objectType As Type, RootNameSpace As String) As BaseClassData
+    Private Function buildObject(row As DataRow, objectType As Type, RootNameSpace As String) As BaseClassData
         Dim obj As BaseClassData = CType(Activator.CreateInstance(objectType, row), BaseClassData)
         If String.IsNullOrEmpty(obj.RootNameSpace) Then obj.RootNameSpace = RootNameSpace
         Return obj
@@ -106,7 +106,7 @@ Public Class ObjectCreationManager
     ''' Builds the record of the row (type found by the row's table name) and keeps it in the object
     ''' list of its type, replacing an older instance; with invokeEvent ObjectAddedOrChanged is raised.
     ''' </summary>
-    Public Shared Function CreateObjectByDataRow(row As DataRow, RootNameSpace As String, Optional invokeEvent As Boolean = False) As BaseClassData
+    Public Function CreateObjectByDataRow(row As DataRow, RootNameSpace As String, Optional invokeEvent As Boolean = False) As BaseClassData
         If IsNothing(row) OrElse IsNothing(row.Table) Then Return Nothing
         RootNameSpace = checkRNS(RootNameSpace)
         Dim objectType As Type = getTypeByTableName(row.Table.TableName)
@@ -114,7 +114,7 @@ Public Class ObjectCreationManager
         Return createAndKeep(row, objectType, RootNameSpace, invokeEvent)
     End Function
 
-    Private Shared Function createAndKeep(row As DataRow, objectType As Type, RootNameSpace As String, invokeEvent As Boolean) As BaseClassData
+    Private Function createAndKeep(row As DataRow, objectType As Type, RootNameSpace As String, invokeEvent As Boolean) As BaseClassData
         Try
             Dim obj As BaseClassData = buildObject(row, objectType, RootNameSpace)
             If obj.ID.HasValue AndAlso Not DataBaseManager.doNotSaveInRNSObjectList(obj.tableName, RootNameSpace) Then
@@ -130,7 +130,7 @@ Public Class ObjectCreationManager
         Return Nothing
     End Function
 
-    Public Shared Sub invokeObjectAddedOrChanged(obj As BaseClassData, RootNameSpace As String)
+    Public Sub invokeObjectAddedOrChanged(obj As BaseClassData, RootNameSpace As String)
         If IsNothing(obj) Then Return
         RootNameSpace = checkRNS(RootNameSpace)
         If obj.ID.HasValue AndAlso Not DataBaseManager.doNotSaveInRNSObjectList(obj.tableName, RootNameSpace) Then
@@ -145,7 +145,7 @@ Public Class ObjectCreationManager
 
 #Region "Get objects"
 
-    Public Shared Function getObjectByID(ID As Integer?, objectType As Type, RootNameSpace As String, Optional source As LoadSource = LoadSource.All, Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As BaseClassData
+    Public Function getObjectByID(ID As Integer?, objectType As Type, RootNameSpace As String, Optional source As LoadSource = LoadSource.All, Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As BaseClassData
         If Not ID.HasValue OrElse IsNothing(objectType) Then Return Nothing
         RootNameSpace = checkRNS(RootNameSpace)
         Try
@@ -167,7 +167,7 @@ Public Class ObjectCreationManager
         Return Nothing
     End Function
 
-    Private Shared Function localTable(tableName As String, RootNameSpace As String) As DataTable
+    Private Function localTable(tableName As String, RootNameSpace As String) As DataTable
         Dim db As Object = DataBaseManager.DataBase(RootNameSpace)
         If IsNothing(db) Then Return Nothing
         Dim ds As DataSet = db.dsData
@@ -175,7 +175,7 @@ Public Class ObjectCreationManager
         Return Nothing
     End Function
 
-    Private Shared Function findLocalRow(tableName As String, ID As Integer, RootNameSpace As String) As DataRow
+    Private Function findLocalRow(tableName As String, ID As Integer, RootNameSpace As String) As DataRow
         Dim tab As DataTable = localTable(tableName, RootNameSpace)
         If IsNothing(tab) OrElse Not tab.Columns.Contains(tableName & "ID") Then Return Nothing
         Return tab.Select(tableName & "ID = " & ID).FirstOrDefault
@@ -186,7 +186,7 @@ Public Class ObjectCreationManager
     ''' reload: build the objects anew from the rows; loadNextItems: fetch the next rows of the table
     ''' from the database; reloadFromDataBase: read the whole table again first.
     ''' </summary>
-    Public Shared Function getObjectList(objectType As Type, RootNameSpace As String, Optional reload As Boolean = False, Optional loadNextItems As Boolean = False, Optional reloadFromDataBase As Boolean = False) As List(Of BaseClassData)
+    Public Function getObjectList(objectType As Type, RootNameSpace As String, Optional reload As Boolean = False, Optional loadNextItems As Boolean = False, Optional reloadFromDataBase As Boolean = False) As List(Of BaseClassData)
         Dim result As New List(Of BaseClassData)
         If IsNothing(objectType) Then Return result
         RootNameSpace = checkRNS(RootNameSpace)
@@ -208,13 +208,13 @@ Public Class ObjectCreationManager
         Return result
     End Function
 
-    Private Shared Sub mergeRows(target As DataTable, newRows As DataTable)
+    Private Sub mergeRows(target As DataTable, newRows As DataTable)
         If IsNothing(newRows) OrElse newRows Is target OrElse newRows.Rows.Count = 0 Then Return
         target.Merge(newRows, False, MissingSchemaAction.Ignore)
         target.AcceptChanges()
     End Sub
 
-    Private Shared Function rowsToObjects(rows As IEnumerable(Of DataRow), objectType As Type, RootNameSpace As String, rebuild As Boolean) As List(Of BaseClassData)
+    Private Function rowsToObjects(rows As IEnumerable(Of DataRow), objectType As Type, RootNameSpace As String, rebuild As Boolean) As List(Of BaseClassData)
         Dim result As New List(Of BaseClassData)
         Dim keyColumn As String = getTableName(objectType) & "ID"
         For Each row As DataRow In rows
@@ -232,7 +232,7 @@ Public Class ObjectCreationManager
     End Function
 
     ''' <summary>Records whose rows in dsData match the filter (DataTable.Select syntax, e.g. "Archived = 'false'").</summary>
-    Public Shared Function getListByFilter(filter As String, objectType As Type, RootNameSpace As String) As List(Of BaseClassData)
+    Public Function getListByFilter(filter As String, objectType As Type, RootNameSpace As String) As List(Of BaseClassData)
         If IsNothing(objectType) Then Return New List(Of BaseClassData)
         RootNameSpace = checkRNS(RootNameSpace)
         Dim tableName As String = getTableName(objectType)
@@ -249,7 +249,7 @@ Public Class ObjectCreationManager
     End Function
 
     ''' <summary>Records whose column equals value; reloadFromDataBase reads the matching rows from the database.</summary>
-    Public Shared Function getListByFilter(value As Object, columnName As String, objectType As Type, RootNameSpace As String, Optional reloadFromDataBase As Boolean = False) As List(Of BaseClassData)
+    Public Function getListByFilter(value As Object, columnName As String, objectType As Type, RootNameSpace As String, Optional reloadFromDataBase As Boolean = False) As List(Of BaseClassData)
         RootNameSpace = checkRNS(RootNameSpace)
         Dim filter As String
         If IsNothing(value) OrElse IsDBNull(value) Then
@@ -268,7 +268,7 @@ Public Class ObjectCreationManager
     End Function
 
     ''' <summary>Records that point at (ReferencedID, ReferencedTable) = (referencedID, referencedTable).</summary>
-    Public Shared Function getReferencedList(referencedID As Integer, referencedTable As String, objectType As Type, RootNameSpace As String) As List(Of BaseClassData)
+    Public Function getReferencedList(referencedID As Integer, referencedTable As String, objectType As Type, RootNameSpace As String) As List(Of BaseClassData)
         Return getListByFilter("ReferencedID = " & referencedID & " AND ReferencedTable = '" & referencedTable.Replace("'", "''") & "'", objectType, RootNameSpace)
     End Function
 
@@ -276,7 +276,7 @@ Public Class ObjectCreationManager
     ''' Records for the IDs the query returns in its first column (e.g. "SELECT PlateID FROM Plate WHERE ..."),
     ''' in the query's order. tableName names the table when it differs from the type's own.
     ''' </summary>
-    Public Shared Function GetObjectsByQuery(objectType As Type, query As String, RootNameSpace As String, Optional tableName As String = "", Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As List(Of BaseClassData)
+    Public Function GetObjectsByQuery(objectType As Type, query As String, RootNameSpace As String, Optional tableName As String = "", Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As List(Of BaseClassData)
         Dim result As New List(Of BaseClassData)
         RootNameSpace = checkRNS(RootNameSpace)
         If String.IsNullOrEmpty(tableName) Then tableName = getTableName(objectType)
@@ -295,7 +295,7 @@ Public Class ObjectCreationManager
     End Function
 
     ''' <summary>Reloads the records of a type in the background and raises ObjectListAddedOrChanged.</summary>
-    Public Shared Sub RefreshObjectList(objectType As Type, RootNameSpace As String)
+    Public Sub RefreshObjectList(objectType As Type, RootNameSpace As String)
         RootNameSpace = checkRNS(RootNameSpace)
         Task.Run(Sub()
                      Dim list As List(Of BaseClassData) = getObjectList(objectType, RootNameSpace, True, False, True)
@@ -304,7 +304,7 @@ Public Class ObjectCreationManager
     End Sub
 
     ''' <summary>True when every field the filter names is a column of the type's table.</summary>
-    Public Shared Function checkForValidSearchFields(objectType As Type, tokens As IEnumerable(Of Token), RootNameSpace As String) As Boolean
+    Public Function checkForValidSearchFields(objectType As Type, tokens As IEnumerable(Of Token), RootNameSpace As String) As Boolean
         If IsNothing(objectType) OrElse IsNothing(tokens) Then Return False
         RootNameSpace = checkRNS(RootNameSpace)
         Dim tableName As String = getTableName(objectType)
@@ -325,12 +325,12 @@ Public Class ObjectCreationManager
 
 #Region "Commands"
 
-    Private Shared Function connectionString(RootNameSpace As String) As String
+    Private Function connectionString(RootNameSpace As String) As String
         Return ConfigManager.getConfig(checkRNS(RootNameSpace)).IConnectionString
     End Function
 
     ''' <summary>First column of every row the command returns, as Integer (empty list on error).</summary>
-    Private Shared Function readIDs(cmd As SqlCommand, RootNameSpace As String, isoLevel As IsolationLevel) As List(Of Integer)
+    Private Function readIDs(cmd As SqlCommand, RootNameSpace As String, isoLevel As IsolationLevel) As List(Of Integer)
         Dim result As New List(Of Integer)
         Try
             Using conn As New SqlConnection(connectionString(RootNameSpace))
@@ -352,16 +352,16 @@ Public Class ObjectCreationManager
         Return result
     End Function
 
-    Public Shared Function ExecuteCommandAndReturnIDs(sqlCommand As String, RootNameSpace As String, Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As List(Of Integer)
+    Public Function ExecuteCommandAndReturnIDs(sqlCommand As String, RootNameSpace As String, Optional isoLevel As IsolationLevel = IsolationLevel.ReadCommitted) As List(Of Integer)
         Return readIDs(New SqlCommand(sqlCommand), RootNameSpace, isoLevel)
     End Function
 
-    Public Shared Function ExecuteCommandAndReturnIDsByQueryName(queryName As QueryEnum, RootNameSpace As String) As List(Of Integer)
+    Public Function ExecuteCommandAndReturnIDsByQueryName(queryName As QueryEnum, RootNameSpace As String) As List(Of Integer)
         Return readIDs(getQueryCommand(queryName), RootNameSpace, IsolationLevel.ReadCommitted)
     End Function
 
     ''' <summary>The SQL behind a named query, with @SiteID = GalveToConfig.SiteID.</summary>
-    Public Shared Function getQueryCommand(queryName As QueryEnum) As SqlCommand
+    Public Function getQueryCommand(queryName As QueryEnum) As SqlCommand
         Dim sql As String = ""
         Select Case queryName
             Case QueryEnum.StocklocationAtCapacityLimit
@@ -433,7 +433,7 @@ Public Class ObjectCreationManager
     ''' Records a stock movement of the plate (type, stock location it came from) and saves it; the
     ''' plate's own record holds the location it moved to.
     ''' </summary>
-    Public Shared Function createAndSaveStockRotation(plate As Plate, rotationType As ObjectType.StockRotationTypes, fromLocation As StockLocation, Optional toLocation As StockLocation = Nothing) As StockRotation
+    Public Function createAndSaveStockRotation(plate As Plate, rotationType As ObjectType.StockRotationTypes, fromLocation As StockLocation, Optional toLocation As StockLocation = Nothing) As StockRotation
         Try
             Dim rotation As New StockRotation(True)
             rotation.RootNameSpace = plate.RootNameSpace
@@ -449,4 +449,4 @@ Public Class ObjectCreationManager
 
 #End Region
 
-End Class
+End Module

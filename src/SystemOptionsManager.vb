@@ -103,7 +103,7 @@ Public Class SystemOptionsManager
     End Property
 
     ''' <summary>Report file of a document when no print relation names one (option DefaultReport_&lt;name&gt;).</summary>
-    Public Shared Function GetDefaultReport(documentName As ReportName) As String
+    Public Shared Function GetDefaultReport(documentName As RBPrint.ReportName) As String
         Return getOption("DefaultReport_" & documentName.ToString)
     End Function
 
