@@ -243,16 +243,23 @@ Public MustInherit Class BaseDB
         Dim tab As DataTable = dsData.Tables(obj.tableName)
         Dim keyColumn As String = obj.tableName & "ID"
         If Not tab.Columns.Contains(keyColumn) Then Return
-        Dim row As DataRow = tab.Select(keyColumn & " = " & ID.Value).FirstOrDefault
-        Dim isNew As Boolean = IsNothing(row)
-        If isNew Then row = tab.NewRow
-        For Each p As SqlParameter In cmd.Parameters
-            Dim colName As String = p.ParameterName.TrimStart("@"c)
-            If tab.Columns.Contains(colName) AndAlso Not tab.Columns(colName).ReadOnly Then row(colName) = If(IsNothing(p.Value), DBNull.Value, p.Value)
-        Next
-        row(keyColumn) = ID.Value
-        If isNew Then tab.Rows.Add(row)
-        row.AcceptChanges()
+        Try
+            Dim row As DataRow = tab.Select(keyColumn & " = " & ID.Value).FirstOrDefault
+            Dim isNew As Boolean = IsNothing(row)
+            If isNew Then row = tab.NewRow
+            For Each p As SqlParameter In cmd.Parameters
+                Dim colName As String = p.ParameterName.TrimStart("@"c)
+                If tab.Columns.Contains(colName) AndAlso Not tab.Columns(colName).ReadOnly AndAlso Not colName.Equals(keyColumn, StringComparison.OrdinalIgnoreCase) Then row(colName) = If(IsNothing(p.Value), DBNull.Value, p.Value)
+            Next
+            If isNew Then
+                row(keyColumn) = ID.Value
+                tab.Rows.Add(row)
+            End If
+            row.AcceptChanges()
+        Catch ex As Exception
+            ' The record is written; only the cached row could not follow.
+            LogManager.logError(ex, "Zwischenspeicher von " & obj.tableName & " " & ID & " nicht aktualisiert.", True, False)
+        End Try
     End Sub
 
     Public Function WriteObjects(objList As List(Of BaseClassData), Optional useTransaction As Boolean = True) As Boolean
