@@ -125,7 +125,6 @@ Public MustInherit Class L2DetailTabContent
 
         AddHandler buttonOverviewEdit.Click, AddressOf Me.BtnOverViewEdit_Click
         AddHandler buttonOverviewCancel.Click, AddressOf Me.BtnOverviewCancel_Click
-        AddHandler buttonOverviewSave.Click, AddressOf Me.BtnOverviewSave_Click
 
         AddHandler buttonDetailNew.Click, AddressOf Me.BtnDetailNew_Click
         AddHandler buttonDetailEdit.Click, AddressOf Me.BtnDetailEdit_Click
