@@ -1833,15 +1833,38 @@ Public MustInherit Class BaseClassData
     End Sub
 
     Public Sub addPositionItem(posItem As BaseClassData)
-
+        If IsNothing(posItem) OrElse IsNothing(Me.positions) Then Exit Sub
+        insertPositionItem(Me.positions.Count, posItem)
     End Sub
 
+    ''' <summary>
+    ''' The positions are handed back through the setter as a new list of the same type, so the
+    ''' document is marked modified and grids bound to the list show the change. An index outside
+    ''' the list appends the item.
+    ''' </summary>
     Public Sub insertPositionItem(index As Integer, posItem As BaseClassData)
-
+        If IsNothing(posItem) OrElse IsNothing(Me.positions) Then Exit Sub
+        Dim newPositions As IList = CType(Activator.CreateInstance(Me.positions.GetType), IList)
+        For Each item In Me.positions
+            newPositions.Add(item)
+        Next
+        If index < 0 OrElse index > newPositions.Count Then index = newPositions.Count
+        newPositions.Insert(index, posItem)
+        Me.positions = newPositions
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(String.Empty))
     End Sub
 
     Public Sub removePositionItem(posItem As BaseClassData)
-
+        If IsNothing(posItem) OrElse IsNothing(Me.positions) Then Exit Sub
+        ' The item itself is removed, not every position that equals it (unsaved positions share
+        ' the empty ID).
+        Dim newPositions As IList = CType(Activator.CreateInstance(Me.positions.GetType), IList)
+        For Each item In Me.positions
+            If Not Object.ReferenceEquals(posItem, item) Then newPositions.Add(item)
+        Next
+        If newPositions.Count = Me.positions.Count Then Exit Sub
+        Me.positions = newPositions
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(String.Empty))
     End Sub
 
     Private _originalIDOfImport As Object
