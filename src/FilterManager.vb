@@ -151,6 +151,7 @@ Public Class FilterManager
     End Sub
 
     Public Sub resetUnFilteredList(unfilteredList As List(Of BaseClassData))
+        _unFilteredList = unfilteredList
     End Sub
 
 
