@@ -78,6 +78,10 @@ Public MustInherit Class BaseTabGalveTo
             Exit Sub
         End If
 
+        ' Values left from an earlier call are cleared first, as the TextBox branch appends.
+        For Each filter As FilterManager.Filter In pendingFilters
+            RecursivSetOrRemoveFilter(_topFilterElement, filter.Tag, Nothing)
+        Next
         ' Each filter's tag and value go through the recursion ByRef and are written back
         ' afterwards. A filter without a value clears every matching control instead of setting
         ' it.
@@ -88,6 +92,8 @@ Public MustInherit Class BaseTabGalveTo
             filter.Value = CStr(result)
             filter.Tag = tag
         Next
+        ' A page already shown reloads with the new filters; a new one loads them when Loaded.
+        If Me.IsLoaded Then loadData()
 
     End Sub
 
