@@ -1845,8 +1845,8 @@ Public MustInherit Class BaseClassData
     Public Sub insertPositionItem(index As Integer, posItem As BaseClassData)
         If IsNothing(posItem) OrElse IsNothing(Me.positions) Then Exit Sub
         Dim newPositions As IList = CType(Activator.CreateInstance(Me.positions.GetType), IList)
-        For Each item In Me.positions
-            newPositions.Add(item)
+        For Each position As Object In Me.positions
+            newPositions.Add(position)
         Next
         If index < 0 OrElse index > newPositions.Count Then index = newPositions.Count
         newPositions.Insert(index, posItem)
@@ -1859,8 +1859,8 @@ Public MustInherit Class BaseClassData
         ' The item itself is removed, not every position that equals it (unsaved positions share
         ' the empty ID).
         Dim newPositions As IList = CType(Activator.CreateInstance(Me.positions.GetType), IList)
-        For Each item In Me.positions
-            If Not Object.ReferenceEquals(posItem, item) Then newPositions.Add(item)
+        For Each position As Object In Me.positions
+            If Not Object.ReferenceEquals(posItem, position) Then newPositions.Add(position)
         Next
         If newPositions.Count = Me.positions.Count Then Exit Sub
         Me.positions = newPositions
