@@ -283,7 +283,7 @@ Public MustInherit Class L3DranoLorTabContent
         If Not Dispatcher.CheckAccess Then
             Try
                 Dispatcher.Invoke(New InWrongThreadDelegate(AddressOf InitDataGrid))
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As ThreadInterruptedException
             End Try
             Return
         End If
@@ -395,7 +395,7 @@ Public MustInherit Class L3DranoLorTabContent
                     If Not Dispatcher.CheckAccess Then
                         Try
                             Dispatcher.Invoke(New InWrongThreadDelegateBaseObjectList(AddressOf refreshDgvOverview), addedObjectList)
-                        Catch ex As Threading.ThreadInterruptedException
+                        Catch ex As ThreadInterruptedException
                         End Try
                         Exit Sub
                     End If
@@ -431,7 +431,7 @@ Public MustInherit Class L3DranoLorTabContent
                 If Not Dispatcher.CheckAccess Then
                     Try
                         Dispatcher.Invoke(New InWrongThreadDelegateBaseObject(AddressOf refreshDgvOverview), addedObject)
-                    Catch ex As Threading.ThreadInterruptedException
+                    Catch ex As ThreadInterruptedException
                     End Try
                     Exit Sub
                 End If
@@ -461,7 +461,7 @@ Public MustInherit Class L3DranoLorTabContent
                 ' The delegate only carries the list, so a marshalled call always uses
                 ' resetUnfilteredList = True.
                 Dispatcher.Invoke(New reSetOverviewDelegate(AddressOf ReSetOverview), listOverview)
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As ThreadInterruptedException
             End Try
             Exit Sub
         End If
