@@ -1,0 +1,111 @@
+Imports GalveTo
+
+''' <summary>
+''' Filter texts applied to a list in memory (Tokenizer, Parser), the tab tag of
+''' ListToTabPageFilterConverter and the position methods of BaseClassData.
+''' FilterManager itself holds WPF types in its fields and so does not load under Mono.
+''' </summary>
+Public Class FilterAndPositionTests
+
+   Public Class TestPosition
+      Inherits BaseClassData
+      Public Property positionID As Integer?
+      Public Property description As String
+      Public Property amount As Decimal
+      Public Property isClosed As Boolean
+      Public Overrides Function Save() As Integer?
+         Return Nothing
+      End Function
+      Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
+         Return Nothing
+      End Function
+      Public Overrides Sub CreateNewGUIObject(Optional resetAll As Boolean = True)
+      End Sub
+      Public Overrides ReadOnly Property tableName As String
+         Get
+            Return "TestPosition"
+         End Get
+      End Property
+      Public Overrides ReadOnly Property ID As Integer?
+         Get
+            Return positionID
+         End Get
+      End Property
+      Public Overrides ReadOnly Property [Error] As String
+         Get
+            Return ""
+         End Get
+      End Property
+   End Class
+
+   Public Class TestDocument
+      Inherits TestPosition
+      Private _positionList As New List(Of TestPosition)
+      Public Overrides Property positions As IList
+         Get
+            Return _positionList
+         End Get
+         Set(value As IList)
+            If TypeOf value Is List(Of TestPosition) Then _positionList = CType(value, List(Of TestPosition))
+         End Set
+      End Property
+   End Class
+
+   Private Shared Function testList() As List(Of BaseClassData)
+      Return New List(Of BaseClassData) From {
+         New TestPosition With {.positionID = 1, .description = "Blech 2 mm", .amount = 3, .isClosed = False},
+         New TestPosition With {.positionID = 2, .description = "Rohr", .amount = 1, .isClosed = True},
+         New TestPosition With {.positionID = 3, .description = "Blech 5 mm", .amount = 0, .isClosed = False},
+         New TestPosition With {.positionID = 4, .description = Nothing, .amount = 7, .isClosed = False}}
+   End Function
+
+   Private Shared Function filtered(filterText As String) As List(Of Integer?)
+      Return New Parser(New Tokenizer(filterText).Tokenize, testList()).Filter.Select(Function(x) x.ID).ToList
+   End Function
+
+   <Fact>
+   Public Sub TokensGiveTheirTextBack()
+      Dim tokens As List(Of Token) = New Tokenizer("(Description LIKE '%blech%' Or PositionID = 4) AND isClosed = 0").Tokenize.ToList
+      Assert.Equal("Description", tokens.OfType(Of FieldToken).First.ToString)
+      Assert.Equal("LIKE", tokens.OfType(Of CompareToken).First.ToString)
+      Assert.Equal("'%blech%'", tokens.OfType(Of ValueToken).First.ToString)
+      Assert.Single(tokens.OfType(Of AndToken))
+      Assert.Single(tokens.OfType(Of OrToken))
+   End Sub
+
+   <Fact>
+   Public Sub ListIsFilteredInMemory()
+      Assert.Equal(New List(Of Integer?) From {1, 3}, filtered("Description LIKE '%blech%'"))
+      Assert.Equal(New List(Of Integer?) From {1, 3, 4}, filtered("(Description LIKE '%blech%' Or PositionID = 4) AND isClosed = 0"))
+      Assert.Equal(New List(Of Integer?) From {2, 4}, filtered("PositionID IN (2, 4)"))
+      Assert.Equal(New List(Of Integer?) From {4}, filtered("description IS NULL"))
+      Assert.Equal(New List(Of Integer?) From {1, 4}, filtered("amount >= 3"))
+      Assert.Empty(filtered("PositionID =  - 1"))
+   End Sub
+
+   <Fact>
+   Public Sub TabPageFilterHasOneIDPerRecord()
+      Dim tag As String = ListToTabPageFilterConverter.convertToTabPageFilter(New List(Of Integer) From {5, 7, 5}, GetType(TestPosition), "TabPage=PlateList")
+      Assert.Equal("TabPage=PlateList;testPositionID=5;testPositionID=7", tag)
+      Dim parts() As String = tag.Split(";"c)
+      Assert.Equal("PlateList", parts(0).Split("="c)(1))
+      Assert.Equal({"5", "7"}, parts.Skip(1).Select(Function(p) p.Split("="c)(1)).ToArray)
+   End Sub
+
+   <Fact>
+   Public Sub PositionsAreAddedInsertedAndRemoved()
+      Dim doc As New TestDocument
+      Dim first As New TestPosition With {.description = "a"}
+      Dim second As New TestPosition With {.description = "b"}
+      Dim third As New TestPosition With {.description = "c"}
+      doc.addPositionItem(first)
+      doc.addPositionItem(second)
+      doc.insertPositionItem(1, third)
+      Assert.Equal({"a", "c", "b"}, doc.positions.Cast(Of TestPosition).Select(Function(x) x.description).ToArray)
+      doc.removePositionItem(first)
+      Assert.Equal({"c", "b"}, doc.positions.Cast(Of TestPosition).Select(Function(x) x.description).ToArray)
+      doc.insertPositionItem(99, first)
+      Assert.Same(first, doc.positions(2))
+   End Sub
+
+End Class
