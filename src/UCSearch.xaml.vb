@@ -51,7 +51,7 @@ Public Class UCSearch
          If Not IsNothing(filterOptions) Then conditions.AddRange(filterOptions.Where(Function(x) Not IsNothing(x)))
          For Each condition In conditions
             Dim fOption As FilterOption = condition
-            _allRecords = _allRecords.FindAll(Function(x) Object.Equals(If(getValue(x, fOption.column), "").ToString, If(fOption.value, "").ToString))
+            _allRecords = _allRecords.FindAll(Function(x) Object.Equals(If(getPropertyValue(x, fOption.column), "").ToString, If(fOption.value, "").ToString))
          Next
 
          ' Columns: the ID, the returned property and the filter columns the record type names.
@@ -74,7 +74,7 @@ Public Class UCSearch
       dgSearchResult.Columns.Add(New DataGridTextColumn With {.Header = header, .Binding = New Binding(propertyName)})
    End Sub
 
-   Private Shared Function getValue(record As BaseClassData, propertyName As String) As Object
+   Private Shared Function getPropertyValue(record As BaseClassData, propertyName As String) As Object
       Dim pi As PropertyInfo = record.GetType.GetProperties(BindingFlags.Public Or BindingFlags.Instance).FirstOrDefault(Function(p) p.GetIndexParameters.Length = 0 AndAlso p.Name.Equals(propertyName, StringComparison.OrdinalIgnoreCase))
       If IsNothing(pi) Then Return Nothing
       Return pi.GetValue(record, Nothing)
@@ -87,7 +87,7 @@ Public Class UCSearch
       Dim words() As String = txtSearch.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
       Dim found As List(Of BaseClassData) = _allRecords.FindAll(
          Function(record) words.All(Function(word) _searchColumns.Any(Function(col)
-                                                                          Dim v As Object = getValue(record, col)
+                                                                          Dim v As Object = getPropertyValue(record, col)
                                                                           Return Not IsNothing(v) AndAlso v.ToString.IndexOf(word, StringComparison.CurrentCultureIgnoreCase) >= 0
                                                                        End Function)))
       dgSearchResult.ItemsSource = found
@@ -108,7 +108,7 @@ Public Class UCSearch
          LogManager.logInfo("Es ist kein Eintrag ausgewählt.", True, True)
          Exit Sub
       End If
-      Dim value As Object = getValue(record, _returnColumn)
+      Dim value As Object = getPropertyValue(record, _returnColumn)
       If Not IsNothing(_returnTextBox) Then _returnTextBox.Text = If(IsNothing(value), "", value.ToString)
       If Not IsNothing(_parentWindow) Then _parentWindow.DialogResult = True
    End Sub
