@@ -40,9 +40,10 @@ Public Class FilterAndPositionTests
 
    Public Class TestDocument
       Inherits TestPosition
-      Private _positionList As New List(Of TestPosition)
+      Private _positionList As List(Of TestPosition)
       Public Overrides Property positions As IList
          Get
+            If IsNothing(_positionList) Then _positionList = New List(Of TestPosition)
             Return _positionList
          End Get
          Set(value As IList)
@@ -51,12 +52,29 @@ Public Class FilterAndPositionTests
       End Property
    End Class
 
+   ''' <summary>
+   ''' Records are made without running BaseClassData's constructor, which reads the entry assembly
+   ''' (a test host has none).
+   ''' </summary>
+   Private Shared Function newRecord(Of T As BaseClassData)() As T
+      Return CType(System.Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(T)), T)
+   End Function
+
+   Private Shared Function newPosition(id As Integer?, description As String, Optional amount As Decimal = 0, Optional isClosed As Boolean = False) As TestPosition
+      Dim position As TestPosition = newRecord(Of TestPosition)()
+      position.positionID = id
+      position.description = description
+      position.amount = amount
+      position.isClosed = isClosed
+      Return position
+   End Function
+
    Private Shared Function testList() As List(Of BaseClassData)
       Return New List(Of BaseClassData) From {
-         New TestPosition With {.positionID = 1, .description = "Blech 2 mm", .amount = 3, .isClosed = False},
-         New TestPosition With {.positionID = 2, .description = "Rohr", .amount = 1, .isClosed = True},
-         New TestPosition With {.positionID = 3, .description = "Blech 5 mm", .amount = 0, .isClosed = False},
-         New TestPosition With {.positionID = 4, .description = Nothing, .amount = 7, .isClosed = False}}
+         newPosition(1, "Blech 2 mm", 3),
+         newPosition(2, "Rohr", 1, True),
+         newPosition(3, "Blech 5 mm", 0),
+         newPosition(4, Nothing, 7)}
    End Function
 
    Private Shared Function filtered(filterText As String) As List(Of Integer?)
@@ -94,10 +112,10 @@ Public Class FilterAndPositionTests
 
    <Fact>
    Public Sub PositionsAreAddedInsertedAndRemoved()
-      Dim doc As New TestDocument
-      Dim first As New TestPosition With {.description = "a"}
-      Dim second As New TestPosition With {.description = "b"}
-      Dim third As New TestPosition With {.description = "c"}
+      Dim doc As TestDocument = newRecord(Of TestDocument)()
+      Dim first As TestPosition = newPosition(Nothing, "a")
+      Dim second As TestPosition = newPosition(Nothing, "b")
+      Dim third As TestPosition = newPosition(Nothing, "c")
       doc.addPositionItem(first)
       doc.addPositionItem(second)
       doc.insertPositionItem(1, third)
