@@ -2,7 +2,7 @@ Imports GalveTo
 
 ''' <summary>
 ''' Filter texts applied to a list in memory (Tokenizer, Parser), the tab tag of
-''' ListToTabPageFilterConverter and the position methods of BaseClassData.
+''' ListToTabPageFilterConverter read back by the main window, and the position methods of BaseClassData.
 ''' FilterManager itself holds WPF types in its fields and so does not load under Mono.
 ''' </summary>
 Public Class FilterAndPositionTests
@@ -105,9 +105,10 @@ Public Class FilterAndPositionTests
    Public Sub TabPageFilterHasOneIDPerRecord()
       Dim tag As String = ListToTabPageFilterConverter.convertToTabPageFilter(New List(Of Integer) From {5, 7, 5}, GetType(TestPosition), "TabPage=PlateList")
       Assert.Equal("TabPage=PlateList;testPositionID=5;testPositionID=7", tag)
-      Dim parts() As String = tag.Split(";"c)
-      Assert.Equal("PlateList", parts(0).Split("="c)(1))
-      Assert.Equal({"5", "7"}, parts.Skip(1).Select(Function(p) p.Split("="c)(1)).ToArray)
+      Dim filters As List(Of FilterManager.Filter) = Nothing
+      Assert.Equal("PlateList", BDETabManager.parseTag(tag, filters))
+      Assert.Equal({"testPositionID", "testPositionID"}, filters.Select(Function(f) f.Tag).ToArray)
+      Assert.Equal({"5", "7"}, filters.Select(Function(f) f.Value).ToArray)
    End Sub
 
    <Fact>
