@@ -233,6 +233,8 @@ Public MustInherit Class BaseTabGalveTo
                                 ' when its selected value equals that string; otherwise the combo
                                 ' box ends up with no selection.
                                 cb.SelectedValue = setFilterValue.ToString
+                                ' A numeric SelectedValuePath (e.g. articleID) holds Integers, not text.
+                                If IsNothing(cb.SelectedItem) AndAlso Integer.TryParse(setFilterValue.ToString, Nothing) Then cb.SelectedValue = CInt(setFilterValue)
                             Else
                                 'Alle Filter entfernen
                                 cb.SelectedValue = Nothing
