@@ -57,6 +57,7 @@ Public Class DataLayerTests
 
    <Fact>
    Public Sub RecordsComeFromTheOfflineSnapshot()
+      TestEntryPoint.Prepare()
       writeSnapshot()
       Dim sites = ObjectCreationManager.getObjectList(GetType(Site), "GalveTo", False, False, False).Cast(Of Site).ToList
       Assert.Equal("Bronnen,Eching", String.Join(",", sites.Select(Function(s) s.name).OrderBy(Function(n) n)))
@@ -88,6 +89,7 @@ Public Class DataLayerTests
 
    <Fact>
    Public Sub WriterBuildsParameterisedInsertUpdateAndDelete()
+      TestEntryPoint.Prepare()
       Dim stamp As New Date(2026, 1, 2, 3, 4, 5)
       Dim s As New Site With {.name = "Straubing"}
 
