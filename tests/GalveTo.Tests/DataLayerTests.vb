@@ -8,58 +8,10 @@ Imports GalveTo.DBs
 ''' </summary>
 Public Class DataLayerTests
 
-   Private Shared ReadOnly snapshotLock As New Object
-   Private Shared snapshotWritten As Boolean = False
-
-   ''' <summary>Writes GalveTo_Schema.xml / GalveTo.xml (Site, Article, Transport) where DataBaseManager reads them.</summary>
-   Private Shared Sub writeSnapshot()
-      SyncLock snapshotLock
-         If snapshotWritten Then Return
-         ' The shipped settings point at a local server, which the test machine does not run.
-         If String.IsNullOrEmpty(Configs.GalveToConfig.ConnectionString) Then Configs.GalveToConfig.ConnectionString = "Data Source=localhost;Initial Catalog=GalveToDB;Integrated Security=True"
-         Dim folder As String = Path.Combine(Path.GetTempPath, "GalveToDataLayerTests") & Path.DirectorySeparatorChar
-         Directory.CreateDirectory(folder)
-         DataBaseManager.DBPath = folder
-         Dim ds As New DataSet("GalveTo")
-         Dim site As DataTable = ds.Tables.Add("Site")
-         site.Columns.Add("SiteID", GetType(Integer))
-         site.Columns.Add("Name", GetType(String))
-         site.PrimaryKey = {site.Columns("SiteID")}
-         site.Rows.Add(1, "Bronnen")
-         site.Rows.Add(2, "Eching")
-         Dim article As DataTable = ds.Tables.Add("Article")
-         For Each c In {"ArticleNo", "Description", "Description2"}
-            article.Columns.Add(c, GetType(String))
-         Next
-         For Each c In {"SpecificWeight", "Price", "Density"}
-            article.Columns.Add(c, GetType(Decimal))
-         Next
-         For Each c In {"ArticleID", "MaterialTypeID", "MinimumAmount"}
-            article.Columns.Add(c, GetType(Integer))
-         Next
-         article.Columns.Add("Archived", GetType(Boolean))
-         article.PrimaryKey = {article.Columns("ArticleID")}
-         Dim a As DataRow = article.NewRow
-         a("ArticleID") = 7 : a("ArticleNo") = "A-7" : a("Description") = "Blech" : a("Archived") = False
-         article.Rows.Add(a)
-         Dim transport As DataTable = ds.Tables.Add("Transport")
-         For Each c In {"TransportID", "PlateID", "OriginSiteID", "TargetSiteID"}
-            transport.Columns.Add(c, GetType(Integer))
-         Next
-         transport.Columns.Add("Complete", GetType(Boolean))
-         transport.PrimaryKey = {transport.Columns("TransportID")}
-         transport.Rows.Add(3, DBNull.Value, 1, 2, False)
-         ds.WriteXmlSchema(folder & "GalveTo_Schema.xml")
-         ds.WriteXml(folder & "GalveTo.xml")
-         snapshotWritten = True
-      End SyncLock
-   End Sub
-
    <Fact>
    Public Sub RecordsComeFromTheOfflineSnapshot()
-      TestEntryPoint.Prepare()
-      writeSnapshot()
-      Dim sites = ObjectCreationManager.getObjectList(GetType(Site), "GalveTo", False, False, False).Cast(Of Site).ToList
+      TestData.Prepare()
+      Dim sites = ObjectCreationManager.getObjectList(GetType(Site), "GalveTo", False, False, False).Cast(Of Site).Where(Function(s) s.siteID < 100).ToList
       Assert.Equal("Bronnen,Eching", String.Join(",", sites.Select(Function(s) s.name).OrderBy(Function(n) n)))
       Assert.Equal("Eching", CType(ObjectCreationManager.getObjectByID(2, GetType(Site), "GalveTo"), Site).name)
       Assert.Single(ObjectCreationManager.getListByFilter("Name = 'Bronnen'", GetType(Site), "GalveTo"))
