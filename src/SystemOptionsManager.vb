@@ -102,9 +102,11 @@ Public Class SystemOptionsManager
       End Get
    End Property
 
-   ''' <summary>Report file of a document when no print relation names one (option DefaultReport_&lt;name&gt;).</summary>
+   ''' <summary>Report file of a document when no print relation names one (option DefaultReport_&lt;name&gt;);
+   ''' without the option the transport reports use the placeholder Reports\Transport.rpt shipped beside the program.</summary>
    Public Shared Function GetDefaultReport(documentName As RBPrint.ReportName) As String
-      Return getOption("DefaultReport_" & documentName.ToString)
+      Dim shippedReport As String = If(documentName.ToString.StartsWith("Transport"), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Reports", "Transport.rpt"), Nothing)
+      Return getString("DefaultReport_" & documentName.ToString, shippedReport)
    End Function
 
 End Class
