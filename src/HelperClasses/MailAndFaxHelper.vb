@@ -12,7 +12,7 @@ Namespace HelperClasses
     Public Class MailAndFaxHelper
 
         Public Shared Function CreateMail(ByVal filePath As String, ByVal printRelation As PrintRelation, ByVal documentObject As BaseClassData,
-                                          ByVal recipient As String, ByVal subject As String, ByVal body As String,
+                                          ByVal subject As String, ByVal recipient As String, ByVal body As String,
                                           ByVal attachFile As Boolean, ByVal sendViaSMTP As Boolean) As Boolean
             Try
                 Dim mail As New MailMessage()
