@@ -1,9 +1,13 @@
 Imports GalveTo
+Imports GalveTo.Configs
 
 ''' <summary>
 ''' Filter texts applied to a list in memory (Tokenizer, Parser), the tab tag of
-''' ListToTabPageFilterConverter read back by the main window, and the position methods of BaseClassData.
-''' FilterManager itself holds WPF types in its fields and so does not load under Mono.
+''' ListToTabPageFilterConverter read back by the main window, the page tags with their filters kept in
+''' the settings, and the position methods of BaseClassData.
+''' FilterManager itself holds WPF types in its fields and so does not load under Mono, not even its
+''' Shared members: its own filter texts (AddFilter, getFilterStringFromFilters, getFiltersFromFilterString)
+''' are out of reach here.
 ''' </summary>
 Public Class FilterAndPositionTests
 
@@ -109,6 +113,31 @@ Public Class FilterAndPositionTests
       Assert.Equal("PlateList", BDETabManager.parseTag(tag, filters))
       Assert.Equal({"testPositionID", "testPositionID"}, filters.Select(Function(f) f.Tag).ToArray)
       Assert.Equal({"5", "7"}, filters.Select(Function(f) f.Value).ToArray)
+   End Sub
+
+   ''' <summary>
+   ''' The main window keeps the tags of its open pages, filters included, in GalveToConfig.LastTabs
+   ''' ("|" between pages) and opens them from there at the next start.
+   ''' </summary>
+   <Fact>
+   Public Sub PageFiltersAreSavedAndRestoredWithTheOpenPages()
+      Dim before As String = GalveToConfig.LastTabs
+      Try
+         GalveToConfig.saveLastTabs("TabPage=StockLocation;stockLocationID=501;stockLocationID=502|Production")
+         GalveToConfig.LastTabs = ""
+         Assert.True(ConfigManager.loadConfig(GalveToConfig.RootNameSpace, True))
+
+         Dim tags As String() = GalveToConfig.LastTabs.Split("|"c)
+         Dim filters As List(Of FilterManager.Filter) = Nothing
+         Assert.Equal(2, tags.Length)
+         Assert.Equal("StockLocation", BDETabManager.parseTag(tags(0), filters))
+         Assert.Equal({"501", "502"}, filters.Select(Function(f) f.Value).ToArray)
+         Assert.Equal("Production", BDETabManager.parseTag(tags(1), filters))
+         Assert.Empty(filters)
+      Finally
+         GalveToConfig.LastTabs = before
+         ConfigManager.saveConfig(GetType(GalveToConfig))
+      End Try
    End Sub
 
    <Fact>
