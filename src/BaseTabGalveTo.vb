@@ -45,7 +45,7 @@ Public MustInherit Class BaseTabGalveTo
         End Get
     End Property
 
-    Protected Function OpenRelatedTabPageByTag(ByRef globalWindow As frmBDEMain, tag As String, Optional objectToSet As BaseClassData = Nothing) As Boolean
+    Protected Function OpenRelatedTabPageByTag(ByRef globalWindow As IfrmMain, tag As String, Optional objectToSet As BaseClassData = Nothing) As Boolean
         Try
             ' Returns True whenever no exception occurs, including when nothing is opened because
             ' the tag is empty, the window is missing or the tag ends with "=".
