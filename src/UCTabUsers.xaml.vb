@@ -236,6 +236,8 @@ Public Class UCTabUsers
                             Me.deletePrintRelation()
                         Case CStr("rbbtnUserSettingsACLs").ToUpper
                             Me.openObjectTabPage(selectedUser, "ACL")
+                        Case CStr("rbbtnUserSettingsACLDelete").ToUpper
+                            Me.deleteACLPosition()
                     End Select
                 End If
             End If
