@@ -33,6 +33,8 @@ Namespace HelperClasses
                 If String.IsNullOrEmpty(body) AndAlso Not IsNothing(printRelation) Then body = printRelation.eMailMessage
                 mail.Subject = If(subject, "")
                 mail.Body = If(body, "")
+                ' Bodies are HTML (the version info mail breaks its lines with <br />).
+                mail.IsBodyHtml = True
                 If attachFile AndAlso File.Exists(filePath) Then mail.Attachments.Add(New Attachment(filePath))
 
                 If sendViaSMTP Then
