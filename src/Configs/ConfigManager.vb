@@ -98,11 +98,16 @@ Namespace Configs
                         For Each element As XElement In XDocument.Load(fileName).Root.Elements
                             Dim prop As PropertyInfo = configType.GetProperty(element.Name.LocalName, BindingFlags.Public Or BindingFlags.Static)
                             If Not IsNothing(prop) AndAlso prop.CanWrite Then
-                                If prop.PropertyType.IsEnum Then
-                                    prop.SetValue(Nothing, [Enum].Parse(prop.PropertyType, element.Value))
-                                Else
-                                    prop.SetValue(Nothing, Convert.ChangeType(element.Value, prop.PropertyType, CultureInfo.InvariantCulture))
-                                End If
+                                ' An unreadable value (e.g. edited by hand) keeps its default; the other values still load.
+                                Try
+                                    If prop.PropertyType.IsEnum Then
+                                        prop.SetValue(Nothing, [Enum].Parse(prop.PropertyType, element.Value))
+                                    Else
+                                        prop.SetValue(Nothing, Convert.ChangeType(element.Value, prop.PropertyType, CultureInfo.InvariantCulture))
+                                    End If
+                                Catch ex As Exception
+                                    LogManager.logError(ex, "Ungültiger Wert '" & element.Value & "' für " & element.Name.LocalName & " in " & fileName & ".", True, True)
+                                End Try
                             End If
                         Next
                         loaded = True
