@@ -24,8 +24,9 @@ Public Module LogManager
     End Sub
 
     ''' <summary>
-    ''' Infos come after every load and action, so the user sees them in a small notice in the corner
-    ''' of the screen that takes no focus and goes away by itself, not in a message box to be confirmed.
+    ''' Infos come after every load and action, even from SelectionChanged of the plate grids ("n Platten
+    ''' ausgewählt."), so the user sees them in a small notice in the corner of the screen that takes no
+    ''' focus and goes away by itself, not in a message box to be confirmed.
     ''' </summary>
     Public Sub logInfo(ByVal message As String, Optional ByVal showMessageBox As Boolean = False, Optional ByVal writeToLogFile As Boolean = True)
         If writeToLogFile Then writeLine("INFO", message)
