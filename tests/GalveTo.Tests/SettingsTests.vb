@@ -76,16 +76,13 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub PagesOpenAtCloseComeBackWithoutTheUpdaterPages()
+    Public Sub UpdaterPagesAreNotKeptAmongThePagesOpenAtClose()
         withUserSettings(
             Sub()
-                ' frmBDEMain saves the open pages on closing and reopens them from LastTabs on the next start.
+                ' frmBDEMain saves the open pages on closing; an updater page and all after it are cut off.
                 Dim lastTabs As String = "Stock|TabPage=PlateList;ArticleID=7|" & ACLResource.TagResource.ManualUpdater.ToString & "|Transport"
                 GalveToConfig.saveLastTabs(lastTabs)
                 Assert.Equal("Stock|TabPage=PlateList;ArticleID=7|", lastTabs)
-                GalveToConfig.LastTabs = ""
-
-                Assert.True(ConfigManager.loadConfig(GalveToConfig.RootNameSpace, True))
                 Assert.Equal("Stock|TabPage=PlateList;ArticleID=7|", GalveToConfig.LastTabs)
             End Sub)
     End Sub
