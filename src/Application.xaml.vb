@@ -35,8 +35,6 @@ Class Application
          End If
          StartSequence.selectMandator(mandatorSelection.SelectedMandator)
       End If
-      ' No settings file found: the connection settings are asked for and saved first.
-      If Configs.GalveToConfig.isDefaultConfig Then Call New windowOptions(GetType(UCUserGalveToConf), Configs.GalveToConfig.RootNameSpace, True).ShowDialog()
 
       StartSequence.setSite()
 
