@@ -136,25 +136,13 @@ Public Class ObjectType
         Return getTypeOfGroup(DBs.GalveToDB.TAB.UNCPath, UNCType.GetDescription)
     End Function
 
-    ''' Types this process had to create, so each is created only once.
-    Private Shared _createdTypes As New List(Of ObjectType)
-
     ''' <summary>
-    ''' The stored type of the group whose typeText equals the text (ignoring case). A type that is
-    ''' not stored yet is saved once, so records can reference it by ID.
+    ''' The stored type of the group whose typeText equals the text (ignoring case); the schema
+    ''' script seeds one per enum member. Nothing (logged) when the type is not stored.
     ''' </summary>
     Private Shared Function getTypeOfGroup(typeGroup As String, typeText As String) As ObjectType
-        Dim isType As Predicate(Of ObjectType) = Function(x) x.typeGroup = typeGroup AndAlso String.Equals(x.typeText, typeText, StringComparison.CurrentCultureIgnoreCase)
-        Dim result As ObjectType = getTypeListForTypeGroup(typeGroup).Find(isType)
-        If IsNothing(result) Then result = _createdTypes.Find(isType)
-        If IsNothing(result) Then
-            result = New ObjectType(True)
-            result.typeGroup = typeGroup
-            result.typeText = typeText
-            result.typeToken = typeText.Substring(0, 1).ToUpper
-            result.Save()
-            _createdTypes.Add(result)
-        End If
+        Dim result As ObjectType = getTypeListForTypeGroup(typeGroup).Find(Function(x) String.Equals(x.typeText, typeText, StringComparison.CurrentCultureIgnoreCase))
+        If IsNothing(result) Then LogManager.logError(Nothing, "ObjectType '" & typeText & "' der Gruppe " & typeGroup & " ist nicht in der Datenbank angelegt.", False, True)
         Return result
     End Function
 
