@@ -116,9 +116,9 @@ Public Class Plate
     End Property
 
     ''' <summary>
-    ''' True when all plates agree in article, sizes, thickness, foreign material, comment,
-    ''' reservation and pallet number, so one dialog can edit them together. An empty list is
-    ''' equal; Nothing is not.
+    ''' True when all plates agree in article, sizes, thickness, weight, APZ number, foreign
+    ''' material, comment, reservation and pallet number (the fields the edit dialogs write back to
+    ''' every plate), so one dialog can edit them together. An empty list is equal; Nothing is not.
     ''' </summary>
     Public Shared Function arePlatesInListEqual(plateList As List(Of Plate)) As Boolean
         If IsNothing(plateList) Then Return False
@@ -126,6 +126,7 @@ Public Class Plate
         Dim first As Plate = plateList.First
         Return plateList.All(Function(x) Object.Equals(x.articleID, first.articleID) AndAlso x.sizeX = first.sizeX AndAlso
                                  x.sizeY = first.sizeY AndAlso Object.Equals(x.measuredZ, first.measuredZ) AndAlso
+                                 Object.Equals(x.weight, first.weight) AndAlso String.Equals(x.apzNo, first.apzNo) AndAlso
                                  x.foreignMaterial = first.foreignMaterial AndAlso String.Equals(x.comment, first.comment) AndAlso
                                  String.Equals(x.reservedComment, first.reservedComment) AndAlso String.Equals(x.palletNo, first.palletNo))
     End Function
