@@ -82,7 +82,7 @@ Public Class UCTabUserGroup
     End Property
     Public Overrides ReadOnly Property panelFilterElements As Panel
         Get
-            Return (New StackPanel)
+            Return panelCurrentFilters
         End Get
     End Property
 

@@ -234,6 +234,8 @@ Public Class UCTabUsers
                         Case CStr("rbbtnUserSettingsPrinterDelete").ToUpper
                             Me.tabControlManageUsers.SelectedItem = Me.tbItemPositions
                             Me.deletePrintRelation()
+                        Case CStr("rbbtnUserSettingsACLDelete").ToUpper
+                            Me.deleteACLPosition()
                         Case CStr("rbbtnUserSettingsACLs").ToUpper
                             Me.openObjectTabPage(selectedUser, "ACL")
                     End Select
@@ -528,7 +530,7 @@ Public Class UCTabUsers
 
     Public Overrides ReadOnly Property panelFilterElements As Panel
         Get
-            Return New StackPanel
+            Return panelCurrentFilters
         End Get
     End Property
 

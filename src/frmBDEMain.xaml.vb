@@ -49,6 +49,7 @@ Public Class frmBDEMain
    ''' </summary>
    Public Sub reloadACL()
       ACLs.ACLManager.InitializeACL(GalveToConfig.RootNameSpace)
+      If ACLControl.ACLController.isInitialized(GalveToConfig.RootNameSpace) Then ACLControl.ACLController.initialize(GalveToConfig.RootNameSpace)
    End Sub
 
 #Region "IfrmMain"
