@@ -716,6 +716,10 @@ Public Class UCTabUserGroup
         selectedACL.generateDescription()
     End Sub
 
+    Private Sub btnGroupNew_Click(sender As Object, e As RoutedEventArgs) Handles btnGroupNew.Click
+        Me.SetBaseObject(Nothing)
+    End Sub
+
     Private Sub btnClearUserSearch_Click(sender As Object, e As RoutedEventArgs) Handles btnClearUserSearch.Click
         Me.txtSearchUser.Text = ""
         ActualizeFilter()

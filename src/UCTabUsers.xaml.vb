@@ -366,7 +366,7 @@ Public Class UCTabUsers
                 If MessageBoxResult.OK = MessageBox.Show("Wollen Sie Druckerzuweisung Nr. " & selectedPrintRelation.ID & " löschen?", "", MessageBoxButton.OKCancel) Then
                     If Not IsNothing(selectedPrintRelation) Then
                         ' The relation leaves the user's list only when Delete reports success.
-                        If selectedPrintRelation.Delete Then
+                        If selectedPrintRelation.Delete AndAlso (IsNothing(selectedPrintRelation.ID) OrElse selectedPrintRelation.Save() = 1) Then
                             selectedUser.removePrintRelation(selectedPrintRelation)
                         End If
                     End If
