@@ -14,7 +14,7 @@ Public Class AclTests
    Private Shared rowsAdded As Boolean = False
 
    ' Users 301-309, groups 311-316, operations 321-324, resources 331-334, assignment type 341,
-   ' assignments 351-358, ACL entries 361-370.
+   ' assignments 351-358, ACL entries 361-371.
    Private Shared Sub Prepare()
       TestData.Prepare()
       SyncLock rowsLock
@@ -117,6 +117,19 @@ Public Class AclTests
       Dim guest As New Users(True) With {.windowsUserName = "guest", .surName = "Gast", .RootNameSpace = RNS}
       Assert.True(guest.isGuestUser)
       Assert.False(ACLController.IsGranted(guest, Op.Read, "Plate", RNS))
+   End Sub
+
+   <Fact>
+   Public Sub ReloadingTheRulesTakesNewAndDeactivatedEntries()
+      Prepare()
+      Dim row As DataRow = TestData.AddRow("ACL", "ACLID", 371, "ACLOperationID", 322, "ACLResourceID", 332, "UsersID", 305, "IsUserACL", True, "IsDenied", False, "IsInactive", False)
+      Assert.False(granted(305, Op.Edit, "Transport"))
+      ACLController.initialize(RNS)
+      Assert.True(granted(305, Op.Edit, "Transport"))
+      row("IsInactive") = True
+      row.AcceptChanges()
+      ACLController.initialize(RNS)
+      Assert.False(granted(305, Op.Edit, "Transport"))
    End Sub
 
    <Fact>
