@@ -82,7 +82,7 @@ Public Class UCTabUserGroup
     End Property
     Public Overrides ReadOnly Property panelFilterElements As Panel
         Get
-            Return (New StackPanel)
+            Return panelCurrentFilters
         End Get
     End Property
 
@@ -714,6 +714,10 @@ Public Class UCTabUserGroup
     Private Sub btnCreateACLDescription_Click(sender As Object, e As RoutedEventArgs) Handles btnCreateACLDescription.Click
 
         selectedACL.generateDescription()
+    End Sub
+
+    Private Sub btnGroupNew_Click(sender As Object, e As RoutedEventArgs) Handles btnGroupNew.Click
+        Me.SetBaseObject(Nothing)
     End Sub
 
     Private Sub btnClearUserSearch_Click(sender As Object, e As RoutedEventArgs) Handles btnClearUserSearch.Click

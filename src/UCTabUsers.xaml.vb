@@ -234,6 +234,8 @@ Public Class UCTabUsers
                         Case CStr("rbbtnUserSettingsPrinterDelete").ToUpper
                             Me.tabControlManageUsers.SelectedItem = Me.tbItemPositions
                             Me.deletePrintRelation()
+                        Case CStr("rbbtnUserSettingsACLDelete").ToUpper
+                            Me.deleteACLPosition()
                         Case CStr("rbbtnUserSettingsACLs").ToUpper
                             Me.openObjectTabPage(selectedUser, "ACL")
                         Case CStr("rbbtnUserSettingsACLDelete").ToUpper
@@ -366,7 +368,7 @@ Public Class UCTabUsers
                 If MessageBoxResult.OK = MessageBox.Show("Wollen Sie Druckerzuweisung Nr. " & selectedPrintRelation.ID & " löschen?", "", MessageBoxButton.OKCancel) Then
                     If Not IsNothing(selectedPrintRelation) Then
                         ' The relation leaves the user's list only when Delete reports success.
-                        If selectedPrintRelation.Delete Then
+                        If selectedPrintRelation.Delete AndAlso (IsNothing(selectedPrintRelation.ID) OrElse selectedPrintRelation.Save() = 1) Then
                             selectedUser.removePrintRelation(selectedPrintRelation)
                         End If
                     End If
@@ -530,7 +532,7 @@ Public Class UCTabUsers
 
     Public Overrides ReadOnly Property panelFilterElements As Panel
         Get
-            Return New StackPanel
+            Return panelCurrentFilters
         End Get
     End Property
 
