@@ -32,15 +32,25 @@ Public Module TestData
       Return ds
    End Function
 
-   ''' <summary>Writes the empty snapshot once and points the data layer at it, offline.</summary>
+   ''' <summary>
+   ''' The local server's own pipe: the test machine runs no server, and the provider refuses the pipe at once,
+   ''' so the data layer's probe finds the database offline without waiting 5 s for a TCP connection.
+   ''' </summary>
+   Public Const ConnectionString As String = "Data Source=np:\\.\pipe\sql\query;Initial Catalog=GalveToDB;Integrated Security=True"
+
+   ''' <summary>
+   ''' Writes the empty snapshot once and points the data layer at it, offline. The connection string and the
+   ''' snapshot folder are set on every call: a settings reload in another test (ConfigManager.loadConfig) puts
+   ''' back the stored connection string, which may be empty, and with no connection string the data layer
+   ''' gives empty tables.
+   ''' </summary>
    Public Sub Prepare()
       SyncLock prepareLock
          TestEntryPoint.Prepare()
-         If prepared Then Return
-         ' The shipped settings point at a local server, which the test machine does not run.
-         If String.IsNullOrEmpty(Configs.GalveToConfig.ConnectionString) Then Configs.GalveToConfig.ConnectionString = "Data Source=localhost;Initial Catalog=GalveToDB;Integrated Security=True"
-         Directory.CreateDirectory(SnapshotFolder)
+         Configs.GalveToConfig.ConnectionString = ConnectionString
          DataBaseManager.DBPath = SnapshotFolder
+         If prepared Then Return
+         Directory.CreateDirectory(SnapshotFolder)
          Dim ds As DataSet = SchemaDataSet()
          ' The rows the snapshot brings with it; tests add their own (IDs from 100 on) through AddRow.
          For Each site In {New Object() {1, "Bronnen"}, New Object() {2, "Eching"}}
