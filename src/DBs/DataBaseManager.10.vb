@@ -333,10 +333,10 @@ Partial Public Class DataBaseManager
                     'Throw Error
                     LogManager.logError(Nothing, "OnlineMode is forced but DataBase is offline. No connection possible.", True, True)
                 Else
-                    ' The offline fallback loads by srcTable and RootNameSpace only. targetDataSet
-                    ' is not passed on.
+                    ' The offline fallback loads srcTable of RootNameSpace's snapshot into
+                    ' targetDataSet, or into dsData when there is none.
                     If offlineDataAvailable(RootNameSpace) Then
-                        XMLtoDataSet(srcTable, RootNameSpace)
+                        XMLtoDataSet(srcTable, RootNameSpace, targetDataSet)
                     End If
                 End If
             End If

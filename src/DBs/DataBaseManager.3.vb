@@ -226,7 +226,7 @@ Partial Public Class DataBaseManager
 
     End Sub
 
-    Private Shared Function XMLtoDataSet(ByVal srcTable As String, ByVal RootNameSpace As String) As Boolean
+    Private Shared Function XMLtoDataSet(ByVal srcTable As String, ByVal RootNameSpace As String, Optional targetDataSet As DataSet = Nothing) As Boolean
         Try
             ' In forced online mode no offline data is read.
             If forceOnlineMode Then Return False
@@ -253,15 +253,16 @@ Partial Public Class DataBaseManager
                         fullofflinedataset.Tables.Contains(srcTable) Then
 
                             ' Offlinedaten aktualisieren. Bei letzter Synchro wurden Daten von Online nach Offline geladen.
-                            If Not IsNothing(DataBaseManager.DBDictionary(RootNameSpace).dsData) AndAlso
-                                DataBaseManager.DBDictionary(RootNameSpace).dsData.Tables.Contains(srcTable) Then
+                            If IsNothing(targetDataSet) Then targetDataSet = DataBaseManager.DBDictionary(RootNameSpace).dsData
+                            If Not IsNothing(targetDataSet) AndAlso
+                                targetDataSet.Tables.Contains(srcTable) Then
                                 ' The table is removed before it is added because a DataSet cannot
                                 ' hold two tables with the same name. Copy is needed because a
                                 ' DataTable can belong to only one DataSet.
-                                DataBaseManager.DBDictionary(RootNameSpace).dsData.Tables.Remove(srcTable)
+                                targetDataSet.Tables.Remove(srcTable)
                             End If
 
-                            DataBaseManager.DBDictionary(RootNameSpace).dsData.Tables.Add(fullofflinedataset.Tables(srcTable).Copy)
+                            targetDataSet.Tables.Add(fullofflinedataset.Tables(srcTable).Copy)
                         End If
 
                     End SyncLock

@@ -62,4 +62,84 @@ Public Class DataLayerTests
       Assert.Equal(3, parameters(delete)("@SiteID"))
    End Sub
 
+   <Fact>
+   Public Sub OfflineSnapshotFillsTheCallersDataSetAndLeavesTheCache()
+      TestData.Prepare()
+      Dim cached As DataTable = TestData.Table("Site")
+      Dim row As DataRow = TestData.AddRow("Site", "SiteID", 801, "Name", "Straubing")
+      Try
+         ' The dashboard and the refresh pass their own DataSet; offline it gets the snapshot's rows.
+         Dim target As New DataSet
+         DataBaseManager.DBtoDataSet("SELECT * FROM [dbo].Site", "Site", "GalveTo", TestData.ConnectionString, target)
+         Assert.Equal("Bronnen,Eching", String.Join(",", target.Tables("Site").Rows.Cast(Of DataRow).Where(Function(r) CInt(r("SiteID")) < 100).Select(Function(r) CStr(r("Name")))))
+         Assert.Equal(GetType(Integer), target.Tables("Site").Columns("SiteID").DataType)
+         ' The cached table stays as it is, with the rows added since.
+         Assert.Same(cached, TestData.Table("Site"))
+         Assert.NotNull(TestData.Table("Site").Rows.Find(801))
+      Finally
+         TestData.Table("Site").Rows.Remove(row)
+      End Try
+   End Sub
+
+   <Fact>
+   Public Sub RelationsFollowTheConstraintListAndSkipMissingColumns()
+      TestData.Prepare()
+      Dim db As BaseDB = CType(DataBaseManager.DataBase("GalveTo"), BaseDB)
+      Dim tracking As DataRow = TestData.AddRow("ArticleTrackingNumber", "ArticleTrackingNumberID", 801, "ArticleID", 7, "TrackingNumber", "T-801", "Cancellated", False)
+      ' As getConstraints reads it from the server (INFORMATION_SCHEMA) when the database is online.
+      Dim constraints As New DataTable("ConstraintList")
+      For Each c In {"FK_CONSTRAINT_NAME", "FK_TABLE_NAME", "FK_COLUMN_NAME", "PK_TABLE_NAME", "PK_COLUMN_NAME"}
+         constraints.Columns.Add(c, GetType(String))
+      Next
+      constraints.Rows.Add("FK_Tracking801_Article", "ArticleTrackingNumber", "ArticleID", "Article", "ArticleID")
+      constraints.Rows.Add("FK_Tracking801_Missing", "ArticleTrackingNumber", "NoSuchColumn", "Article", "ArticleID")
+      db.dsData.Tables.Add(constraints)
+      Try
+         DataBaseManager.DoSpecialQueries("GalveTo", New List(Of DataBaseManager.queryStruct) From {New DataBaseManager.queryStruct With {.tableName = "ArticleTrackingNumber"}})
+         Assert.True(db.dsData.Relations.Contains("FK_Tracking801_Article"))
+         Assert.False(db.dsData.Relations.Contains("FK_Tracking801_Missing"))
+         Dim article As DataRow = TestData.Table("Article").Rows.Find(7)
+         Assert.Equal("T-801", article.GetChildRows("FK_Tracking801_Article").Single()("TrackingNumber"))
+      Finally
+         If db.dsData.Relations.Contains("FK_Tracking801_Article") Then db.dsData.Relations.Remove("FK_Tracking801_Article")
+         Dim fk As DataTable = TestData.Table("ArticleTrackingNumber")
+         If fk.Constraints.Contains("FK_Tracking801_Article") Then fk.Constraints.Remove("FK_Tracking801_Article")
+         db.dsData.Tables.Remove(constraints)
+         fk.Rows.Remove(tracking)
+      End Try
+   End Sub
+
+   <Fact>
+   Public Sub RecordsAreKeptPerIDUntilTheListIsReloaded()
+      TestData.Prepare()
+      Dim row As DataRow = TestData.AddRow("Site", "SiteID", 802, "Name", "Alt")
+      Try
+         Dim first As Site = CType(ObjectCreationManager.getObjectByID(802, GetType(Site), "GalveTo"), Site)
+         row("Name") = "Neu"
+         Assert.Same(first, ObjectCreationManager.getObjectByID(802, GetType(Site), "GalveTo"))
+         Assert.Equal("Alt", first.name)
+         Dim reloaded As Site = ObjectCreationManager.getObjectList(GetType(Site), "GalveTo", True).Cast(Of Site).Single(Function(s) s.siteID = 802)
+         Assert.Equal("Neu", reloaded.name)
+         Assert.Same(reloaded, ObjectCreationManager.getObjectByID(802, GetType(Site), "GalveTo"))
+         ' A table the data layer keeps no records of (StockRotation) gives a new record each time.
+         TestData.AddRow("StockRotation", "StockRotationID", 802, "PlateID", Nothing)
+         Assert.NotSame(ObjectCreationManager.getObjectByID(802, GetType(StockRotation), "GalveTo"), ObjectCreationManager.getObjectByID(802, GetType(StockRotation), "GalveTo"))
+      Finally
+         TestData.Table("Site").Rows.Remove(row)
+      End Try
+   End Sub
+
+   <Fact>
+   Public Sub AWriteThatFailsReturnsNothingAndLeavesTheCache()
+      TestData.Prepare()
+      Dim db As BaseDB = CType(DataBaseManager.DataBase("GalveTo"), BaseDB)
+      Dim count As Integer = TestData.Table("Site").Rows.Count
+      Dim s As New Site With {.name = "Offline 803"}
+      ' No server: the INSERT is built from the cached table and cannot be sent.
+      Assert.StartsWith("INSERT INTO [dbo].Site (", db.getWriteCommand(s).CommandText)
+      Assert.Null(db.writeThatObject(s))
+      Assert.False(s.siteID.HasValue)
+      Assert.Equal(count, TestData.Table("Site").Rows.Count)
+   End Sub
+
 End Class

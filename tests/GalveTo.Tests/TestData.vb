@@ -62,8 +62,9 @@ Public Module TestData
          Dim t As DataRow = ds.Tables("Transport").NewRow
          t("TransportID") = 3 : t("OriginSiteID") = 1 : t("TargetSiteID") = 2 : t("Complete") = False
          ds.Tables("Transport").Rows.Add(t)
-         ds.WriteXmlSchema(SnapshotFolder & "GalveTo_Schema.xml")
-         ds.WriteXml(SnapshotFolder & "GalveTo.xml")
+         ' Written as the program writes it after loading from the server (DataSetToXML: GalveTo_Schema.xml, GalveTo.xml).
+         GetType(DataBaseManager).GetMethod("DataSetToXML", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
+                                            {GetType(DataSet), GetType(String)}, Nothing).Invoke(Nothing, {ds, "GalveTo"})
          prepared = True
       End SyncLock
    End Sub
