@@ -142,4 +142,22 @@ Public Class DataLayerTests
       Assert.Equal(count, TestData.Table("Site").Rows.Count)
    End Sub
 
+   <Fact>
+   Public Sub SystemOptionsComeFromSysOptOrKeepTheirDefault()
+      TestData.Prepare()
+      Assert.True(SystemOptionsManager.isACLEnabled)
+      Dim row As DataRow = TestData.AddRow("SysOpt", "SysOptID", 804, "Name", "isACLEnabled", "Value", "0")
+      Try
+         Assert.False(SystemOptionsManager.isACLEnabled)
+         row("Value") = "True"
+         Assert.True(SystemOptionsManager.isACLEnabled)
+         row("Value") = "ja"
+         Assert.True(SystemOptionsManager.isACLEnabled)
+         row("Value") = "False"
+         Assert.False(SystemOptionsManager.isACLEnabled)
+      Finally
+         TestData.Table("SysOpt").Rows.Remove(row)
+      End Try
+   End Sub
+
 End Class
