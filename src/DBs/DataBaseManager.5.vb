@@ -50,7 +50,7 @@ Partial Public Class DataBaseManager
                         Else
                             DBDictionary(RootNameSpace).dsData.Tables(ConstraintTable_TG2.TableName).Merge(ConstraintTable_TG2)
                         End If
-                    ElseIf IsNothing(ConstraintTable_TG1) And Not IsNothing(ConstraintTable_TG2) Then
+                    ElseIf IsNothing(ConstraintTable_TG1) And Not IsNothing(ConstraintTable_TG2) AndAlso ConstraintTable_TG2.TableName <> "" Then
                         If Not DBDictionary(RootNameSpace).dsData.Tables.Contains(ConstraintTable_TG2.TableName) Then
                             DBDictionary(RootNameSpace).dsData.Tables.Add(ConstraintTable_TG2.Copy)
                         Else

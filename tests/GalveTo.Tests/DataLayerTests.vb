@@ -86,6 +86,11 @@ Public Class DataLayerTests
       TestData.Prepare()
       Dim db As BaseDB = CType(DataBaseManager.DataBase("GalveTo"), BaseDB)
       Dim tracking As DataRow = TestData.AddRow("ArticleTrackingNumber", "ArticleTrackingNumberID", 801, "ArticleID", 7, "TrackingNumber", "T-801", "Cancellated", False)
+      Dim tracked As New List(Of DataBaseManager.queryStruct) From {New DataBaseManager.queryStruct With {.tableName = "ArticleTrackingNumber"}}
+      ' Offline no constraint list comes from the server: nothing is added to dsData.
+      Dim tableCount As Integer = db.dsData.Tables.Count
+      DataBaseManager.DoSpecialQueries("GalveTo", tracked)
+      Assert.Equal(tableCount, db.dsData.Tables.Count)
       ' As getConstraints reads it from the server (INFORMATION_SCHEMA) when the database is online.
       Dim constraints As New DataTable("ConstraintList")
       For Each c In {"FK_CONSTRAINT_NAME", "FK_TABLE_NAME", "FK_COLUMN_NAME", "PK_TABLE_NAME", "PK_COLUMN_NAME"}
@@ -95,7 +100,7 @@ Public Class DataLayerTests
       constraints.Rows.Add("FK_Tracking801_Missing", "ArticleTrackingNumber", "NoSuchColumn", "Article", "ArticleID")
       db.dsData.Tables.Add(constraints)
       Try
-         DataBaseManager.DoSpecialQueries("GalveTo", New List(Of DataBaseManager.queryStruct) From {New DataBaseManager.queryStruct With {.tableName = "ArticleTrackingNumber"}})
+         DataBaseManager.DoSpecialQueries("GalveTo", tracked)
          Assert.True(db.dsData.Relations.Contains("FK_Tracking801_Article"))
          Assert.False(db.dsData.Relations.Contains("FK_Tracking801_Missing"))
          Dim article As DataRow = TestData.Table("Article").Rows.Find(7)
