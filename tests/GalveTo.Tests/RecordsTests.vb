@@ -74,30 +74,28 @@ Public Class RecordsTests
    <Fact>
    Public Sub ObjectTypesAreLookedUpByGroupAndNeverCreated()
       TestData.Prepare()
-      Dim rows As New List(Of DataRow) From {
-         TestData.AddRow("ObjectType", "ObjectTypeID", 201, "TypeGroup", "StockRotation", "TypeText", "Eingang", "TypeToken", "E"),
-         TestData.AddRow("ObjectType", "ObjectTypeID", 202, "TypeGroup", "StockRotation", "TypeText", "produktion zu lager", "TypeToken", "P"),
-         TestData.AddRow("ObjectType", "ObjectTypeID", 203, "TypeGroup", "UNCPath", "TypeText", "Drucker", "TypeToken", "D")}
+      ' The snapshot holds the types the schema script seeds: 1 Eingang, 6 Produktion zu Lager, 7 Umlagerung, 8 Drucker.
+      Dim rotations As List(Of ObjectType) = ObjectType.getTypeListForTypeGroup("StockRotation")
+      Assert.Contains(1, rotations.Select(Function(t) t.ID.Value))
+      Assert.Contains(6, rotations.Select(Function(t) t.ID.Value))
+      Assert.DoesNotContain(8, rotations.Select(Function(t) t.ID.Value))
+      Assert.DoesNotContain(1, ObjectType.getTypeListForTypeGroup("UNCPath", RNS, False).Select(Function(t) t.ID.Value))
+
+      ' By the enum member's description.
+      Assert.Equal(1, ObjectType.getStockRotationType(ObjectType.StockRotationTypes.Incoming).ID.Value)
+      Assert.Equal(6, ObjectType.getStockRotationType(ObjectType.StockRotationTypes.ProductionToStorage).ID.Value)
+      Assert.Equal("D", ObjectType.getUNCType(ObjectType.UNCTypes.Printer).typeToken)
+
+      ' A type the database does not hold is not made up.
+      Dim table As DataTable = TestData.Table("ObjectType")
+      Dim relocation As Object() = table.Rows.Find(7).ItemArray
+      table.Rows.Remove(table.Rows.Find(7))
       Try
-         Dim rotations As List(Of ObjectType) = ObjectType.getTypeListForTypeGroup("StockRotation")
-         Assert.Contains(201, rotations.Select(Function(t) t.ID.Value))
-         Assert.Contains(202, rotations.Select(Function(t) t.ID.Value))
-         Assert.DoesNotContain(203, rotations.Select(Function(t) t.ID.Value))
-         Assert.DoesNotContain(201, ObjectType.getTypeListForTypeGroup("UNCPath", RNS, False).Select(Function(t) t.ID.Value))
-
-         ' By the enum member's description, ignoring case.
-         Assert.Equal(201, ObjectType.getStockRotationType(ObjectType.StockRotationTypes.Incoming).ID.Value)
-         Assert.Equal(202, ObjectType.getStockRotationType(ObjectType.StockRotationTypes.ProductionToStorage).ID.Value)
-         Assert.Equal("D", ObjectType.getUNCType(ObjectType.UNCTypes.Printer).typeToken)
-
-         ' A type the database does not hold is not made up (the schema script seeds them).
-         Dim count As Integer = TestData.Table("ObjectType").Rows.Count
+         Dim count As Integer = table.Rows.Count
          Assert.Null(ObjectType.getStockRotationType(ObjectType.StockRotationTypes.Relocation))
-         Assert.Equal(count, TestData.Table("ObjectType").Rows.Count)
+         Assert.Equal(count, table.Rows.Count)
       Finally
-         For Each r In rows
-            r.Table.Rows.Remove(r)
-         Next
+         table.Rows.Add(relocation).AcceptChanges()
       End Try
    End Sub
 

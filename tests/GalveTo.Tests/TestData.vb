@@ -62,6 +62,12 @@ Public Module TestData
          Dim t As DataRow = ds.Tables("Transport").NewRow
          t("TransportID") = 3 : t("OriginSiteID") = 1 : t("TargetSiteID") = 2 : t("Complete") = False
          ds.Tables("Transport").Rows.Add(t)
+         ' The types the schema script seeds, with the IDs the server gives them in that order.
+         Dim script As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalveToDB.sql"))
+         Dim seed As String = Regex.Match(script, "INSERT INTO dbo\.ObjectType \(TypeGroup, TypeText, TypeToken\) VALUES(.*?);", RegexOptions.Singleline).Groups(1).Value
+         For Each m As Match In Regex.Matches(seed, "\('(\w+)', N?'([^']+)', '(\w)'\)")
+            ds.Tables("ObjectType").Rows.Add(ds.Tables("ObjectType").Rows.Count + 1, m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value)
+         Next
          ' Written as the program writes it after loading from the server (DataSetToXML: GalveTo_Schema.xml, GalveTo.xml).
          GetType(DataBaseManager).GetMethod("DataSetToXML", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
                                             {GetType(DataSet), GetType(String)}, Nothing).Invoke(Nothing, {ds, "GalveTo"})
