@@ -30,6 +30,8 @@ Class Application
          Dim mandatorSelection As New windowMandatorSelection(mandators)
          mandatorSelection.ShowDialog()
          If mandatorSelection.result <> MessageBoxResult.OK Then
+            ' Without this the StartupUri window still opens, and closing it saves an empty LastTabs.
+            Me.StartupUri = Nothing
             Me.Shutdown()
             Return
          End If
