@@ -81,8 +81,8 @@ Partial Public Class DataBaseManager
             End If
         End Try
 
-        ' The XML snapshot is written only when a local copy is requested, online mode is not
-        ' forced, and the database answers.
+        ' The XML snapshot of the loaded tables is written when online mode is not forced and the
+        ' database answers.
         If Not _forceOnlineMode AndAlso IsDataBaseOnline(DBDictionary(RootNameSpace).Config.ConnectionString) Then
 
             DataSetToXML(DBDictionary(RootNameSpace).dsData, RootNameSpace)

@@ -22,9 +22,11 @@ Namespace HelperClasses
                     LogManager.logInfoMessageBox("Für den Benutzer ist keine E-Mail-Adresse hinterlegt.", "E-Mail erstellen", True, True)
                     Return False
                 End If
+                ' SmtpClient sends no mail without a recipient, the draft included: without one the
+                ' mail goes to the user's own address.
                 If Not String.IsNullOrEmpty(recipient) Then
                     mail.To.Add(recipient)
-                ElseIf sendViaSMTP Then
+                Else
                     mail.To.Add(mail.From)
                 End If
 
