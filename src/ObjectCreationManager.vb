@@ -402,13 +402,13 @@ Public Module ObjectCreationManager
             sql = "SELECT p.PlateID FROM Plate as p
 	WHERE p.Archived = 1 AND p.DeletedComment IS NOT NULL AND p.SiteID = @SiteID AND p.ModifyTime >= DATEADD(DAY, -7, GETDATE())"
          Case QueryEnum.StockMovementMonth
-            sql = "SELECT sr.StockRotationID FROM StockRotation as sr WHERE sr.CreateTime >= DATEADD(MONTH, -1, GETDATE())"
+            sql = "SELECT sr.PlateID FROM StockRotation as sr WHERE sr.CreateTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.StockRebookingMonth
-            sql = "SELECT sr.StockRotationID FROM StockRotation as sr
+            sql = "SELECT sr.PlateID FROM StockRotation as sr
 	LEFT JOIN ObjectType on RotationTypeID = ObjectTypeID
 	WHERE TypeToken = 'U' AND sr.CreateTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.StockTransferMonth
-            sql = "SELECT TransportID FROM Transport WHERE CreateTime >= DATEADD(MONTH, -1, GETDATE())"
+            sql = "SELECT PlateID FROM Transport WHERE CreateTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.PlatesArchivedMonth
             sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 1 AND p.DeletedComment IS NULL AND p.ModifyTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.PlatesDeletedMonth

@@ -27,7 +27,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
    End Class
 
    Public Class ReportDocument
-      Implements IDisposable
 
       Private _fileName As String = ""
       Private _reportText As New List(Of String)
@@ -90,10 +89,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
          _reportText.Clear()
          _parameters.Clear()
          _connections.Clear()
-      End Sub
-
-      Public Sub Dispose() Implements IDisposable.Dispose
-         Close()
       End Sub
 
       Public Sub SetParameterValue(index As Integer, value As Object)

@@ -35,7 +35,7 @@ Namespace CrystalDecisions.Shared
    End Class
 
    ''' <summary>
-   ''' The connection a loaded report holds. The password is kept but never written out.
+   ''' The connection a loaded report holds. The password is not kept.
    ''' </summary>
    Friend Class ConnectionInfo
       Implements IConnectionInfo
@@ -43,7 +43,6 @@ Namespace CrystalDecisions.Shared
       Friend Property Server As String = ""
       Friend Property Database As String = ""
       Friend Property UserName As String = ""
-      Friend Property Password As String = ""
       Friend Property IntegratedSecurity As Boolean
 
       Public Sub SetConnection(server As String, database As String, useIntegratedSecurity As Boolean) Implements IConnectionInfo.SetConnection
@@ -51,7 +50,6 @@ Namespace CrystalDecisions.Shared
          Me.Database = database
          Me.IntegratedSecurity = useIntegratedSecurity
          Me.UserName = ""
-         Me.Password = ""
       End Sub
 
       Public Sub SetConnection(server As String, database As String, user As String, password As String) Implements IConnectionInfo.SetConnection
@@ -59,7 +57,6 @@ Namespace CrystalDecisions.Shared
          Me.Database = database
          Me.IntegratedSecurity = False
          Me.UserName = user
-         Me.Password = password
       End Sub
 
       Public Overrides Function ToString() As String

@@ -30,8 +30,8 @@ Namespace ScottPlot
          Return tmpScatter
       End Function
 
-      Public Function AddPoint(x As Double, y As Double, Optional color As System.Drawing.Color? = Nothing, Optional size As Single = 5, Optional shape As MarkerShape = MarkerShape.filledCircle, Optional label As String = Nothing) As Plottable.MarkerPlot
-         Dim tmpMarker As New Plottable.MarkerPlot With {.X = x, .Y = y, .Color = If(color.HasValue, color.Value, NextColor()), .MarkerSize = size, .MarkerShape = shape, .label = label}
+      Public Function AddPoint(x As Double, y As Double) As Plottable.MarkerPlot
+         Dim tmpMarker As New Plottable.MarkerPlot With {.X = x, .Y = y, .Color = NextColor()}
          plottables.Add(tmpMarker)
          Return tmpMarker
       End Function
@@ -42,8 +42,8 @@ Namespace ScottPlot
          Return tmpSeries
       End Function
 
-      Public Function AddHorizontalLine(y As Double, Optional color As System.Drawing.Color? = Nothing, Optional width As Single = 1, Optional style As LineStyle = LineStyle.Solid, Optional label As String = Nothing) As Plottable.HLine
-         Dim tmpLine As New Plottable.HLine With {.Y = y, .Color = If(color.HasValue, color.Value, NextColor()), .lineWidth = width, .lineStyle = style, .Label = label}
+      Public Function AddHorizontalLine(y As Double) As Plottable.HLine
+         Dim tmpLine As New Plottable.HLine With {.Y = y, .Color = NextColor()}
          plottables.Add(tmpLine)
          Return tmpLine
       End Function
@@ -96,10 +96,10 @@ Namespace ScottPlot
          Next
       End Sub
 
-      Private Function MeasureTicks(area As PlotArea, axis As Renderable.Axis, ticks As List(Of KeyValuePair(Of Double, String))) As Size
+      Private Function MeasureTicks(area As PlotArea, ticks As List(Of KeyValuePair(Of Double, String))) As Size
          Dim maxWidth As Double = 0, maxHeight As Double = 0
          For Each tick In ticks
-            Dim formatted = area.MakeText(tick.Value, axis.tickFontSize, Brushes.Black, axis.tickFontName, axis.tickFontBold)
+            Dim formatted = area.MakeText(tick.Value, 11, Brushes.Black)
             maxWidth = Math.Max(maxWidth, formatted.Width)
             maxHeight = Math.Max(maxHeight, formatted.Height)
          Next
@@ -116,9 +116,9 @@ Namespace ScottPlot
          Dim yTicks As New List(Of KeyValuePair(Of Double, String)), xTicks As New List(Of KeyValuePair(Of Double, String))
          If Not frameless Then
             yTicks = YAxis.GetTicks(area.yMin, area.yMax, Math.Max(totalHeight - 60, 10))
-            leftMargin = MeasureTicks(area, YAxis, yTicks).Width + 12 + If(String.IsNullOrEmpty(yLabelText), 0, 22)
+            leftMargin = MeasureTicks(area, yTicks).Width + 12 + If(String.IsNullOrEmpty(yLabelText), 0, 22)
             xTicks = XAxis.GetTicks(area.xMin, area.xMax, Math.Max(totalWidth - leftMargin - 15, 10))
-            Dim xSize As Size = MeasureTicks(area, XAxis, xTicks)
+            Dim xSize As Size = MeasureTicks(area, xTicks)
             Dim radians As Double = XAxis.tickRotation * Math.PI / 180
             bottomMargin = xSize.Width * Math.Abs(Math.Sin(radians)) + xSize.Height * Math.Abs(Math.Cos(radians)) + 12
          End If
@@ -137,7 +137,7 @@ Namespace ScottPlot
                Dim py As Double = area.PxY(tick.Key)
                If YAxis.gridEnabled Then dc.DrawLine(gridPen, New Point(area.left, py), New Point(area.left + area.width, py))
                dc.DrawLine(tickPen, New Point(area.left - 4, py), New Point(area.left, py))
-               Dim formatted = area.MakeText(tick.Value, YAxis.tickFontSize, PlotArea.ToBrush(YAxis.tickColor), YAxis.tickFontName, YAxis.tickFontBold)
+               Dim formatted = area.MakeText(tick.Value, 11, Brushes.Black)
                dc.DrawText(formatted, New Point(area.left - 6 - formatted.Width, py - formatted.Height / 2))
             Next
             For Each tick In xTicks
@@ -145,7 +145,7 @@ Namespace ScottPlot
                Dim bottom As Double = area.top + area.height
                If XAxis.gridEnabled Then dc.DrawLine(gridPen, New Point(px, area.top), New Point(px, bottom))
                dc.DrawLine(tickPen, New Point(px, bottom), New Point(px, bottom + 4))
-               Dim formatted = area.MakeText(tick.Value, XAxis.tickFontSize, PlotArea.ToBrush(XAxis.tickColor), XAxis.tickFontName, XAxis.tickFontBold)
+               Dim formatted = area.MakeText(tick.Value, 11, Brushes.Black)
                If XAxis.tickRotation = 0 Then
                   dc.DrawText(formatted, New Point(px - formatted.Width / 2, bottom + 6))
                Else

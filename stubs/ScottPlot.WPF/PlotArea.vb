@@ -45,9 +45,9 @@ Namespace ScottPlot
          Return tmpPen
       End Function
 
-      Friend Function MakeText(text As String, size As Double, brush As Brush, Optional fontName As String = "Segoe UI", Optional bold As Boolean = False) As FormattedText
+      Friend Function MakeText(text As String, size As Double, brush As Brush, Optional bold As Boolean = False) As FormattedText
          Return New FormattedText(If(text, ""), Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight,
-                                  New Typeface(New FontFamily(fontName), FontStyles.Normal, If(bold, FontWeights.Bold, FontWeights.Normal), FontStretches.Normal),
+                                  New Typeface(New FontFamily("Segoe UI"), FontStyles.Normal, If(bold, FontWeights.Bold, FontWeights.Normal), FontStretches.Normal),
                                   size, brush, pixelsPerDip)
       End Function
 

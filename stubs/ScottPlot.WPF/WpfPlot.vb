@@ -1,5 +1,5 @@
 ' Stand-in for ScottPlot 4's ScottPlot.WpfPlot control (ScottPlot.WPF stub): a WPF control that
-' draws its Plot, remembers the last mouse position and saves itself as a PNG file.
+' draws its Plot, remembers where the mouse was last pressed and saves itself as a PNG file.
 Imports System.Windows
 Imports System.Windows.Input
 Imports System.Windows.Media
@@ -35,13 +35,8 @@ Namespace ScottPlot
          MyBase.OnPreviewMouseDown(e)
       End Sub
 
-      Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
-         lastMousePosition = e.GetPosition(Me)
-         MyBase.OnMouseMove(e)
-      End Sub
-
-      ''' <summary>Data coordinates of the last mouse position over the control.</summary>
-      Public Function GetMouseCoordinates(Optional xAxisIndex As Integer = 0, Optional yAxisIndex As Integer = 0) As (x As Double, y As Double)
+      ''' <summary>Data coordinates of the last mouse press on the control.</summary>
+      Public Function GetMouseCoordinates() As (x As Double, y As Double)
          Return Plot.GetCoordinate(lastMousePosition)
       End Function
 

@@ -9,8 +9,6 @@ Namespace ScottPlot.Plottable
       Implements IPlottable
 
       Friend Y As Double
-      Friend lineWidth As Single = 1
-      Friend lineStyle As LineStyle = LineStyle.Solid
       Public Property Min As Double = Double.NegativeInfinity
       Public Property Max As Double = Double.PositiveInfinity
       Public Property Color As System.Drawing.Color
@@ -24,7 +22,7 @@ Namespace ScottPlot.Plottable
          Dim x1 As Double = If(Double.IsInfinity(Min), area.left, Math.Max(area.left, area.PxX(Min)))
          Dim x2 As Double = If(Double.IsInfinity(Max), area.left + area.width, Math.Min(area.left + area.width, area.PxX(Max)))
          Dim py As Double = area.PxY(Y)
-         area.dc.DrawLine(PlotArea.ToPen(Color, Math.Max(lineWidth, 2), lineStyle), New Point(x1, py), New Point(x2, py))
+         area.dc.DrawLine(PlotArea.ToPen(Color, 2), New Point(x1, py), New Point(x2, py))
       End Sub
 
       Private Function GetLegendItems() As LegendItem() Implements IPlottable.GetLegendItems

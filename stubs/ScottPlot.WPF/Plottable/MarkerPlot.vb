@@ -15,7 +15,6 @@ Namespace ScottPlot.Plottable
       Public Property MarkerShape As MarkerShape = MarkerShape.filledCircle
       Public Property IsVisible As Boolean = True
       Public Property Text As String
-      Friend label As String
 
       Private Function GetLimits() As Double() Implements IPlottable.GetLimits
          ' A hidden marker (e.g. a tooltip not yet placed) does not widen the axes.
@@ -35,8 +34,7 @@ Namespace ScottPlot.Plottable
       End Sub
 
       Private Function GetLegendItems() As LegendItem() Implements IPlottable.GetLegendItems
-         If String.IsNullOrEmpty(label) Then Return New LegendItem() {}
-         Return New LegendItem() {New LegendItem With {.label = label, .color = Color}}
+         Return New LegendItem() {}
       End Function
    End Class
 

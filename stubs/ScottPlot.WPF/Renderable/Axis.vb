@@ -1,7 +1,6 @@
 ' Stand-in for ScottPlot 4's ScottPlot.Renderable.Axis and AxisDimensions (ScottPlot.WPF stub):
 ' tick labels (numbers, OADates or given positions/labels), grid switch, label rotation and the
 ' pixel scale of the last drawing.
-Imports System.Windows.Media
 
 Namespace ScottPlot.Renderable
 
@@ -12,11 +11,6 @@ Namespace ScottPlot.Renderable
       Friend tickFormat As String = Nothing
       Friend gridEnabled As Boolean = True
       Friend tickRotation As Single = 0
-      Friend tickColor As System.Drawing.Color = System.Drawing.Color.Black
-      Friend tickFontName As String = "Segoe UI"
-      Friend tickFontSize As Single = 11
-      Friend tickFontBold As Boolean = False
-      Friend label As String = Nothing
       Friend manualPositions As Double() = Nothing
       Friend manualLabels As String() = Nothing
 
@@ -34,11 +28,7 @@ Namespace ScottPlot.Renderable
          gridEnabled = enable
       End Sub
 
-      Public Sub TickLabelStyle(Optional color As System.Drawing.Color? = Nothing, Optional fontName As String = Nothing, Optional fontSize As Single? = Nothing, Optional fontBold As Boolean? = Nothing, Optional rotation As Single? = Nothing)
-         If color.HasValue Then tickColor = color.Value
-         If Not IsNothing(fontName) Then tickFontName = fontName
-         If fontSize.HasValue Then tickFontSize = fontSize.Value
-         If fontBold.HasValue Then tickFontBold = fontBold.Value
+      Public Sub TickLabelStyle(Optional rotation As Single? = Nothing)
          If rotation.HasValue Then tickRotation = rotation.Value
       End Sub
 
