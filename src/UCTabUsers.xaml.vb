@@ -238,8 +238,6 @@ Public Class UCTabUsers
                             Me.deleteACLPosition()
                         Case CStr("rbbtnUserSettingsACLs").ToUpper
                             Me.openObjectTabPage(selectedUser, "ACL")
-                        Case CStr("rbbtnUserSettingsACLDelete").ToUpper
-                            Me.deleteACLPosition()
                     End Select
                 End If
             End If

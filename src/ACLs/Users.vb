@@ -90,6 +90,8 @@ Namespace ACLs
             Dim result As Integer? = Save(CType(Me, BaseClassData))
             ' Group assignments and ACL entries are no positions, so they are written here.
             If result.HasValue Then ACLManager.saveDependentObjects(_userToGroupAssignments) : ACLManager.saveDependentObjects(ACLList)
+            ' The printer assignments (positions) too, e.g. those of a copy, which name the saved user.
+            If result.HasValue AndAlso Not IsNothing(_printRelationList) Then _printRelationList.ForEach(Sub(p) p.usersID = usersID) : ACLManager.saveDependentObjects(_printRelationList)
             Return result
         End Function
 
