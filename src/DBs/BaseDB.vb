@@ -59,20 +59,7 @@ Public MustInherit Class BaseDB
    ''' </summary>
    Public Shared Function BuildInsertCommand(obj As BaseClassData, tableLayout As DataTable, Optional scheme As String = "[dbo]", Optional userName As String = Nothing, Optional timeStamp As Date? = Nothing) As SqlCommand
       Dim cmd As New SqlCommand
-      Dim keyColumn As String = obj.tableName & "ID"
-      Dim cols As New List(Of String)
-      For Each col As DataColumn In tableLayout.Columns
-         If col.ColumnName.Equals(keyColumn, StringComparison.OrdinalIgnoreCase) Then Continue For
-         Dim value As Object = getAuditValue(col.ColumnName, True, userName, timeStamp)
-         If IsNothing(value) Then
-            If auditColumns.Contains(col.ColumnName, StringComparer.OrdinalIgnoreCase) Then Continue For
-            Dim found As Boolean
-            value = getPropertyValue(obj, col.ColumnName, found)
-            If Not found Then Continue For
-         End If
-         cols.Add(col.ColumnName)
-         cmd.Parameters.AddWithValue("@" & col.ColumnName, value)
-      Next
+      Dim cols As List(Of String) = addColumnParameters(cmd, obj, tableLayout, True, userName, timeStamp)
       cmd.CommandText = "INSERT INTO " & scheme & "." & obj.tableName & " (" & String.Join(", ", cols) & ") VALUES (" &
                     String.Join(", ", cols.Select(Function(c) "@" & c)) & "); SELECT SCOPE_IDENTITY();"
       Return cmd
@@ -84,22 +71,32 @@ Public MustInherit Class BaseDB
    Public Shared Function BuildUpdateCommand(obj As BaseClassData, tableLayout As DataTable, Optional scheme As String = "[dbo]", Optional userName As String = Nothing, Optional timeStamp As Date? = Nothing) As SqlCommand
       Dim cmd As New SqlCommand
       Dim keyColumn As String = obj.tableName & "ID"
-      Dim sets As New List(Of String)
+      Dim sets As IEnumerable(Of String) = addColumnParameters(cmd, obj, tableLayout, False, userName, timeStamp).Select(Function(c) c & " = @" & c)
+      cmd.Parameters.AddWithValue("@" & keyColumn, obj.ID.Value)
+      cmd.CommandText = "UPDATE " & scheme & "." & obj.tableName & " SET " & String.Join(", ", sets) & " WHERE " & keyColumn & " = @" & keyColumn
+      Return cmd
+   End Function
+
+   ''' <summary>
+   ''' Adds a parameter for each column of the table but the key that has an audit value or a property of the
+   ''' record, and returns those column names in table order.
+   ''' </summary>
+   Private Shared Function addColumnParameters(cmd As SqlCommand, obj As BaseClassData, tableLayout As DataTable, isInsert As Boolean, userName As String, timeStamp As Date?) As List(Of String)
+      Dim keyColumn As String = obj.tableName & "ID"
+      Dim cols As New List(Of String)
       For Each col As DataColumn In tableLayout.Columns
          If col.ColumnName.Equals(keyColumn, StringComparison.OrdinalIgnoreCase) Then Continue For
-         Dim value As Object = getAuditValue(col.ColumnName, False, userName, timeStamp)
+         Dim value As Object = getAuditValue(col.ColumnName, isInsert, userName, timeStamp)
          If IsNothing(value) Then
             If auditColumns.Contains(col.ColumnName, StringComparer.OrdinalIgnoreCase) Then Continue For
             Dim found As Boolean
             value = getPropertyValue(obj, col.ColumnName, found)
             If Not found Then Continue For
          End If
-         sets.Add(col.ColumnName & " = @" & col.ColumnName)
+         cols.Add(col.ColumnName)
          cmd.Parameters.AddWithValue("@" & col.ColumnName, value)
       Next
-      cmd.Parameters.AddWithValue("@" & keyColumn, obj.ID.Value)
-      cmd.CommandText = "UPDATE " & scheme & "." & obj.tableName & " SET " & String.Join(", ", sets) & " WHERE " & keyColumn & " = @" & keyColumn
-      Return cmd
+      Return cols
    End Function
 
    Public Shared Function BuildDeleteCommand(obj As BaseClassData, Optional scheme As String = "[dbo]") As SqlCommand
