@@ -397,10 +397,10 @@ Public Module ObjectCreationManager
             sql = "SELECT count(*) as Amount FROM Plate as p WHERE p.Archived = 0 AND p.Transport = 0 AND p.SiteID = @SiteID"
          Case QueryEnum.CurrentSiteTotalArchivedRecently
             sql = "SELECT p.PlateID FROM Plate as p
-	WHERE p.Archived = 1 AND p.DeletedComment IS NULL AND p.SiteID = @SiteID AND p.ModifyTime >= DATEADD(DAY, -7, GETDATE())"
+	WHERE p.Archived = 1 AND ISNULL(p.DeletedComment, '') = '' AND p.SiteID = @SiteID AND p.ModifyTime >= DATEADD(DAY, -7, GETDATE())"
          Case QueryEnum.CurrentSiteTotalDeletedRecently
             sql = "SELECT p.PlateID FROM Plate as p
-	WHERE p.Archived = 1 AND p.DeletedComment IS NOT NULL AND p.SiteID = @SiteID AND p.ModifyTime >= DATEADD(DAY, -7, GETDATE())"
+	WHERE p.Archived = 1 AND p.DeletedComment <> '' AND p.SiteID = @SiteID AND p.ModifyTime >= DATEADD(DAY, -7, GETDATE())"
          Case QueryEnum.StockMovementMonth
             sql = "SELECT sr.PlateID FROM StockRotation as sr WHERE sr.CreateTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.StockRebookingMonth
@@ -410,9 +410,9 @@ Public Module ObjectCreationManager
          Case QueryEnum.StockTransferMonth
             sql = "SELECT PlateID FROM Transport WHERE CreateTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.PlatesArchivedMonth
-            sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 1 AND p.DeletedComment IS NULL AND p.ModifyTime >= DATEADD(MONTH, -1, GETDATE())"
+            sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 1 AND ISNULL(p.DeletedComment, '') = '' AND p.ModifyTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.PlatesDeletedMonth
-            sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 1 AND p.DeletedComment IS NOT NULL AND p.ModifyTime >= DATEADD(MONTH, -1, GETDATE())"
+            sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 1 AND p.DeletedComment <> '' AND p.ModifyTime >= DATEADD(MONTH, -1, GETDATE())"
          Case QueryEnum.PlatesForeignMaterial
             sql = "SELECT p.PlateID FROM Plate as p WHERE p.Archived = 0 AND p.ForeignMaterial = 1"
          Case QueryEnum.ArticleBelowMinimumAmount

@@ -667,7 +667,7 @@ order by iv.ValuationDate"
             Dim countArticle As Integer = 0
             For Each tmpDataRow As DataRow In tmpDataView.Table.Rows
                 Dim locationName As String = tmpDataRow(1)
-                Dim locationWeight As Double = tmpDataRow(2)
+                Dim locationWeight As Double = If(Not IsDBNull(tmpDataRow(2)), tmpDataRow(2), 0)
                 ' A missing capacity counts as 0, which below means a grey bar and no limit line.
                 Dim locationCapacity As Double = If(Not IsDBNull(tmpDataRow(3)), tmpDataRow(3), 0)
                 ' Locations with zero weight are skipped. countArticle advances only for kept
