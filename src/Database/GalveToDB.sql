@@ -330,6 +330,30 @@ RETURN
    WHERE s.database_id = DB_ID(@DatabaseName) AND s.nt_user_name IS NOT NULL AND s.nt_user_name <> '';
 GO
 
+-- ---------------------------------------------------------------- statistics
+-- The statistics page lists the views of [stat] and the procedures of [exe] under their MS_Description; a column
+-- PlateID links to the plate list.
+CREATE VIEW stat.PlatesInStock AS
+   SELECT p.PlateID, p.ArticleID, a.ArticleNo, a.Description, p.StockLocationID, sl.Name AS StockLocation, p.Weight
+   FROM dbo.Plate AS p
+   LEFT JOIN dbo.Article AS a ON a.ArticleID = p.ArticleID
+   LEFT JOIN dbo.StockLocation AS sl ON sl.StockLocationID = p.StockLocationID
+   WHERE p.Archived = 0 AND p.Transport = 0;
+GO
+CREATE VIEW stat.PlatesPerArticle AS
+   SELECT ArticleID, ArticleNo, Description, COUNT(*) AS CountPlates, SUM(Weight) AS TotalWeight
+   FROM stat.PlatesInStock
+   GROUP BY ArticleID, ArticleNo, Description;
+GO
+CREATE PROCEDURE exe.PlatesOfArticle @ArticleNo nvarchar(50)
+AS
+   SELECT * FROM stat.PlatesInStock WHERE ArticleNo = @ArticleNo;
+GO
+EXEC sp_addextendedproperty 'MS_Description', N'Platten im Lager', 'SCHEMA', 'stat', 'VIEW', 'PlatesInStock';
+EXEC sp_addextendedproperty 'MS_Description', N'Platten je Artikel', 'SCHEMA', 'stat', 'VIEW', 'PlatesPerArticle';
+EXEC sp_addextendedproperty 'MS_Description', N'Platten eines Artikels', 'SCHEMA', 'exe', 'PROCEDURE', 'PlatesOfArticle';
+GO
+
 -- ---------------------------------------------------------------- seed rows
 
 SET IDENTITY_INSERT dbo.Site ON;
@@ -361,4 +385,26 @@ INSERT INTO dbo.ACLOperation (Name, Description) VALUES
    ('Delete', N'Löschen');
 
 INSERT INTO dbo.UserGroup (Name) VALUES ('Default'), ('SuperAdmin');
+
+-- Permissions (ACLController): one resource for ANY and for each name the program checks, i.e. the names of
+-- ACLResource.ACLFunctionalResource and .TagResource and the table names BeginEdit checks. The IDs below are the ones
+-- the server gives the seed rows of these new tables in their order: operation 1 Any, resource 1 ANY, group 2
+-- SuperAdmin, assignment type 1 AssignedToGroup, user 1.
+INSERT INTO dbo.ACLResource (Name) VALUES
+   ('ANY'), ('Cost'),
+   ('AutoUpdater'), ('ManualUpdater'), ('Plate'), ('PlateList'), ('Production'), ('Statistics'), ('MaterialType'),
+   ('Transport'), ('StockLocation'), ('Dashboard_Extensive'),
+   ('Article'), ('ArticleGroup'), ('ArticleTrackingNumber'), ('DefaultSize'), ('Dictionary'), ('ObjectType'),
+   ('PrintRelation'), ('Site'), ('State'), ('StockRotation'), ('UNCPath'),
+   ('Users'), ('UserGroup'), ('ACL'), ('ACLOperation'), ('ACLResource'), ('Assignment'), ('AssignmentType');
+
+-- Group SuperAdmin may run every operation (Any) on every resource (ANY).
+INSERT INTO dbo.ACL (ACLOperationID, ACLResourceID, UserGroupID, Description) VALUES
+   (1, 1, 2, 'Gruppe SuperAdmin: Alle Operationen - ANY erlaubt');
+
+-- The first administrator: the Windows user who runs this script, by the name without its domain that
+-- Environment.UserName gives on that account, a member of SuperAdmin.
+INSERT INTO dbo.Users (WindowsUserName, SurName)
+   SELECT SUBSTRING(SUSER_SNAME(), CHARINDEX('\', SUSER_SNAME()) + 1, 100), 'Administrator';
+INSERT INTO dbo.Assignment (UsersID, AssignmentTypeID, ReferencedID, ReferencedTable) VALUES (1, 1, 2, 'UserGroup');
 GO

@@ -13,19 +13,20 @@ Public Class AclTests
    Private Shared ReadOnly rowsLock As New Object
    Private Shared rowsAdded As Boolean = False
 
-   ' Users 301-309, groups 311-316, operations 321-324, resources 331-334, assignment type 341,
-   ' assignments 351-358, ACL entries 361-371.
+   ' Users 301-309, groups 311-316, operations 321-324, resources 331-334, assignments 351-358, ACL entries 361-371;
+   ' from the schema script's seed: group 1 Default, assignment type 1 AssignedToGroup, the SuperAdmin rule and user 1's
+   ' membership of SuperAdmin (user 1 itself is added here, as the script takes its name from the server).
    Private Shared Sub Prepare()
       TestData.Prepare()
       SyncLock rowsLock
          If rowsAdded Then Return
          For Each u In {New Object() {301, "acl.deny"}, New Object() {302, "acl.groupdeny"}, New Object() {303, "acl.user"}, New Object() {304, "acl.group"},
                         New Object() {305, "acl.none"}, New Object() {306, "acl.any"}, New Object() {307, "acl.member"}, New Object() {308, "acl.anyany"},
-                        New Object() {309, Environment.UserName}}
+                        New Object() {309, Environment.UserName}, New Object() {1, "acl.admin"}}
             TestData.AddRow("Users", "UsersID", u(0), "Name", "Test", "SurName", "Acl" & u(0), "WindowsUserName", u(1), "IsInactive", False)
          Next
          For Each g In {New Object() {311, "Acl Lager"}, New Object() {312, "Acl Gesperrt"}, New Object() {313, "Acl Material"}, New Object() {314, "Acl Alles"},
-                        New Object() {315, "Default"}, New Object() {316, "Acl Leer"}}
+                        New Object() {316, "Acl Leer"}}
             TestData.AddRow("UserGroup", "UserGroupID", g(0), "Name", g(1))
          Next
          For Each o In {New Object() {321, "Read"}, New Object() {322, "Edit"}, New Object() {323, "Delete"}, New Object() {324, "Any"}}
@@ -34,11 +35,10 @@ Public Class AclTests
          For Each r In {New Object() {331, "Plate"}, New Object() {332, "Transport"}, New Object() {333, "ANY"}, New Object() {334, "MaterialType"}}
             TestData.AddRow("ACLResource", "ACLResourceID", r(0), "Name", r(1))
          Next
-         TestData.AddRow("AssignmentType", "AssignmentTypeID", 341, "Name", "AssignedToGroup", "ReferencedTable", "UserGroup")
          ' user -> group
          For Each a In {New Object() {351, 301, 311}, New Object() {352, 302, 312}, New Object() {353, 304, 313}, New Object() {354, 308, 314},
-                        New Object() {355, 307, 314}, New Object() {356, 307, 315}}
-            TestData.AddRow("Assignment", "AssignmentID", a(0), "UsersID", a(1), "AssignmentTypeID", 341, "ReferencedID", a(2), "ReferencedTable", "UserGroup")
+                        New Object() {355, 307, 314}, New Object() {356, 307, 1}}
+            TestData.AddRow("Assignment", "AssignmentID", a(0), "UsersID", a(1), "AssignmentTypeID", 1, "ReferencedID", a(2), "ReferencedTable", "UserGroup")
          Next
          ' ACLID, operation, resource, group, user, isUserACL, isDenied, isInactive
          For Each e In {New Object() {361, 322, 331, 311, Nothing, False, False, False}, New Object() {362, 322, 331, Nothing, 301, True, True, False},
@@ -112,6 +112,13 @@ Public Class AclTests
    End Sub
 
    <Fact>
+   Public Sub TheSchemaScriptsFirstAdministratorMayEditATableAndAUserWithoutARuleMayNot()
+      Prepare()
+      Assert.True(granted(1, Op.Edit, "Users"))
+      Assert.False(granted(305, Op.Edit, "Users"))
+   End Sub
+
+   <Fact>
    Public Sub TheGuestIsRefused()
       Prepare()
       Dim guest As New Users(True) With {.windowsUserName = "guest", .surName = "Gast", .RootNameSpace = RNS}
@@ -157,8 +164,8 @@ Public Class AclTests
       Assert.Contains(newGroup, member.assignedGroupList)
       Assert.True(member.removeUserFromGroup(newGroup))
       Assert.DoesNotContain(newGroup, member.assignedGroupList)
-      Assert.False(member.removeUserFromGroup(group(315)))
-      Assert.Contains(group(315), member.assignedGroupList)
+      Assert.False(member.removeUserFromGroup(group(1)))
+      Assert.Contains(group(1), member.assignedGroupList)
    End Sub
 
    <Fact>
@@ -172,8 +179,8 @@ Public Class AclTests
       Assert.Contains(newUser, empty.assignedUserList)
       Assert.True(empty.removeUserFromGroup(newUser))
       Assert.DoesNotContain(newUser, empty.assignedUserList)
-      Assert.False(group(315).removeUserFromGroup(user(307)))
-      Assert.Contains(user(307), group(315).assignedUserList)
+      Assert.False(group(1).removeUserFromGroup(user(307)))
+      Assert.Contains(user(307), group(1).assignedUserList)
    End Sub
 
    <Fact>

@@ -62,11 +62,20 @@ Public Module TestData
          Dim t As DataRow = ds.Tables("Transport").NewRow
          t("TransportID") = 3 : t("OriginSiteID") = 1 : t("TargetSiteID") = 2 : t("Complete") = False
          ds.Tables("Transport").Rows.Add(t)
-         ' The types the schema script seeds, with the IDs the server gives them in that order.
+         ' The types and permission rows the schema script seeds (all but the user, whose name the server gives), with
+         ' the IDs the server gives them in that order.
          Dim script As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalveToDB.sql"))
-         Dim seed As String = Regex.Match(script, "INSERT INTO dbo\.ObjectType \(TypeGroup, TypeText, TypeToken\) VALUES(.*?);", RegexOptions.Singleline).Groups(1).Value
-         For Each m As Match In Regex.Matches(seed, "\('(\w+)', N?'([^']+)', '(\w)'\)")
-            ds.Tables("ObjectType").Rows.Add(ds.Tables("ObjectType").Rows.Count + 1, m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value)
+         For Each seed As Match In Regex.Matches(script, "INSERT INTO dbo\.(ObjectType|AssignmentType|ACLOperation|UserGroup|ACLResource|ACL|Assignment) \(([\w, ]+)\) VALUES(.*?);", RegexOptions.Singleline)
+            Dim tab As DataTable = ds.Tables(seed.Groups(1).Value)
+            Dim columns As String() = seed.Groups(2).Value.Split(","c)
+            For Each m As Match In Regex.Matches(seed.Groups(3).Value, "\(([^()]*)\)")
+               Dim values As MatchCollection = Regex.Matches(m.Groups(1).Value, "N?'([^']*)'|(\d+)")
+               Dim r As DataRow = tab.NewRow : r(0) = tab.Rows.Count + 1
+               For i As Integer = 0 To columns.Length - 1
+                  r(columns(i).Trim) = values(i).Groups(1).Value & values(i).Groups(2).Value
+               Next
+               tab.Rows.Add(r)
+            Next
          Next
          ' Written as the program writes it after loading from the server (DataSetToXML: GalveTo_Schema.xml, GalveTo.xml).
          GetType(DataBaseManager).GetMethod("DataSetToXML", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
