@@ -27,7 +27,7 @@ Public Module StartSequence
    Public Sub setSite()
       If GalveToConfig.SiteID = 0 Then
          Dim site As SiteID
-         If [Enum].TryParse(GalveToConfig.getSiteFromIPAddress().ToString(), True, site) Then GalveToConfig.SiteID = site
+         If [Enum].TryParse(GalveToConfig.getSiteFromIPAddress().ToString(), True, site) Then GalveToConfig.SiteID = site : GalveToConfig.siteFromNetwork = True
       End If
    End Sub
 

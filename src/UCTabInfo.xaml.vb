@@ -60,7 +60,7 @@ Public Class UCTabInfo : Inherits L0BasicTabContent
 
             Dim c As IConfig = ConfigManager.getConfig(currentNameSpace)
             Dim isOnline As Boolean = DataBaseManager.isDBOnline(c.IWiWaConnectionString)
-            Dim timedif As Integer = DataBaseManager.getServerTimeDifferenceInSeconds(currentNameSpace)
+            Dim timedif As Integer = Math.Abs(DataBaseManager.getServerTimeDifferenceInSeconds(currentNameSpace))
 
             Dim timedifText As String
             ' Resets the colour on every refresh, because an earlier refresh may have set the

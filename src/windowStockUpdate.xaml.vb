@@ -6,6 +6,7 @@ Partial Public Class windowStockUpdate
     Private _initialIsChecked As Boolean = False
     Private _initialSelected As String = ""
     Private _selectedPlate As Plate
+    Private _amount As Integer = 1
     Public Sub New(ByVal store As Boolean, ByVal tmpUpdate As Plate)
         MyBase.New()
         InitializeComponent()
@@ -16,9 +17,13 @@ Partial Public Class windowStockUpdate
         Try
             _selectedPlate.BeginNestedEdit(_selectedPlate, False, True, False)
             readFields()
-            ' Only a positive return from Save counts as stored; otherwise nothing is logged and
-            ' the lists are not reloaded.
-            If _selectedPlate.Save() > 0 Then
+            ' "Menge": the further plates are new copies of the entered one. They are saved together,
+            ' all or none; otherwise nothing is logged and the lists are not reloaded.
+            Dim plates As New List(Of BaseClassData) From {_selectedPlate}
+            For i As Integer = 2 To _amount
+                plates.Add(_selectedPlate.CloneForNewGUI())
+            Next
+            If BaseClassData.SaveObjects(plates) Then
                 LogManager.logInfo(_selectedPlate.translatedDocumentName & " wurde gespeichert.", True, True)
                 loadData()
                 Return True
@@ -70,6 +75,14 @@ Partial Public Class windowStockUpdate
             _selectedPlate.weight = tmpDec
         Else
             Throw New Exception("Kein gültiger Wert für das Gewicht: " & txtStockWeight.Text)
+        End If
+
+        If String.IsNullOrWhiteSpace(txtAmount.Text) Then
+            _amount = 1
+        ElseIf Integer.TryParse(txtAmount.Text, tmpInt) AndAlso tmpInt > 0 Then
+            _amount = tmpInt
+        Else
+            Throw New Exception("Kein gültiger Wert für die Menge: " & txtAmount.Text)
         End If
 
         _selectedPlate.apzNo = txtStockAPZ.Text

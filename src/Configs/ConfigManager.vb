@@ -133,7 +133,9 @@ Namespace Configs
                 Dim root As New XElement(Path.GetFileNameWithoutExtension(fileName))
                 For Each prop As PropertyInfo In configType.GetProperties(BindingFlags.Public Or BindingFlags.Static)
                     If prop.CanRead AndAlso prop.CanWrite AndAlso prop.GetIndexParameters.Length = 0 Then
-                        root.Add(New XElement(prop.Name, Convert.ToString(prop.GetValue(Nothing), CultureInfo.InvariantCulture)))
+                        ' A site taken from the network at start is not written back: "0 = from the network" stays.
+                        Dim value As Object = If(configType Is GetType(GalveToConfig) AndAlso prop.Name = "SiteID" AndAlso GalveToConfig.siteFromNetwork, 0, prop.GetValue(Nothing))
+                        root.Add(New XElement(prop.Name, Convert.ToString(value, CultureInfo.InvariantCulture)))
                     End If
                 Next
                 SyncLock configLock

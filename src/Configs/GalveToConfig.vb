@@ -7,6 +7,9 @@ Public Class GalveToConfig
 
     Public Shared Property SiteID As Integer = 0
 
+    ''' <summary>SiteID was 0 and StartSequence.setSite took it from the network: saveConfig keeps 0 (a field, no setting).</summary>
+    Public Shared siteFromNetwork As Boolean = False
+
     Public Shared Property ShowDashboard As Boolean = False
 
     Public Shared ReadOnly Property SiteName As SiteName

@@ -17,6 +17,7 @@ Public Class SettingsTests
             test()
         Finally
             If IsNothing(before) Then File.Delete(userSettingsFile) Else File.WriteAllText(userSettingsFile, before)
+            GalveToConfig.siteFromNetwork = False
             ConfigManager.loadConfig(GalveToConfig.RootNameSpace, True)
             GalveToConfig.ConnectionString = connectionBefore
         End Try
@@ -84,6 +85,22 @@ Public Class SettingsTests
                 GalveToConfig.saveLastTabs(lastTabs)
                 Assert.Equal("Stock|TabPage=PlateList;ArticleID=7|", lastTabs)
                 Assert.Equal("Stock|TabPage=PlateList;ArticleID=7|", GalveToConfig.LastTabs)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SiteFromTheNetworkIsUsedButNotSaved()
+        withUserSettings(
+            Sub()
+                Directory.CreateDirectory(Path.GetDirectoryName(userSettingsFile))
+                File.WriteAllText(userSettingsFile, "<GalveToSettings><SiteID>0</SiteID></GalveToSettings>")
+                ConfigManager.loadConfig(GalveToConfig.RootNameSpace, True)
+                ' What StartSequence.setSite does with a site found from the network (none here).
+                GalveToConfig.SiteID = 2 : GalveToConfig.siteFromNetwork = True
+                Assert.True(ConfigManager.saveConfig(GetType(GalveToConfig)))
+                Assert.Equal(2, GalveToConfig.SiteID)
+                ConfigManager.loadConfig(GalveToConfig.RootNameSpace, True)
+                Assert.Equal(0, GalveToConfig.SiteID)
             End Sub)
     End Sub
 
