@@ -587,8 +587,8 @@ Public Class FilterManager
                 If culInf.CompareInfo.IndexOf(filterCheck.Tag, FILTERTAG & ":" & fLabel, CompareOptions.IgnoreCase) >= 0 Then
                     If Not IsNothing(setFilterValue) Then
                         Boolean.TryParse(CType(setFilterValue, String), filterCheck.IsChecked)
-                    ElseIf filterCheck.IsChecked Then
-                        filterCheck.IsChecked = False
+                    ElseIf filterCheck.IsChecked = (Not CStr(filterCheck.Tag).Contains(FILTERVALUE & ":False")) Then
+                        filterCheck.IsChecked = Not filterCheck.IsChecked
                     Else
                         Return
                     End If
@@ -685,7 +685,8 @@ Public Class FilterManager
             Else
                 If parentElement.GetType.Equals(GetType(CheckBox)) Then
                     Dim filterCheck = CType(parentElement, CheckBox)
-                    If filterCheck.IsChecked AndAlso Not String.IsNullOrEmpty(filterCheck.Tag) Then
+                    ' A tag with FilterValue:False filters while the box is not ticked.
+                    If filterCheck.IsChecked = (Not CStr(filterCheck.Tag).Contains(FILTERVALUE & ":False")) AndAlso Not String.IsNullOrEmpty(filterCheck.Tag) Then
                         AddFilter(filterCheck.Tag, Nothing)
                     End If
                 ElseIf parentElement.GetType.Equals(GetType(RadioButton)) Then

@@ -86,6 +86,9 @@ Public Class UCTabUsers
             refreshListBoxAllGroups()
             cboxACLOperation.ItemsSource = ACLManager.ACLOperationList(Me.RootNameSpace, False)
             cboxACLResource.ItemsSource = ACLManager.ACLResourceList(Me.RootNameSpace, False)
+            ' The printer assignment editor offers the paths of type "Bericht" and "Drucker".
+            cboReportUNC.ItemsSource = ObjectCreationManager.getListByFilter(ObjectType.getUNCType(ObjectType.UNCTypes.Report).ID, "UNCTypeID", GetType(UNCPath), Me.RootNameSpace)
+            cboPrinterUNC.ItemsSource = ObjectCreationManager.getListByFilter(ObjectType.getUNCType(ObjectType.UNCTypes.Printer).ID, "UNCTypeID", GetType(UNCPath), Me.RootNameSpace)
             selectDataContext(selectedUser)
         End If
         needsInitialization = False

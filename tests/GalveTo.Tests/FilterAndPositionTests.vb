@@ -1,3 +1,4 @@
+Imports System.Xml.Linq
 Imports GalveTo
 Imports GalveTo.Configs
 
@@ -103,6 +104,23 @@ Public Class FilterAndPositionTests
       Assert.Equal(New List(Of Integer?) From {4}, filtered("description IS NULL"))
       Assert.Equal(New List(Of Integer?) From {1, 4}, filtered("amount >= 3"))
       Assert.Empty(filtered("PositionID =  - 1"))
+   End Sub
+
+   ''' <summary>
+   ''' The users page's box "Inaktive Benutzer anzeigen": its tag (FilterValue:False) has FilterManager apply the tag's query
+   ''' while the box is not ticked, and no filter once it is ticked. Users 550-551.
+   ''' </summary>
+   <Fact>
+   Public Sub InactiveUsersAreHiddenUnlessTheBoxIsTicked()
+      Dim xaml As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "src", "UCTabUsers.xaml")
+      Dim tag As String = CStr(XDocument.Load(xaml).Descendants.First(Function(el) CStr(el.Attribute(XName.Get("Name", "http://schemas.microsoft.com/winfx/2006/xaml"))) = "chkShowInactiveUsers").Attribute("Tag"))
+      Assert.Contains("FilterValue:False", tag)
+      Dim query As String = tag.Split(";"c).First(Function(part) part.StartsWith("FilterQuery:")).Substring("FilterQuery:".Length)
+      Dim users As New List(Of BaseClassData) From {
+         New ACLs.Users(TestData.AddRow("Users", "UsersID", 550, "SurName", "Aktiv", "IsInactive", False)),
+         New ACLs.Users(TestData.AddRow("Users", "UsersID", 551, "SurName", "Inaktiv", "IsInactive", True))}
+      ' Not ticked: the inactive user is hidden; ticked: no filter, so both are listed.
+      Assert.Equal(New List(Of Integer?) From {550}, New Parser(New Tokenizer(query).Tokenize, users).Filter.Select(Function(x) x.ID).ToList)
    End Sub
 
    <Fact>
