@@ -3,6 +3,6 @@
 ''' (project import alias in GalveTo.vbproj).
 ''' </summary>
 Public Class RBCDataGrid
-   Inherits DataGrid
+    Inherits DataGrid
 
 End Class

@@ -4,17 +4,17 @@ Imports System.Windows.Controls.Ribbon
 ''' Ribbon tab of UCRibbon. Its Tag names the tab pages it belongs to (a comma list for several).
 ''' </summary>
 Public Class RibbonTabDranoLor
-   Inherits RibbonTab
+    Inherits RibbonTab
 
-   Public Enum TabGroups
-      None
-      Main
-      Edit
-      View
-      Print
-   End Enum
+    Public Enum TabGroups
+        None
+        Main
+        Edit
+        View
+        Print
+    End Enum
 
-   Public Property TabGroup As TabGroups = TabGroups.None
+    Public Property TabGroup As TabGroups = TabGroups.None
 
 End Class
 
@@ -22,14 +22,14 @@ End Class
 ''' Group of a RibbonTabDranoLor; DetailEditMode groups are enabled only while a detail is edited.
 ''' </summary>
 Public Class RibbonGroupDranoLor
-   Inherits RibbonGroup
+    Inherits RibbonGroup
 
-   Public Enum RibbonGroupTypes
-      None
-      DetailEditMode
-   End Enum
+    Public Enum RibbonGroupTypes
+        None
+        DetailEditMode
+    End Enum
 
-   Public Property RibbonGroupType As RibbonGroupTypes = RibbonGroupTypes.None
+    Public Property RibbonGroupType As RibbonGroupTypes = RibbonGroupTypes.None
 
 End Class
 
@@ -37,8 +37,8 @@ End Class
 ''' Ribbon button; pages handle it by its RibbonButtonType, else by its name.
 ''' </summary>
 Public Class RibbonButtonDranoLor
-   Inherits RibbonButton
+    Inherits RibbonButton
 
-   Public Property RibbonButtonType As ButtonTypeDranolor = ButtonTypeDranolor.None
+    Public Property RibbonButtonType As ButtonTypeDranolor = ButtonTypeDranolor.None
 
 End Class

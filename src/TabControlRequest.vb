@@ -2,8 +2,8 @@
 ''' What a tab header asks the window holding it to do with its tab page.
 ''' </summary>
 Public Enum TabControlRequest
-   CloseOtherTabs
-   MoveTab
-   DetachTab
-   UnDetachTab
+    CloseOtherTabs
+    MoveTab
+    DetachTab
+    UnDetachTab
 End Enum

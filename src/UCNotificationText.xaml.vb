@@ -6,19 +6,19 @@ Imports System.Windows.Controls.Primitives
 ''' </summary>
 Public Class UCNotificationText
 
-   Private _popup As Popup
+    Private _popup As Popup
 
-   Public Sub New(objectToNotify As BaseClassData, popup As Popup)
-      InitializeComponent()
-      _popup = popup
-      If Not IsNothing(objectToNotify) Then
-         lblHeader.Content = "Hinweis zu " & objectToNotify.translatedDocumentName
-         txtNotification.Text = objectToNotify.notificationText
-      End If
-   End Sub
+    Public Sub New(objectToNotify As BaseClassData, popup As Popup)
+        InitializeComponent()
+        _popup = popup
+        If Not IsNothing(objectToNotify) Then
+            lblHeader.Content = "Hinweis zu " & objectToNotify.translatedDocumentName
+            txtNotification.Text = objectToNotify.notificationText
+        End If
+    End Sub
 
-   Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs) Handles btnClose.Click
-      If Not IsNothing(_popup) Then _popup.IsOpen = False
-   End Sub
+    Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs) Handles btnClose.Click
+        If Not IsNothing(_popup) Then _popup.IsOpen = False
+    End Sub
 
 End Class

@@ -2,19 +2,19 @@
 ' only the members UCTabDashboard uses.
 Namespace ScottPlot
 
-   Public Enum LineStyle
-      Solid
-      Dash
-      DashDotDot
-   End Enum
+    Public Enum LineStyle
+        Solid
+        Dash
+        DashDotDot
+    End Enum
 
-   Public Enum MarkerShape
-      filledCircle
-      openCircle
-   End Enum
+    Public Enum MarkerShape
+        filledCircle
+        openCircle
+    End Enum
 
-   Public Enum Alignment
-      LowerRight
-   End Enum
+    Public Enum Alignment
+        LowerRight
+    End Enum
 
 End Namespace
