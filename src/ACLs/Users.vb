@@ -95,6 +95,20 @@ Namespace ACLs
             Return result
         End Function
 
+        ''' <summary>
+        ''' The user's own ACL entries are no positions, so they join its edit here: a change made
+        ''' to one marks it and the user modified, Save writes it, and ending or cancelling the
+        ''' user's edit ends or cancels theirs.
+        ''' </summary>
+        Private Sub joinACLsToEdit(editedObject As BaseClassData) Handles MyBase.BegunEdit
+            For Each entry As ACL In ACLList
+                If entry.BeginNestedEdit(editedByObject, False, True, False) Then
+                    listOfObjectsToEndEdit.Add(entry)
+                    AddHandler entry.ObjectModified, AddressOf PropertyHasChanged
+                End If
+            Next
+        End Sub
+
 
         Public Overrides Function saveMyObject(Optional useCurrentConn As Boolean = False) As Integer?
             ' Written by the database registered for this object's RootNameSpace. useCurrentConn
