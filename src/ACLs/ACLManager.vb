@@ -124,7 +124,8 @@ Namespace ACLs
                         Throw New Exception("ACLResource wurden nicht initialisiert.")
                     Else
                         If addMissingItems Then
-                            _ACLResourceList.AddRange(generateMissingACLResources(GalveToConfig.RootNameSpace))
+                            Dim missingResources = generateMissingACLResources(RNS)
+                            _ACLResourceList.AddRange(missingResources)
                         End If
 
                         ' Sorted after the missing resources are appended, so new entries take
@@ -435,21 +436,6 @@ Namespace ACLs
                         LogManager.logError(ex, "Error finding currentUser.  in Rootnamespace " & RootNameSpace, True, True)
                     End Try
 
-                    If IsNothing(getUserObjectByWindowsUsername(RootNameSpace, Environment.UserName, False)) Then
-                        ' wegen Einspielergründen: vorerst fest hinterlegte Administratoren
-
-                        Dim appInfo As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Reflection.Assembly.GetExecutingAssembly)
-                        If Environment.UserDomainName.Equals(appInfo.CompanyName.Replace(".", "").Substring(0, 5), StringComparison.CurrentCultureIgnoreCase) AndAlso
-                            (Environment.UserName = "a.muster" Or
-                            Environment.UserName = "e.beispiel") Then
-                            Return New Users(True) With {.windowsUserName = Environment.UserName,
-                                .isInactive = False,
-                                .name = "",
-                                .surName = "Admin",
-                                .RootNameSpace = RootNameSpace,
-                                .usersID = 1000}
-                        End If
-                    End If
                     ' Reached whenever no active user matches the Windows name. A user whose only
                     ' matching accounts are inactive also ends up as guest.
                     LogManager.logInfo("Benutzer " & Environment.UserName & " nicht gefunden, angemeldet als Gast.", True, True)
