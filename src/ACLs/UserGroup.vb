@@ -176,7 +176,7 @@ Partial Public Class UserGroup
             ' group never queries.
             If _userToGroupAssignments.Count = 0 And Me.userGroupID.HasValue Then
                 Try
-                    Dim tmpResultList = ObjectCreationManager.getListByFilter(userGroupID, "ReferencedID", GetType(Assignment), ObjectCreationManager.defaultRootNameSpace, False).Cast(Of Assignment).ToList
+                    Dim tmpResultList = ObjectCreationManager.getListByFilter(userGroupID, "ReferencedID", GetType(Assignment), Me.rootNameSpace, False).Cast(Of Assignment).ToList
                     For Each assignment In tmpResultList
                         ' Kept only if the type is AssignedToGroup, a linked user exists and is
                         ' active, and the assignment is not deleted.
