@@ -438,7 +438,7 @@ Namespace ACLs
             ' A group the user already has is not added again, and the call returns False.
             If Not isUserAssignedToGroup(assignmentToGroup) Then
                 Try
-                    _userToGroupAssignments.Add(assignmentToGroup)
+                    userToGroupAssignments.Add(assignmentToGroup)
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("userToGroupAssignments"))
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("assignedGroupList"))
                     Return True
