@@ -283,7 +283,7 @@ Public Class Article
 					_amountPlate = rows.First
 				End If
 			End If
-			Return _amountPlate.Value
+			Return _amountPlate.GetValueOrDefault()
 		End Get
 	End Property
 
