@@ -1128,12 +1128,9 @@ Public MustInherit Class BaseClassData
                     Return True
                 ElseIf Me.GetType() Is GetType(ArticleTrackingNumber) Then
                     Dim thisArticleTrackingNumber = TryCast(Me, ArticleTrackingNumber)
-                    If Not IsNothing(thisArticleTrackingNumber) Then
-                        thisArticleTrackingNumber.cancellate(False)
-                    End If
 
 
-                    If System.Windows.MessageBox.Show("Soll " & thisArticleTrackingNumber.translatedDocumentName & " storniert werden? Dieser Vorgang kann nicht rückgängig gemacht werden.", "Position stornieren?", System.Windows.MessageBoxButton.YesNo, System.Windows.MessageBoxImage.Question) = System.Windows.MessageBoxResult.Yes Then
+                    If Not IsNothing(thisArticleTrackingNumber) AndAlso System.Windows.MessageBox.Show("Soll " & thisArticleTrackingNumber.translatedDocumentName & " storniert werden? Dieser Vorgang kann nicht rückgängig gemacht werden.", "Position stornieren?", System.Windows.MessageBoxButton.YesNo, System.Windows.MessageBoxImage.Question) = System.Windows.MessageBoxResult.Yes Then
                         thisArticleTrackingNumber.cancellate(False)
                     End If
                     'Kann aktuell nicht gelöscht werden
@@ -1312,7 +1309,8 @@ Public MustInherit Class BaseClassData
                         End Try
                         ' Changes in a position mark this object modified through
                         ' PropertyHasChanged.
-                        AddHandler item.ObjectModified, AddressOf PropertyHasChanged
+                        RemoveHandler item.ObjectModified, AddressOf PositionHasChanged
+                        AddHandler item.ObjectModified, AddressOf PositionHasChanged
                     Next
 
                 End If
@@ -1736,7 +1734,7 @@ Public MustInherit Class BaseClassData
                             If PI.FieldType.IsAbstract Then
                                 PI.SetValue(Me,
                                             ObjectCreationManager.getObjectByID(PI.GetValue(newValueObject).ID,
-                                                                                             newValueObject.GetType(), Me.RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted))
+                                                                                             PI.GetValue(newValueObject).GetType(), Me.RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted))
                             Else
 
                                 PI.SetValue(Me,
@@ -1784,6 +1782,7 @@ Public MustInherit Class BaseClassData
             Next
             If somethingIsBeingedited Then
                 LogManager.logInfo("Could not refresh positions of object " & Me.translatedDocumentName & ", at least one of them is being edited.", True, True)
+                Me.reloadingPositions = False
                 Exit Sub
             Else
                 Me.positions = New List(Of BaseClassData)
@@ -1908,6 +1907,11 @@ Public MustInherit Class BaseClassData
             End If
         End If
 
+    End Sub
+
+    ' PropertyHasChanged with the signature of ObjectModified, so that RemoveHandler finds it.
+    Protected Sub PositionHasChanged(modifiedObject As BaseClassData)
+        PropertyHasChanged(modifiedObject)
     End Sub
 #End Region
 
