@@ -98,6 +98,7 @@ Public MustInherit Class BaseConfigUserControl
                                         ' Assigning back through the overridable property lets an
                                         ' overriding setter react to the change.
                                         Me.objectList = temp
+                                        refreshBinding()
                                     End If
                                 End If
                             Else
