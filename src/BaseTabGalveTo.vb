@@ -307,6 +307,7 @@ Public MustInherit Class BaseTabGalveTo
 
     Protected Function deleteReservation() As Boolean
 
+        Dim plateList As List(Of Plate) = Nothing
         Try
             If IsNothing(dgForTabItem) Then
                 Return False
@@ -317,7 +318,7 @@ Public MustInherit Class BaseTabGalveTo
                 Return False
             End If
 
-            Dim plateList As List(Of Plate) = dgForTabItem.SelectedItems.Cast(Of Plate).ToList
+            plateList = dgForTabItem.SelectedItems.Cast(Of Plate).ToList
             Me.isEditMode = True
 
             '1. Reservierungstext checken:
@@ -360,6 +361,13 @@ Public MustInherit Class BaseTabGalveTo
 
         Catch ex As Exception
             LogManager.logError(ex, "Fehlgeschlagen: Reservierung löschen.", True, True)
+            If Not IsNothing(plateList) Then
+                For Each pl As Plate In plateList
+                    If pl.editMode Then
+                        pl.CancelEdit(pl)
+                    End If
+                Next
+            End If
 
         Finally
             Me.isEditMode = False
@@ -803,7 +811,7 @@ Public MustInherit Class BaseTabGalveTo
                             ' ".Not." for False triggers), not from the setter. The setter only
                             ' decides whether it is used as foreground or background.
                             Dim colorBrush As Brush
-                            If t.Value.ToString = "False" Then
+                            If Not IsNothing(t.Value) AndAlso t.Value.ToString = "False" Then
                                 colorBrush = CType(Application.Current.TryFindResource("GalveTo.Document.Not." & dtb.Path.Path), Brush)
                             Else
                                 colorBrush = CType(Application.Current.TryFindResource("GalveTo.Document." & dtb.Path.Path), Brush)
@@ -930,10 +938,11 @@ Public MustInherit Class BaseTabGalveTo
         Try
             ' Only the grid returned by dgForTabItem is stored, under the label "Overview", which
             ' is the same label loadDataGridDimensions reads.
-            storeDataGridDimensionsForDataGrid(dgForTabItem, "Overview")
-
-            'Hilfreicher Hinweis
-            LogManager.logInfo("Anordnung wurde gespeichert.", True, True)
+            If storeDataGridDimensionsForDataGrid(dgForTabItem, "Overview") Then
+                'Hilfreicher Hinweis
+                LogManager.logInfo("Anordnung wurde gespeichert.", True, True)
+                Return True
+            End If
 
         Catch ex As Exception
             LogManager.logError(ex, "Failed to store DataGrid Dimensions", True, True)
