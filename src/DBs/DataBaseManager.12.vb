@@ -217,7 +217,11 @@ Partial Public Class DataBaseManager
                     ' If the last column is the table's ID column, it is left out and the trailing
                     ' ", " from the previous column is trimmed instead.
                     If Not thisColumn.ColumnName = tableName & "ID" Then
-                        updateComm.Append(thisColumn.ColumnName & " = " & "{" & thisIndex & "}" & " ")
+                        If Not thisColumn.ColumnName = tableIdName Then
+                            updateComm.Append(thisColumn.ColumnName & " = " & "{" & thisIndex & "}" & " ")
+                        Else
+                            updateComm.Remove(updateComm.Length - 2, 2)
+                        End If
                         insertComm_values.Append("{" & thisIndex & "})")
                         insertComm.Append(thisColumn.ColumnName & ") VALUES (")
                     Else
