@@ -114,6 +114,8 @@ Partial Public Class DataBaseManager
             ' previous value.
             RaiseEvent allOffline()
             _isAllOnline = False
+        Else
+            _isAllOnline = False
         End If
     End Sub
 
@@ -152,7 +154,7 @@ Partial Public Class DataBaseManager
         Try
             Dim refreshTimer As Timers.Timer = DirectCast(sender, Timers.Timer)
             ' Stopped while refreshing so a slow refresh is not overlapped by the next Elapsed
-            ' tick; if the refresh throws, the catch logs it and the timer stays stopped.
+            ' tick; if the refresh throws, the catch logs it and starts the timer again.
             refreshTimer.Stop()
             Dim timerRootNameSpace As String = ""
             If Not IsNothing(refreshTimers) AndAlso refreshTimers.Count > 0 Then
@@ -168,6 +170,8 @@ Partial Public Class DataBaseManager
             refreshTimer.Start()
         Catch ex As Exception
             LogManager.logError(ex, sender.ToString(), True, True)
+            Dim stoppedTimer As Timers.Timer = TryCast(sender, Timers.Timer)
+            If Not IsNothing(stoppedTimer) Then stoppedTimer.Start()
         End Try
     End Sub
 
@@ -262,9 +266,8 @@ Partial Public Class DataBaseManager
                         Dim queryStruct As queryStruct = FindInQueryStructs(GalveToConfig.RootNameSpace, tableName)
                         Dim datensatz As DataSet
                         If Not IsNothing(queryStruct.dataSetTableName) Or Not IsNothing(queryStruct.tableName) Then ' prüfen ob query für defaultnamespace exitert ansonsten in anderen Namespaces suchen
-                            ' offset and fetchNext are passed as 0 here and in the loop below;
-                            ' they only take effect when a namespace is given explicitly.
-                            datensatz = GetDataByRowFilter(GalveToConfig.RootNameSpace, queryStruct, rowFilter, 0, 0, isoLevel)
+                            ' offset and fetchNext are passed on here and in the loop below.
+                            datensatz = GetDataByRowFilter(GalveToConfig.RootNameSpace, queryStruct, rowFilter, offset, fetchNext, isoLevel)
                             ' Returns as soon as the default namespace declares the table, even
                             ' when the result is empty, so the other namespaces are never tried in
                             ' that case; getRowByID keeps searching instead.
@@ -275,7 +278,7 @@ Partial Public Class DataBaseManager
                             If DataBase.RootNameSpace <> GalveToConfig.RootNameSpace Then
                                 queryStruct = FindInQueryStructs(DataBase.RootNameSpace, tableName)
                                 If Not IsNothing(queryStruct.dataSetTableName) Or Not IsNothing(queryStruct.tableName) Then ' prüfen ob query für defaultnamespace exitert ansonsten in anderen Namespaces suchen
-                                    datensatz = GetDataByRowFilter(DataBase.RootNameSpace, queryStruct, rowFilter, 0, 0, isoLevel)
+                                    datensatz = GetDataByRowFilter(DataBase.RootNameSpace, queryStruct, rowFilter, offset, fetchNext, isoLevel)
                                     ' The first other namespace that declares the table ends the
                                     ' search, with rows or Nothing.
                                     If Not IsNothing(datensatz) AndAlso datensatz.Tables.Count > 0 AndAlso datensatz.Tables(0).Rows.Count > 0 Then Return datensatz.Tables(0) Else Return Nothing
@@ -313,8 +316,8 @@ Partial Public Class DataBaseManager
             If String.IsNullOrEmpty(RootNameSpace) Then
                 RootNameSpace = GalveToConfig.RootNameSpace
             End If
-            ' An unknown namespace throws KeyNotFoundException here; this getter has no Try.
-            If Not IsNothing(DBDictionary(RootNameSpace)) AndAlso Not IsNothing(DBDictionary(RootNameSpace).dsData) Then
+            ' An unknown namespace or a missing dictionary gives the empty DataTable below; this getter has no Try.
+            If Not IsNothing(DBDictionary) AndAlso DBDictionary.ContainsKey(RootNameSpace) AndAlso Not IsNothing(DBDictionary(RootNameSpace)) AndAlso Not IsNothing(DBDictionary(RootNameSpace).dsData) Then
                 If DBDictionary(RootNameSpace).dsData.Tables.Contains(tableName) Then
                     ' Clone copies the schema only, no rows, so callers cannot change the cached
                     ' table through the result.
@@ -418,9 +421,9 @@ Partial Public Class DataBaseManager
             If String.IsNullOrEmpty(RootNameSpace) Then
                 RootNameSpace = GalveToConfig.RootNameSpace
             End If
-            ' An unknown namespace throws KeyNotFoundException; a namespace without a query struct
+            ' An unknown namespace gives False; a namespace without a query struct
             ' for the table gives False.
-            If Not IsNothing(DBDictionary(RootNameSpace)) Then
+            If Not IsNothing(DBDictionary) AndAlso DBDictionary.ContainsKey(RootNameSpace) AndAlso Not IsNothing(DBDictionary(RootNameSpace)) Then
                 Dim queryStruct = FindInQueryStructs(RootNameSpace, tableName)
                 If Not IsNothing(queryStruct) Then
                     Return queryStruct.doNotSaveInLocalObjectList
