@@ -12,90 +12,90 @@ Partial Public Class DataBaseManager
     Private Shared Function ExecuteOfflineQueries(dataSetToExecute As DataSet, RootNameSpace As String) As Boolean
 
         Try
-            Dim sqlConnection As New SqlClient.SqlConnection
-            Dim sqlCommandOffline As New SqlClient.SqlCommand
-            Dim sqlAdapter As New SqlClient.SqlDataAdapter
-            sqlConnection.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
+            Using sqlConnection As New SqlClient.SqlConnection, sqlCommandOffline As New SqlClient.SqlCommand
+                Dim sqlAdapter As New SqlClient.SqlDataAdapter
+                sqlConnection.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
 
-            sqlCommandOffline.Connection = sqlConnection
+                sqlCommandOffline.Connection = sqlConnection
 
-            If sqlCommandOffline.Connection.State <> ConnectionState.Open Then
-                sqlConnection.Open()
-            End If
+                If sqlCommandOffline.Connection.State <> ConnectionState.Open Then
+                    sqlConnection.Open()
+                End If
 
-            If dataSetToExecute.Tables.Contains("extraFieldQueries") Then
-                For Each queries As DataRow In dataSetToExecute.Tables("extraFieldQueries").Rows
-                    'Dictionary-Queries ausführen
-                    If dataSetToExecute.Tables.Contains("offlineDictionaryQueryTable") Then
-                        'Selektiert alle zugehörigen Einträge im In-Memory Dictionary
-                        Dim dictionaryRows As DataRow() = dataSetToExecute.Tables("offlineDictionaryQueryTable").Select(queries.Table.TableName & "ID = " & queries(queries.Table.TableName & "ID"))
-                        For Each dictionaryRow As DataRow In dictionaryRows
-                            sqlCommandOffline.CommandText = CStr(dictionaryRow("Query"))
+                If dataSetToExecute.Tables.Contains("extraFieldQueries") Then
+                    For Each queries As DataRow In dataSetToExecute.Tables("extraFieldQueries").Rows
+                        'Dictionary-Queries ausführen
+                        If dataSetToExecute.Tables.Contains("offlineDictionaryQueryTable") Then
+                            'Selektiert alle zugehörigen Einträge im In-Memory Dictionary
+                            Dim dictionaryRows As DataRow() = dataSetToExecute.Tables("offlineDictionaryQueryTable").Select("ReferencedID = " & CStr(queries("ReferencedID")))
+                            For Each dictionaryRow As DataRow In dictionaryRows
+                                sqlCommandOffline.CommandText = CStr(dictionaryRow("Query"))
 
-                            If sqlCommandOffline.Connection.State = ConnectionState.Open Then
-                                ' The key is only fetched when the command affected at least one
-                                ' row.
-                                If sqlCommandOffline.ExecuteNonQuery > 0 Then
-                                    'Primärschlüssel des Eintrags abfragen
-                                    sqlCommandOffline.CommandText = "SELECT @@IDENTITY"
-                                    ' If the insert produced no identity value, ExecuteScalar
-                                    ' returns DBNull. CStr then throws, and the Catch below ends
-                                    ' the replay with False.
-                                    Dim offlinePrimaryKeyID As String = CStr(sqlCommandOffline.ExecuteScalar)
-                                    'Primärschlüssel dem dictionaryItem zuweisen, damit dieser zugeordnet werden kann
-                                    queries(dictionaryRow("DictionaryName")) = offlinePrimaryKeyID
+                                If sqlCommandOffline.Connection.State = ConnectionState.Open Then
+                                    ' The key is only fetched when the command affected at least one
+                                    ' row.
+                                    If sqlCommandOffline.ExecuteNonQuery > 0 Then
+                                        'Primärschlüssel des Eintrags abfragen
+                                        sqlCommandOffline.CommandText = "SELECT @@IDENTITY"
+                                        ' If the insert produced no identity value, ExecuteScalar
+                                        ' returns DBNull. CStr then throws, and the Catch below ends
+                                        ' the replay with False.
+                                        Dim offlinePrimaryKeyID As String = CStr(sqlCommandOffline.ExecuteScalar)
+                                        'Primärschlüssel dem dictionaryItem zuweisen, damit dieser zugeordnet werden kann
+                                        queries(dictionaryRow("DictionaryName")) = offlinePrimaryKeyID
 
-                                    ' Dictionary in RAM
-                                    dataSetToExecute.Tables("offlineDictionaryQueryTable").BeginLoadData()
-                                    ' Assigning DictionaryID would throw if the column were
-                                    ' read-only, so the flag is cleared first.
-                                    dataSetToExecute.Tables("offlineDictionaryQueryTable").Columns("DictionaryID").ReadOnly = False
-                                    dictionaryRow("DictionaryID") = offlinePrimaryKeyID
-                                    ' ImportRow copies the row into the in-memory Dictionary
-                                    ' table, matching columns by name.
-                                    DBDictionary(RootNameSpace).dsData.Tables("Dictionary").ImportRow(dictionaryRow)
+                                        ' Dictionary in RAM
+                                        dataSetToExecute.Tables("offlineDictionaryQueryTable").BeginLoadData()
+                                        ' Assigning DictionaryID would throw if the column were
+                                        ' read-only, so the flag is cleared first.
+                                        dataSetToExecute.Tables("offlineDictionaryQueryTable").Columns("DictionaryID").ReadOnly = False
+                                        dictionaryRow("DictionaryID") = offlinePrimaryKeyID
+                                        ' ImportRow copies the row into the in-memory Dictionary
+                                        ' table, matching columns by name.
+                                        DBDictionary(RootNameSpace).dsData.Tables("Dictionary").ImportRow(dictionaryRow)
 
+                                    End If
                                 End If
+                            Next
+                            dataSetToExecute.Tables("offlineDictionaryQueryTable").EndLoadData()
+                            dataSetToExecute.Tables("offlineDictionaryQueryTable").AcceptChanges()
+
+                        End If
+
+                        ' ExtraField Query ausführen
+                        If sqlCommandOffline.Connection.State <> ConnectionState.Open Then
+                            sqlCommandOffline.Connection.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
+                            ' The connection is reopened only when the online check succeeds.
+                            ' Otherwise the extra-field query below is skipped.
+                            If IsDataBaseOnline(DBDictionary(RootNameSpace).config.ConnectionString) Then
+                                sqlCommandOffline.Connection.Open() ' offlineDatenbank öffnen
+                            End If
+                        End If
+
+                        ' A skipped query is not reported. The function still returns True.
+                        If sqlCommandOffline.Connection.State = ConnectionState.Open Then
+                            sqlCommandOffline.CommandText = CStr(queries("Query"))
+                            sqlCommandOffline.ExecuteNonQuery()
+                        End If
+
+                    Next
+                Else
+                    ' Without extra-field rows, dictionary queries run directly and no new keys are
+                    ' collected.
+                    If dataSetToExecute.Tables.Contains("offlineDictionaryQueryTable") Then
+                        For Each dictionaryRow As DataRow In dataSetToExecute.Tables("offlineDictionaryQueryTable").Rows
+
+                            ' If the connection has closed, the remaining dictionary queries are
+                            ' skipped without error.
+                            If sqlCommandOffline.Connection.State = ConnectionState.Open Then 'Nicht disconnected...
+                                sqlCommandOffline.CommandText = CStr(dictionaryRow("Query"))
+                                sqlCommandOffline.ExecuteNonQuery()
+
                             End If
                         Next
-                        dataSetToExecute.Tables("Dictionary").EndLoadData()
-                        dataSetToExecute.Tables("Dictionary").AcceptChanges()
-
                     End If
-
-                    ' ExtraField Query ausführen
-                    If sqlCommandOffline.Connection.State <> ConnectionState.Open Then
-                        sqlCommandOffline.Connection.ConnectionString = DBDictionary(RootNameSpace).config.ConnectionString
-                        ' The connection is reopened only when the online check succeeds.
-                        ' Otherwise the extra-field query below is skipped.
-                        If IsDataBaseOnline(DBDictionary(RootNameSpace).config.ConnectionString) Then
-                            sqlCommandOffline.Connection.Open() ' offlineDatenbank öffnen
-                        End If
-                    End If
-
-                    ' A skipped query is not reported. The function still returns True.
-                    If sqlCommandOffline.Connection.State = ConnectionState.Open Then
-                        sqlCommandOffline.CommandText = CStr(queries("Query"))
-                        sqlCommandOffline.ExecuteNonQuery()
-                    End If
-
-                Next
-            Else
-                ' Without extra-field rows, dictionary queries run directly and no new keys are
-                ' collected.
-                If dataSetToExecute.Tables.Contains("offlineDictionaryQueryTable") Then
-                    For Each dictionaryRow As DataRow In dataSetToExecute.Tables("offlineDictionaryQueryTable").Rows
-
-                        ' If the connection has closed, the remaining dictionary queries are
-                        ' skipped without error.
-                        If sqlCommandOffline.Connection.State = ConnectionState.Open Then 'Nicht disconnected...
-                            sqlCommandOffline.CommandText = CStr(dictionaryRow("Query"))
-                            sqlCommandOffline.ExecuteNonQuery()
-
-                        End If
-                    Next
                 End If
-            End If
+            End Using
             ' True means no exception was raised, not that every query ran.
             Return True
         Catch ex As Exception
@@ -151,10 +151,10 @@ Partial Public Class DataBaseManager
                     ' the new ones.
                     saved = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 Else
-                    ' The tables keep fixed names. Adding one whose name is already in the DataSet
-                    ' throws a DuplicateNameException, which the Catch turns into False.
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(extraFieldQueries)
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(dictionaryQueries)
+                    ' The tables keep fixed names. Rows for a table whose name is already in the
+                    ' DataSet are merged into that table.
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(extraFieldQueries)
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(dictionaryQueries)
                     saved = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 End If
             Catch ex As Exception
@@ -170,8 +170,8 @@ Partial Public Class DataBaseManager
                     DBDictionary(RootNameSpace).dictionaryOfflineQueries.Tables.Add(dictionaryQueries)
                     saved = DataSetToXML(DBDictionary(RootNameSpace).dictionaryOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.dictionary))
                 Else
-                    ' The same duplicate-name rule applies to "offlineDictionaryQueryTable".
-                    DBDictionary(RootNameSpace).dictionaryOfflineQueries.Tables.Add(dictionaryQueries)
+                    ' The same merge rule applies to "offlineDictionaryQueryTable".
+                    DBDictionary(RootNameSpace).dictionaryOfflineQueries.Merge(dictionaryQueries)
                     saved = DataSetToXML(DBDictionary(RootNameSpace).dictionaryOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.dictionary))
                 End If
             Catch ex As Exception
@@ -187,7 +187,7 @@ Partial Public Class DataBaseManager
                     DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(extraFieldQueries)
                     saved = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 Else
-                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Add(extraFieldQueries)
+                    DBDictionary(RootNameSpace).extraFieldOfflineQueries.Merge(extraFieldQueries)
                     saved = DataSetToXML(DBDictionary(RootNameSpace).extraFieldOfflineQueries, RootNameSpace, GetOfflineQueryDBPath(RootNameSpace, QueryType.extra))
                 End If
             Catch ex As Exception
@@ -226,6 +226,7 @@ Partial Public Class DataBaseManager
         For Each query As Object In offlineDictionaryQueries
             Dim dr As DataRow = dtResult.NewRow
             ' Each list item is stored in the String-typed Query column.
+            dr("ReferencedID") = ReferencedID
             dr("Query") = query
             dr("RootNameSpace") = RootNameSpace
             dr.AcceptChanges()
