@@ -231,6 +231,8 @@ Partial Public Class DataBaseManager
         ElseIf String.IsNullOrEmpty(tmpTableStruct.tableName) Then
             tmpTableStruct.tableName = tmpTableStruct.dataSetTableName
         End If
+        If String.IsNullOrEmpty(ConnectionString) Then ConnectionString = WiWaConnectionString
+        If String.IsNullOrEmpty(WiWaConnectionString) Then WiWaConnectionString = ConnectionString
 
         If ProgressMessagesEnabled Then
             RaiseEvent progressMessageEvent(New ProgressMessage With {.message = "Lade Tabelle " & translateTableName(tableName, "") & " nach...", .current = 0, .total = 0})
