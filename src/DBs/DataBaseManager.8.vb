@@ -171,7 +171,7 @@ Namespace DBs
                             Return True
 
                         Catch ex As Exception
-                            LogManager.logError(ex, "Fehler beim Schreiben in die Datenbank. " & "Bulk-SQL-Query: " & If(bulkNumber >= sqlCommands.Count, sqlCommands.Last, sqlCommands(bulkNumber)), True, True)
+                            LogManager.logError(ex, "Fehler beim Schreiben in die Datenbank. " & "Bulk-SQL-Query: " & If(index >= sqlCommands.Count, sqlCommands.Last, sqlCommands(index)), True, True)
                             If Not IsNothing(trans) AndAlso Not IsNothing(trans.Connection) Then
                                 trans.Rollback()
                             Else
@@ -402,7 +402,7 @@ Namespace DBs
 
                         Catch ex As Exception
                             If Not IsNothing(DataBaseManager.trans) AndAlso Not IsNothing(DataBaseManager.trans.Connection) Then
-                                If myTrans Then DataBaseManager.trans.Rollback()
+                                If ownGlobal Then DataBaseManager.trans.Rollback()
                             End If
                             If Not IsNothing(trans) AndAlso Not IsNothing(trans.Connection) Then
                                 If myTrans Then
@@ -591,7 +591,7 @@ Namespace DBs
                 Return convValue.ToString(New System.Globalization.NumberFormatInfo() With {.NumberDecimalSeparator = "."})
             End If
 
-            Return item.ToString
+            Return Convert.ToString(item, System.Globalization.CultureInfo.InvariantCulture)
 
         End Function
         ''' <summary>
@@ -603,6 +603,10 @@ Namespace DBs
 
             If IsNothing(item) OrElse IsDBNull(item) OrElse item.Equals(New Date) OrElse item.Year < 1900 Then
                 Return "1900-01-01T00:00:00.000"
+            End If
+
+            If TypeOf item Is Date Then
+                Return DirectCast(item, Date).ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
             End If
 
             Return item.ToString
