@@ -27,7 +27,13 @@ Partial Public Class DataBaseManager
 
                 ' Only constraints that have at least one referencing row add a table, so the
                 ' result is empty when nothing references the record.
-                If cloneTable2.Rows.Count > 0 Then newData.Tables.Add(cloneTable2)
+                If cloneTable2.Rows.Count > 0 Then
+                    If newData.Tables.Contains(cloneTable2.TableName) Then
+                        newData.Tables(cloneTable2.TableName).Merge(cloneTable2)
+                    Else
+                        newData.Tables.Add(cloneTable2)
+                    End If
+                End If
             End If
         Next
         If cloneTable.Rows.Count > 0 Then newData.Tables.Add(cloneTable)
@@ -67,11 +73,11 @@ Partial Public Class DataBaseManager
                         Dim changedRows As System.Collections.Generic.IEnumerable(Of DataRow)
                         If neTab.Columns.Contains("ModifyTime") Then
                             ' A row counts as changed only if its ModifyTime is newer than the
-                            ' cached one. Rows are matched on the first primary key column
+                            ' cached one, or the cached one has none. Rows are matched on the first primary key column
                             ' converted with CInt, so that key must fit an Integer.
                             changedRows = From newTab In neTab
                                           Join currentTab In currentTable On CInt(newTab(neTab.PrimaryKey(0).ToString)) Equals CInt(currentTab(neTab.PrimaryKey(0).ToString))
-                                          Where Not newTab.IsNull("ModifyTime") AndAlso newTab.Field(Of DateTime)("ModifyTime") > currentTab.Field(Of DateTime)("ModifyTime")
+                                          Where Not newTab.IsNull("ModifyTime") AndAlso (currentTab.IsNull("ModifyTime") OrElse newTab.Field(Of DateTime)("ModifyTime") > currentTab.Field(Of DateTime)("ModifyTime"))
                                           Select newTab
                         Else
                             ' Without ModifyTime, rows that equal a cached row in every column are
