@@ -170,13 +170,14 @@ DependencyProperty.Register(name:="overViewEditMode",
                 Case ButtonTypeDranolor.OverviewCancel
                     Return pressButton(buttonOverviewCancel)
                 Case ButtonTypeDranolor.OverviewCopy
-                    If Not IsNothing(baseObject) Then
-                        LogManager.logInfo("Sie bearbeiten eine Kopie von " & baseObject.translatedDocumentName, True, True)
-                    End If
+                    Dim copySource As BaseClassData = baseObject
                     ' A copy request passes Nothing with cloneObject True. SetBaseObject then
                     ' clones the current object, or creates a new one if there is none. The info
-                    ' message is logged before the user confirms the copy.
+                    ' message is logged only once the copy has been made.
                     SetBaseObject(Nothing, True, True)
+                    If Not IsNothing(copySource) AndAlso Not ReferenceEquals(copySource, baseObject) Then
+                        LogManager.logInfo("Sie bearbeiten eine Kopie von " & copySource.translatedDocumentName, True, True)
+                    End If
                     Return True
                 Case ButtonTypeDranolor.OverviewNew
                     ' A new record cannot be started while the overview is in edit mode. Returning
@@ -615,7 +616,7 @@ DependencyProperty.Register(name:="overViewEditMode",
                                 ' A brush resource named after the path takes precedence over the
                                 ' setter's own value. False triggers look under the
                                 ' "Dranolor.Document.Not." prefix instead.
-                                If .Value.ToString = "False" Then
+                                If Not IsNothing(.Value) AndAlso .Value.ToString = "False" Then
                                     tmpBrush = CType(Application.Current.TryFindResource("Dranolor.Document.Not." & tmpValueBinding.Path.Path), Brush)
                                 Else
 
