@@ -572,12 +572,13 @@ Public MustInherit Class L2DetailTabContent
             ' DoDragDrop blocks until the drop ends, and the Drop handler runs inside this
             ' call. The dragging flag therefore stays set for the whole operation, so further
             ' mouse moves cannot start a second drag.
-            If DragDrop.DoDragDrop(Me.datagridPositionsEdit, DependObjTarget, DragDropEffects) <> DragDropEffects.None Then
-                Me.datagridPositionsEdit.SelectedItem = DependObjTarget
+            If DragDrop.DoDragDrop(Me.datagridPositionsEdit, DependObjTarget, DragDropEffects) <> DragDropEffects.None AndAlso Not IsNothing(Me._dgPosDraggedItem) Then
+                Me.datagridPositionsEdit.SelectedItem = Me._dgPosDraggedItem
             End If
         End If
         ' Reset only after the blocking call returns, so the next press-and-move can start a
         ' new drag.
+        Me._dgPosDraggedItem = Nothing
         _dgPosIsDragging = False
     End Sub
 
