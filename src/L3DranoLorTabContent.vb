@@ -199,7 +199,7 @@ Public MustInherit Class L3DranoLorTabContent
         End If
         expanderPositions.IsEnabled = False
 
-        AddHandler textBoxSearchtext.KeyDown, AddressOf TxtSearchtext_KeyDown
+        AddHandler textBoxSearchtext.KeyUp, AddressOf TxtSearchtext_KeyDown
         AddHandler datagridOverview.SelectionChanged, AddressOf datagridOverview_SelectionChanged
         AddHandler datagridOverview.Loaded, AddressOf datagridOverview_Loaded
         AddHandler datagridOverview.MouseDoubleClick, AddressOf datagridOverview_DoubleClick
@@ -659,7 +659,11 @@ Public MustInherit Class L3DranoLorTabContent
                 Dim newol As List(Of BaseClassData) = ObjectCreationManager.getObjectList(overViewType, RootNameSpace, False, True, False)
                 If Not oldCount = newol.Count Then
 
+                    Dim previousSelection As Object = datagridOverview.SelectedItem
                     ReSetOverview(newol)
+                    If Not IsNothing(previousSelection) AndAlso datagridOverview.Items.IndexOf(previousSelection) >= 0 Then
+                        datagridOverview.SelectedIndex = datagridOverview.Items.IndexOf(previousSelection)
+                    End If
                     scrlvwr.ScrollToVerticalOffset(scrlvwr.VerticalOffset - 1)
                 Else
                     RaiseEvent progressMessageEvent(New DBs.DataBaseManager.ProgressMessage With {.message = "Tabelle " & DataBaseManager.translateTableName(overViewType.Name.ToString, "") & " wurden vollständig geladen.", .current = newol.Count, .total = newol.Count})
