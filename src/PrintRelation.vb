@@ -300,7 +300,7 @@ Public Class PrintRelation : Inherits BaseClassData
         End Get
         Set(value As Integer?)
             If Not Object.Equals(_numberOfCopies, value) Then
-                _numberOfCopies = value
+                _numberOfCopies = If(value, 1)
 
                 OnPropertyChanged(Me, New PropertyChangedEventArgs("numberOfCopies"))
             End If
