@@ -128,6 +128,8 @@ Partial Public Class PrintManager
     ''' </summary>
     Public Shared Sub reloadPrintRelationsFromDB()
         ObjectCreationManager.getObjectList(GetType(PrintRelation), GalveToConfig.RootNameSpace, False, False, True)
+        isDataInitialized = False
+        _printRelationList = Nothing
         InitializeData()
     End Sub
 
@@ -350,12 +352,12 @@ Partial Public Class PrintManager
                                 For Each printername As String In PrinterSettings.InstalledPrinters
                                     If printername.ToUpper().Equals(PrinterPath.ToUpper()) Then
                                         LogManager.logDebug("Trying to set printer to " & printername, True, Nothing)
-                                        PrintDoc.PrinterSettings.PrinterName = PrinterPath
-                                        printReport.PrintOptions.PrinterName = PrinterPath
+                                        PrintDoc.PrinterSettings.PrinterName = printername
+                                        printReport.PrintOptions.PrinterName = printername
                                     End If
                                 Next
                             Catch s As SystemException
-                                LogManager.logError(ex, "Failed to do printer exception handling", True, True)
+                                LogManager.logError(s, "Failed to do printer exception handling", True, True)
                             End Try
 
                             ' A printer name still empty after the retry aborts. The outer catch
@@ -484,7 +486,7 @@ Partial Public Class PrintManager
                     If ReportType <> "" Then
                         printReport.SetParameterValue(par, ReportType)
                     Else
-                        printReport.SetParameterValue(par + 1, ReportTypeToken(PrintType.Print)) 'when no copy is found then it is a print -> addresse O
+                        printReport.SetParameterValue(par, ReportTypeToken(PrintType.Print)) 'when no copy is found then it is a print -> addresse O
                     End If
 
 
@@ -516,8 +518,8 @@ Partial Public Class PrintManager
                                     LogManager.logDebug("- " & PrinterName, True, Nothing)
                                     If PrinterName.ToUpper().Equals(PrinterPath.ToUpper()) Then
                                         LogManager.logDebug("Try setting printer to " & PrinterName, True, Nothing)
-                                        PrintDoc.PrinterSettings.PrinterName = PrinterPath
-                                        printReport.PrintOptions.PrinterName = PrinterPath
+                                        PrintDoc.PrinterSettings.PrinterName = PrinterName
+                                        printReport.PrintOptions.PrinterName = PrinterName
                                     End If
                                 Next
                             Catch s As SystemException
@@ -642,7 +644,7 @@ Partial Public Class PrintManager
             If String.IsNullOrEmpty(PrintRelationPath) Then
 
                 Dim documentPathname As ReportName = ReportName.TransportPrint
-                If [Enum].TryParse(Of ReportName)(documentName.ToString().Replace("Print", "PDF").Replace("PrintCopy", "PDF"), documentPathname) Then
+                If [Enum].TryParse(Of ReportName)(documentName.ToString().Replace("PrintCopy", "PDF").Replace("Print", "PDF"), documentPathname) Then
 
                     Dim relationPDF = getPrintRelation(documentPathname)
                     If Not IsNothing(relationPDF) AndAlso Not IsNothing(relationPDF.reportPath) Then
@@ -832,6 +834,7 @@ Partial Public Class PrintManager
     ''' fails or an error occurs.
     ''' </summary>
     Private Shared Function CreatePDF(documentName As ReportName, dataToPrint As Object, exportType As PDFExportType, Optional ByVal parArray() As Object = Nothing, Optional showFile As Boolean = False, Optional addParArrToBaseObjectParam As Boolean = False) As String
+        Dim printReport As ReportDocument = Nothing
         Try
 
             Dim usedPrintRelation As PrintRelation = getPrintRelation(documentName)
@@ -857,7 +860,7 @@ Partial Public Class PrintManager
 
             If Not String.IsNullOrEmpty(PrintRelationPath) AndAlso System.IO.File.Exists(PrintRelationPath) Then
 
-                Dim printReport As New ReportDocument()
+                printReport = New ReportDocument()
                 LogManager.logDebug("Loading report " & PrintRelationPath, True, Nothing)
                 printReport.Load(PrintRelationPath)
 
@@ -930,7 +933,7 @@ Partial Public Class PrintManager
                     Dim Rpt As PrintOutputController = New PrintOutputController
                     Rpt = printReport.ReportClientDocument.PrintOutputController
 
-                    PRO.JobTitle = reportTitle & "_" & lstObjectsToPrint.First.ID & "_" & DateTime.Now().ToString("yyyy-MM-dd_HHmm_ss_fff") & ".pdf"
+                    PRO.JobTitle = IO.Path.GetFileName(pdfFilepath)
 
 
                     If String.IsNullOrEmpty(PrinterPath) Then
@@ -989,8 +992,10 @@ Partial Public Class PrintManager
 
         Catch reportExc As CrystalDecisions.Shared.CrystalReportsException
             LogManager.logError(Nothing, "CrystalReports hat einen Fehler beim Erzeugen der PDF geworfen: " & reportExc.Message & Environment.NewLine & reportExc.StackTrace & Environment.NewLine & If(IsNothing(reportExc.InnerException), "", reportExc.InnerException.Message), True, True)
+            If Not IsNothing(printReport) Then printReport.Close()
         Catch e As Exception
             LogManager.logError(e, "PDF konnte nicht erzeugt werden. ", True, True)
+            If Not IsNothing(printReport) Then printReport.Close()
         End Try
         Return Nothing
 
