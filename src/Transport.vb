@@ -130,6 +130,7 @@ Public Class Transport : Inherits BaseClassData
         Set(value As Integer?)
             If Not Object.Equals(_plateID, value) Then
                 _plateID = value
+                _plate = Nothing
 
                 ' The plate object is not fetched here. Only its change notification is raised,
                 ' before the ID's.
