@@ -131,7 +131,11 @@ Partial Public Class UCAssignments
             Dim usersID As Integer? = getUsersIDFromCheckboxName(sender)
             If usersID IsNot Nothing Then
                 Dim user As Users = ACLManager.getUserObject(RootNameSpace, usersID)
-                Dim assignment As Assignment = baseObject.assignmentList.Find(Function(x) x.users.Equals(user))
+                If IsNothing(baseObject.assignmentList) Then
+                    LogManager.logError(Nothing, "assignmentList in UCAssignment is nothing. Can't change assignments")
+                    Exit Sub
+                End If
+                Dim assignment As Assignment = baseObject.assignmentList.Find(Function(x) If(IsNothing(x.users) = False, x.users.Equals(user), False))
                 If Not IsNothing(assignment) Then
                     baseObject.removeAssignment(assignment)
                 End If
@@ -161,7 +165,7 @@ Partial Public Class UCAssignments
         Next
         ' This drops the trailing "; ", e.g. "AB; CD; " becomes "AB; CD". An empty text stays
         ' empty.
-        If assignToText.Length > 3 Then
+        If assignToText.Length > 0 Then
             assignToText = assignToText.Remove(assignToText.Length - 2, 2)
         End If
         lblAssignedToName.Content = assignToText
