@@ -54,7 +54,7 @@ Inherits L0BasicTabContent
             If Not IsNothing(referencedType) Then
                 ' For plain number types a single ID of 0 counts as empty, so a 0 placeholder
                 ' hides the tile.
-                If referencedType Is GetType(Integer) OrElse referencedType Is GetType(Short) Then
+                If referencedType Is GetType(Integer) OrElse referencedType Is GetType(Long) Then
                     If referencedIDs.Count = 0 Then Return False
                     If referencedIDs.Count = 1 AndAlso referencedIDs.First = 0 Then Return False
                 End If
@@ -234,7 +234,7 @@ Inherits L0BasicTabContent
                 btnLink.Tag = ListToTabPageFilterConverter.convertToTabPageFilter(referencedIDs, referencedType, "TabPage=" & tabPageEntry)
                 GlobalWindow.OpenRelatedTabPage(btnLink, Nothing)
             ElseIf Not IsNothing(referencedType) AndAlso referencedObjects.Count = 0 Then
-                GlobalWindow.CreateTabContent(referencedType.Name.ToString, Nothing)
+                GlobalWindow.CreateTabContent(tabPageEntry, Nothing)
 
             End If
         Catch ex As Exception
@@ -248,7 +248,7 @@ Inherits L0BasicTabContent
     ''' the click does not bubble to parent controls.
     ''' </summary>
     Private Sub UCNotificiationWidget_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseDoubleClick, Me.MouseLeftButtonUp
-        openObjectLink()
+        If e.ClickCount = 1 Then openObjectLink()
         e.Handled = True
     End Sub
 
