@@ -20,6 +20,7 @@ Public Class UCRibbon
             Return _ribbonDesign
         End Get
         Set(value As RibbonColoring)
+            _ribbonDesign = value
             Dim bc As New BrushConverter
             ' Only Green sets brushes. Other values leave the current ones.
             Select Case value
