@@ -26,7 +26,7 @@ Public Class UCSearchBusinessDocument
         Get
             Try
                 ' The namespace is resolved once from an instance of the table's type. A failure
-                ' is swallowed and leaves it empty, so the next call tries again.
+                ' is logged and leaves it empty, so the next call tries again.
                 If String.IsNullOrEmpty(_rootNameSpace) Then
                     Dim tmpObjectType As Type = ObjectCreationManager.getTypeByTableName(_tableName)
                     If Not IsNothing(tmpObjectType) Then
@@ -37,6 +37,7 @@ Public Class UCSearchBusinessDocument
                     End If
                 End If
             Catch ex As Exception
+                LogManager.logError(ex, "Namespace der Tabelle " & _tableName & " konnte nicht ermittelt werden.")
             End Try
 
             Return _rootNameSpace
