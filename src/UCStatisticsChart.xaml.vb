@@ -46,7 +46,7 @@ Public Class UCStatisticsChart
                                                   .unit = unit,
                                                   .dataSeries = dataSeries})
 
-        createChartForDataSeries()
+        createChartForDataSeries(smallPreviewFormat)
     End Sub
     Private Sub filterChartByYear()
         Try
@@ -120,7 +120,7 @@ Public Class UCStatisticsChart
                         Dim dataSeries = _dataSeriesInfoList(series).dataSeries
                         'Create series
                         Dim dataSeriesChart As Windows.Forms.DataVisualization.Charting.Series = New Windows.Forms.DataVisualization.Charting.Series("series" & series) With {
-                                .Label = "Aufträge pro Monat",
+                                .Label = String.Empty,
                                 .BorderWidth = If(smallPreviewFormat = True, 2, 3),
                                 .ChartType = Windows.Forms.DataVisualization.Charting.SeriesChartType.Line,
                                 .Color = If(_lineColors.Count <= series, New System.Drawing.Color, _lineColors(series))}
@@ -196,7 +196,9 @@ Public Class UCStatisticsChart
                                 If IsDBNull(summaryRow(column)) Then
                                     summaryRow(column) = 0
                                 End If
-                                summaryRow(column) += itemRow.Item(column)
+                                If Not IsDBNull(itemRow.Item(column)) Then
+                                    summaryRow(column) += itemRow.Item(column)
+                                End If
                             Next
                         ElseIf Object.Equals(column.DataType, GetType(String)) AndAlso column.Caption = constDateColLabel Then
                             summaryRow(column) = "Summe"
