@@ -77,6 +77,7 @@ Public Class UCTabDashboard
     ''' </summary>
     Private stockRotScatterPlots As New Dictionary(Of ScatterPlot, MarkerPlot)
     Private inventoryValScatterPlots As New Dictionary(Of ScatterPlot, MarkerPlot)
+    Private inventoryValEuroScatterPlots As New Dictionary(Of ScatterPlot, MarkerPlot)
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         doInit()
         loadData()
@@ -491,6 +492,7 @@ ORDER BY 1 desc ".Replace("[SiteID]", GalveToConfig.SiteID)
     Private Sub plotInventoryValuationsInAmountToUI()
         Try
             Me.wpfPlotInventoryValutionAmount.Plot.Clear()
+            inventoryValScatterPlots.Clear()
             Me.wpfPlotInventoryValutionAmount.Plot.Palette = ScottPlot.Palette.OneHalf
             ' Grouping by every selected column only removes duplicate rows. Rows are sorted by
             ' date, oldest first, and that becomes the x order.
@@ -568,6 +570,7 @@ order by iv.ValuationDate"
     Private Sub plotInventoryValuationsInEuroToUI()
         Try
             Me.wpfPlotInventoryValutionEuro.Plot.Clear()
+            inventoryValEuroScatterPlots.Clear()
             Me.wpfPlotInventoryValutionEuro.Plot.Palette = ScottPlot.Palette.OneHalf
             Dim sqlQuery As String = "select iv.ValuationDate , m.Name as MaterialType, iv.TotalValue
 FROM InventoryValuation  as iv
@@ -623,7 +626,7 @@ order by iv.ValuationDate"
                     tmpMarkerPlot.IsVisible = False
 
                     Dim tmpScatterPlot As ScatterPlot = Me.wpfPlotInventoryValutionEuro.Plot.AddScatter(tmpValueDictionary.Keys.ToArray, tmpValueDictionary.Values.ToArray, lineWidth:=1.7, markerSize:=4, markerShape:=ScottPlot.MarkerShape.filledCircle, lineStyle:=ScottPlot.LineStyle.Solid, label:=tmpMaterialType)
-                    inventoryValScatterPlots.Add(tmpScatterPlot, tmpMarkerPlot)
+                    inventoryValEuroScatterPlots.Add(tmpScatterPlot, tmpMarkerPlot)
                 End If
             Next
             Me.wpfPlotInventoryValutionEuro.Plot.XAxis.DateTimeFormat(True)
@@ -684,6 +687,7 @@ order by iv.ValuationDate"
             Dim countSeries As Integer = 0
             ' When no location has weight, the chart stays cleared and nothing is added.
             If Not positionArray.Count > 0 Then
+                wpfPlotStockLocations.Refresh()
             Else
                 countSeries += 1
                 Dim currentRand As Random = New Random()
@@ -823,10 +827,10 @@ Order By SName asc"
             ' production and TEMP locations are counted.
             Dim sqlQuery As String = "SELECT a.ArticleID, a.Description, COUNT(p.plateID) as CountPlates, a.MinimumAmount, COUNT(*) as Amount
             FROM Article  as a
-            LEFT OUTER JOIN Plate as p on a.ArticleID = p.ArticleID
-            LEFT OUTER JOIN StockLocation as sl on p.StockLocationID = sl.StockLocationID
-            WHERE p.Archived = 0 AND p.Transport = 0 AND a.Archived = 0 AND sl.SiteID = " & GalveToConfig.SiteID & "
-                AND sl.ProductionLocation = 'false' AND sl.Name not like 'TEMP%'
+            LEFT OUTER JOIN (Plate as p INNER JOIN StockLocation as sl on p.StockLocationID = sl.StockLocationID
+                AND sl.SiteID = " & GalveToConfig.SiteID & " AND sl.ProductionLocation = 'false' AND sl.Name not like 'TEMP%')
+                on a.ArticleID = p.ArticleID AND p.Archived = 0 AND p.Transport = 0
+            WHERE a.Archived = 0
 			GROUP BY a.ArticleID, a.MinimumAmount, a.Description
             ORDER BY a.Description ASC"
             DataBaseManager.DBtoDataSet(sqlQuery, "SrcTable", GalveToConfig.RootNameSpace, GalveToConfig.ConnectionString, tmpDataSet)
@@ -859,6 +863,7 @@ Order By SName asc"
             Next
             Dim countSeries As Integer = 0
             If Not positionArray.Count > 0 Then
+                wpfPlotArticle.Refresh()
             Else
                 countSeries += 1
                 Dim currentRand As Random = New Random()
@@ -928,7 +933,7 @@ Order By SName asc"
             ElseIf tmpWpfPlot.Name = wpfPlotInventoryValutionAmount.Name Then
                 relevantPlotList = inventoryValScatterPlots
             ElseIf tmpWpfPlot.Name = wpfPlotInventoryValutionEuro.Name Then
-                relevantPlotList = inventoryValScatterPlots
+                relevantPlotList = inventoryValEuroScatterPlots
             Else
                 Exit Sub
             End If
