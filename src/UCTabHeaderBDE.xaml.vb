@@ -147,6 +147,10 @@ Public Class UCTabHeaderBDE
             End If
         End If
 
+        If IsNothing(parentTabPage) Then
+            Return False
+        End If
+
         'Die Tabpage ausblenden statt löschen
         parentTabPage.Visibility = Visibility.Collapsed
         ' Listeners identify the page by the TabItem's Tag, cast to String.
