@@ -15,6 +15,7 @@ Public Class UCTabInfo : Inherits L0BasicTabContent
     Private ReadOnly Property defaultRootNameSpace As String = ObjectCreationManager.defaultRootNameSpace
 
     Private Delegate Sub loadGUIContextDelegate()
+    Private ReadOnly aclInitializedHandler As ACLManager.ACLInitializedEventHandler = AddressOf refreshContent
 
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
@@ -27,9 +28,14 @@ Public Class UCTabInfo : Inherits L0BasicTabContent
         Else
             ' Subscribes before refreshing, so the refresh shows the "not initialised" placeholder
             ' now and runs again once the ACLs are ready.
-            AddHandler ACLManager.ACLInitialized, AddressOf refreshContent
+            RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
+            AddHandler ACLManager.ACLInitialized, aclInitializedHandler
             refreshContent()
         End If
+    End Sub
+
+    Private Sub Me_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
     End Sub
 
     Protected Overrides Sub refreshContent()
