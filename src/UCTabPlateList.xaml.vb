@@ -168,15 +168,15 @@ Partial Public Class UCTabPlateList
             End If
 
             If Not String.IsNullOrEmpty(txtFilterHeight.Text) Then
-                ' A comma is turned into a dot, so "1,5" goes into the SQL as 1.5. TryParse only
-                ' checks that the value is positive.
+                ' A comma is turned into a dot, so "1,5" goes into the SQL as 1.5. The parsed
+                ' number, not the raw text, goes into the SQL.
                 Dim tmp As String = txtFilterHeight.Text.Replace(",", ".")
                 If tmp.Length >= 1 Then
 
                     Dim tmpNumber As Decimal
-                    If Decimal.TryParse(tmp, tmpNumber) AndAlso tmpNumber > 0 Then
+                    If Decimal.TryParse(tmp, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, tmpNumber) AndAlso tmpNumber > 0 Then
 
-                        tmpQuery &= " AND plate.measuredZ = " & tmp
+                        tmpQuery &= " AND plate.measuredZ = " & tmpNumber.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Else
                         LogManager.logInfoMessageBox("Keine gültige Stärke ausgewählt: " & tmp, "Info",
                                                  True, True)
