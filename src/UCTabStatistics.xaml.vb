@@ -246,7 +246,7 @@ Public Class UCTabStatistics
                         ' Buttons whose name contains "All" open every distinct ID in the
                         ' statistics grid; the others open only the selected row.
                         If Not String.IsNullOrEmpty(sender.Name) AndAlso sender.Name.Contains("All") Then
-                            If CType(dataGrid.SelectedItem, DataRowView).Row.Table.Columns.Contains("stockLocationID") Then
+                            If CType(dataGrid.ItemsSource, DataView).Table.Columns.Contains("stockLocationID") Then
                                 ' getIDString returns a list such as
                                 ' ";stockLocationID=5;stockLocationID=7", which is appended to the
                                 ' tab tag.
@@ -262,7 +262,7 @@ Public Class UCTabStatistics
                         End If
                     Case ButtonTypeDranolor.OpenArticle 'open on related tab; displayed due to filters selection, check availability only
                         If Not String.IsNullOrEmpty(sender.Name) AndAlso sender.Name.Contains("All") Then
-                            If CType(dataGrid.SelectedItem, DataRowView).Row.Table.Columns.Contains("articleID") Then
+                            If CType(dataGrid.ItemsSource, DataView).Table.Columns.Contains("articleID") Then
                                 tempButton.Tag = "TabPage=Article" + getIDString("articleID")
                                 Me.OpenRelatedTabPage(tempButton, e)
                             Else
@@ -283,7 +283,7 @@ Public Class UCTabStatistics
                         End If
                     Case ButtonTypeDranolor.OpenPlate 'open on related tab; displayed due to filters selection, check availability only
                         If Not String.IsNullOrEmpty(sender.Name) AndAlso sender.Name.Contains("All") Then
-                            If CType(dataGrid.SelectedItem, DataRowView).Row.Table.Columns.Contains("plateID") Then
+                            If CType(dataGrid.ItemsSource, DataView).Table.Columns.Contains("plateID") Then
                                 tempButton.Tag = "TabPage=PlateList" + getIDString("plateID")
                                 Me.OpenRelatedTabPage(tempButton, e)
                             End If
@@ -997,7 +997,7 @@ allowedRead:
                         Not String.IsNullOrEmpty(tmpControl.Tag) Then
                         ' The cleaned value is written back into the box, so the user sees exactly
                         ' what was sent.
-                        tmpControl.Text = tmpControl.Text.Replace(",", ".").Trim
+                        tmpControl.Text = If(CStr(tmpControl.Tag).Contains("'" & PLACEHOLDER_TEXT & "'"), tmpControl.Text, tmpControl.Text.Replace(",", ".")).Trim
                         FilterString &= fillPlaceholder(tmpControl.Tag, tmpControl.Text) & ", "
                         Exit Sub
                     End If
@@ -1028,7 +1028,7 @@ allowedRead:
         End If
         Dim number As Decimal
         ' NumberStyles.Number under the invariant culture accepts "," as a thousands separator, so
-        ' "1,5" would parse as 15. This is why every caller turns a comma into a point first, so
+        ' "1,5" would parse as 15. This is why callers turn a comma into a point for unquoted templates, so
         ' "1,5" arrives as "1.5" and gives 1.5.
         If Decimal.TryParse(text, NumberStyles.Number, CultureInfo.InvariantCulture, number) Then
             Return template.Replace(PLACEHOLDER_TEXT, number.ToString(CultureInfo.InvariantCulture))
@@ -1321,6 +1321,8 @@ allowedRead:
                     sqlCommand &= " WHERE " + String.Join(" AND ", filtersToApply)
                     ' printFilter holds the same AND-joined text for print and preview.
                     Me.printFilter = String.Join(" AND ", filtersToApply)
+                Else
+                    Me.printFilter = ""
                 End If
 
                 'Apply OrderBy
@@ -1645,9 +1647,9 @@ formatApplied:
                                 AndAlso Not fi Is Me.cboOrderByColumn1 Then
                                 If TypeOf fi Is TextBox AndAlso Not String.IsNullOrEmpty(CType(fi, TextBox).Tag) Then
                                     If Not String.IsNullOrWhiteSpace(CType(fi, TextBox).Text) Then
-                                        CType(fi, TextBox).Text = CType(fi, TextBox).Text.Replace(",", ".").Trim
-                                        ' Reads the cleaned text written back to the box, with the
-                                        ' comma already turned into a point.
+                                        CType(fi, TextBox).Text = If(CStr(CType(fi, TextBox).Tag).Contains("'" & PLACEHOLDER_TEXT & "'"), CType(fi, TextBox).Text, CType(fi, TextBox).Text.Replace(",", ".")).Trim
+                                        ' Reads the cleaned text written back to the box, with a
+                                        ' comma already turned into a point for unquoted templates.
                                         filtersToApply.Add(fillPlaceholder(CType(fi, TextBox).Tag, CType(fi, TextBox).Text))
                                     Else
                                         CType(fi, TextBox).Text = ""
