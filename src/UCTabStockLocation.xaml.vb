@@ -345,6 +345,10 @@ Public Class UCTabStockLocation
                                    "                        Möchten Sie den Lagerort wiederherstellen?",
                        "Lagerort wiederherstellen",
                        MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+                    If IsNothing(oldsl) Then
+                        LogManager.logInfo("Benutzer hat keinen Lagerort ausgewählt.", True, True)
+                        Return
+                    End If
                     oldsl.BeginNestedEdit(oldsl, False, True, False)
                     oldsl.archived = False
 
@@ -402,6 +406,7 @@ Public Class UCTabStockLocation
     Public Function platesAssigned() As Integer
         Try
             Dim sl As StockLocation = dgStockLocation.SelectedItem
+            If IsNothing(sl) Then Return 0
 
             'Prüfen ob Lagerort Platten zugeordnet sind
             Dim sql2 As String = "SELECT StockLocation.StockLocationID FROM StockLocation JOIN Plate on plate.StockLocationID = StockLocation.StockLocationID WHERE plate.Archived = 0 AND StockLocation.StockLocationID = " & sl.stockLocationID
