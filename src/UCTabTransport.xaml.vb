@@ -189,12 +189,15 @@ Public Class UCTabTransport
                 Else
                     selectedTransports = dgTransport.SelectedItems.Cast(Of Transport).ToList
                 End If
+                If selectedTransports.Any(Function(x) x.targetSiteID <> selectedTransports.First.targetSiteID) Then
+                    logInfo("Die ausgewählten Transporte haben unterschiedliche Ziel-Standorte.", True, True)
+                    Exit Sub
+                End If
                 ' loadData returns early in edit mode, so filter events cannot replace the grid's
                 ' items while the dialog is open.
                 isEditMode = True 'Halte Neu Eingabe bis Ziellager ausgewählt ist
-                ' The dialog offers locations of the first selected transport's target site. Every
-                ' selected plate gets that one location, while siteID follows each transport's own
-                ' target.
+                ' The dialog offers locations of the first selected transport's target site. All
+                ' selected transports share that target site, so every plate gets that one location.
                 Dim winSelectStockLocationDialog As New WindowSelectStockLocation(selectedTransports.First.targetSiteID, False)
                 winSelectStockLocationDialog.ShowDialog()
                 isEditMode = False
@@ -270,6 +273,7 @@ Public Class UCTabTransport
                         currentTransport.BeginNestedEdit(currentTransport, False, True, False)
                         currentTransport.targetSiteID = selectedSite.siteID
                         If Not currentTransport.Save().GetValueOrDefault > 0 Then
+                            currentTransport.CancelEdit(currentTransport)
                             Throw New Exception("Transport-Datensatz konnte nicht erstellt werden.")
                         End If
                     Next
