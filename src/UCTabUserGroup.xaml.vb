@@ -226,7 +226,7 @@ Public Class UCTabUserGroup
             ' If the ACL data is not ready yet, loading waits for ACLInitialized instead.
             If ACLs.ACLManager.isACLInitialized(Configs.GalveToConfig.RootNameSpace) AndAlso needsInitialization Then
                 loadGroupsAndUsers()
-            Else
+            ElseIf Not ACLs.ACLManager.isACLInitialized(Configs.GalveToConfig.RootNameSpace) Then
                 AddHandler ACLs.ACLManager.ACLInitialized, AddressOf loadGroupsAndUsers
             End If
 
@@ -284,6 +284,7 @@ Public Class UCTabUserGroup
 
             'Get the TreeViewItem associated with the iterated object model
             Dim tvi2 As TreeViewItem = ic.ItemContainerGenerator.ContainerFromItem(i)
+            If tvi2 Is Nothing Then Continue For
 
             'Search in this user object models TreeViewItem
             tvi = FindTviFromObjectRecursive(tvi2, o)
@@ -713,7 +714,9 @@ Public Class UCTabUserGroup
 
     Private Sub btnCreateACLDescription_Click(sender As Object, e As RoutedEventArgs) Handles btnCreateACLDescription.Click
 
-        selectedACL.generateDescription()
+        If Not IsNothing(selectedACL) Then
+            selectedACL.generateDescription()
+        End If
     End Sub
 
     Private Sub btnGroupNew_Click(sender As Object, e As RoutedEventArgs) Handles btnGroupNew.Click
