@@ -15,6 +15,7 @@ Public Class UCTabUsers
     Private needsInitialization As Boolean = True
 
     Public Delegate Sub loadUsersDelegate()
+    Private ReadOnly aclInitializedHandler As ACLManager.ACLInitializedEventHandler = AddressOf loadUsersAndGroups
 
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
@@ -30,8 +31,13 @@ Public Class UCTabUsers
         If ACLManager.isACLInitialized(GalveToConfig.RootNameSpace) AndAlso needsInitialization Then
             loadUsersAndGroups()
         Else
-            AddHandler ACLManager.ACLInitialized, AddressOf loadUsersAndGroups
+            RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
+            AddHandler ACLManager.ACLInitialized, aclInitializedHandler
         End If
+    End Sub
+
+    Private Sub Me_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
     End Sub
 
     Private Sub loadUsersAndGroups()
@@ -73,9 +79,11 @@ Public Class UCTabUsers
 
     Protected Overrides Function BtnOverviewSave_Click(sender As Object, e As RoutedEventArgs) As Nullable(Of Integer)
         ' Contexts are reloaded only when the base save reports more than zero.
-        If MyBase.BtnOverviewSave_Click(sender, e) > 0 Then
+        Dim result As Nullable(Of Integer) = MyBase.BtnOverviewSave_Click(sender, e)
+        If result > 0 Then
             loadGUIContexts()
         End If
+        Return result
     End Function
 
     Private Sub loadGUIContexts()
