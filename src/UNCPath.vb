@@ -196,9 +196,9 @@ Public Class UNCPath
         Set(value As Integer?)
             If Not Equals(_UNCTypeID, value) Then
                 ' The field is stored before the lookup, because the UNCType setter writes the
-                ' loaded type's ID back into it. A negative ID clears the type. If the lookup
-                ' fails, the error is logged and the old type object stays in place.
-                _UNCTypeID = value
+                ' loaded type's ID back into it. A negative ID clears both the ID and the type. If
+                ' the lookup fails, the error is logged and the old type object stays in place.
+                _UNCTypeID = If(value < 0, Nothing, value)
                 Try
                     UNCType = If(_UNCTypeID < 0, Nothing, ObjectCreationManager.getObjectByID(_UNCTypeID, GetType(ObjectType), RootNameSpace, ObjectCreationManager.LoadSource.All, IsolationLevel.ReadCommitted))
                 Catch ex As Exception
