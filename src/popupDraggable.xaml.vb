@@ -26,6 +26,9 @@ Partial Public Class popupDraggable
 
         ' The content is detached before being re-parented, because an element can have only one
         ' logical parent.
+        If Child IsNot Nothing AndAlso Child Is thumb.Parent Then Exit Sub
+        Dim oldPanel = TryCast(thumb.Parent, Panel)
+        If oldPanel IsNot Nothing Then oldPanel.Children.Remove(thumb)
         Me.TrueChild = Me.Child
         Child = Nothing
         Dim myStackPanel As New StackPanel
