@@ -10,6 +10,7 @@ Partial Public Class windowEditMaterialType
     ''' Stays None when the window is closed through the title bar rather than OK or Cancel.
     ''' </summary>
     Private _result As MessageBoxResult
+    Private _existsCheckFailed As Boolean
     Private _materialType As MaterialType
 
     Public Sub New()
@@ -42,6 +43,7 @@ Partial Public Class windowEditMaterialType
     ''' </summary>
     Function materialTypeExists() As Boolean
         Dim sql As String
+        _existsCheckFailed = False
         Try
             ' if window is opened in edit mode no validation is needed because the name of the edited entity is allowed to be the same as the as now
             If Not IsNothing(_materialType) Then
@@ -60,7 +62,8 @@ Partial Public Class windowEditMaterialType
                 Return True
             End If
         Catch ex As Exception
-            LogManager.logError(Nothing, "Materialart existiert bereits.", True, True)
+            _existsCheckFailed = True
+            LogManager.logError(Nothing, "Prüfung auf vorhandene Materialart fehlgeschlagen: " & ex.Message, True, True)
             Return True
         End Try
         Return False
@@ -154,7 +157,7 @@ Partial Public Class windowEditMaterialType
 
         ' The duplicate check runs before any field is validated or written.
         If materialTypeExists() Then
-            LogManager.logInfoMessageBox("Materialart existiert bereits!", "Info", True, True)
+            If Not _existsCheckFailed Then LogManager.logInfoMessageBox("Materialart existiert bereits!", "Info", True, True)
             Exit Sub
         End If
 
