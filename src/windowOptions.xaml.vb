@@ -9,7 +9,7 @@ Public Class windowOptions
 
 #Region "Fields"
 
-    Private _configUC As UCUserGalveToConf
+    Private _configUC As BaseConfigUserControl
     Private RootNameSpace As String = GalveToConfig.RootNameSpace
 
 #End Region
