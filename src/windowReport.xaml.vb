@@ -71,7 +71,9 @@ Public Class windowReport
             If Not IsNothing(printReport) Then
                 crvPrintViewer.Owner = Me
                 _windowInteropH = New WindowInteropHelper(Me)
-                _windowInteropH.Owner = _windowInteropH.Handle
+                If Application.Current IsNot Nothing AndAlso Application.Current.MainWindow IsNot Nothing AndAlso Application.Current.MainWindow IsNot Me Then
+                    _windowInteropH.Owner = New WindowInteropHelper(Application.Current.MainWindow).Handle
+                End If
                 crvPrintViewer.ViewerCore.ReportSource = printReport
             End If
 
