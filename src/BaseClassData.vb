@@ -1410,7 +1410,8 @@ Public MustInherit Class BaseClassData
             'Speziell für Positionen
             If Not IsNothing(Me.positions) AndAlso Me.positions.Count > 0 Then
                 For Each item As BaseClassData In Me.positions
-                    AddHandler item.ObjectModified, AddressOf PropertyHasChanged
+                    RemoveHandler item.ObjectModified, AddressOf PositionHasChanged
+                    AddHandler item.ObjectModified, AddressOf PositionHasChanged
 
                 Next
             End If

@@ -104,7 +104,8 @@ Namespace ACLs
             For Each entry As ACL In ACLList
                 If entry.BeginNestedEdit(editedByObject, False, True, False) Then
                     listOfObjectsToEndEdit.Add(entry)
-                    AddHandler entry.ObjectModified, AddressOf PropertyHasChanged
+                    RemoveHandler entry.ObjectModified, AddressOf PositionHasChanged
+                    AddHandler entry.ObjectModified, AddressOf PositionHasChanged
                 End If
             Next
         End Sub
