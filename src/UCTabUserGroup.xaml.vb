@@ -500,7 +500,9 @@ Public Class UCTabUserGroup
                     Case ButtonTypeDranolor.OverviewCopy
                         ' The clone becomes baseObject. Its IDs are cleared below so that saving
                         ' creates new records. For example, "Admins" is saved as "Admins (Kopie)".
+                        Dim copySource As BaseClassData = baseObject
                         Me.SetBaseObject(Nothing, cloneObject:=True)
+                        If ReferenceEquals(copySource, baseObject) Then Exit Select
 
                         Dim g As ACLs.UserGroup = baseObject
                         g.name = g.name + " (Kopie)"

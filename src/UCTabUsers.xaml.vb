@@ -186,7 +186,9 @@ Public Class UCTabUsers
                     Case ButtonTypeDranolor.OverviewCopy
                         ' Nothing with cloneObject True also makes the override switch to the user
                         ' settings tab. The lines below treat Me.baseObject as the copy to edit.
+                        Dim copySource As BaseClassData = Me.baseObject
                         Me.SetBaseObject(Nothing, True, True)
+                        If ReferenceEquals(copySource, Me.baseObject) Then Exit Select
                         Dim user As Users = Me.baseObject
                         ' Marks the copy, e.g. surName "X" becomes "X (Kopie)".
                         user.windowsUserName &= " (Kopie)"
