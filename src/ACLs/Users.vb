@@ -382,7 +382,7 @@ Namespace ACLs
                 If IsNothing(_userToGroupAssignments) OrElse _userToGroupAssignments.Count = 0 Then
                     If usersID.HasValue Then
                         Try
-                            Dim _tempList As List(Of Assignment) = ObjectCreationManager.getListByFilter(usersID, "UsersID", GetType(Assignment), ObjectCreationManager.defaultRootNameSpace, False).Cast(Of Assignment).ToList
+                            Dim _tempList As List(Of Assignment) = ObjectCreationManager.getListByFilter(usersID, "UsersID", GetType(Assignment), Me.RootNameSpace, False).Cast(Of Assignment).ToList
                             _userToGroupAssignments = _tempList.FindAll(Function(x) Not IsNothing(x) AndAlso Not IsNothing(x.referencedObject) AndAlso Not IsNothing(x.assignmentType) AndAlso x.assignmentType.assignmentTypeEnum = AssignmentType.AssignmentTypes.AssignedToGroup AndAlso Not x.isDeleted)
                         Catch ex As Exception
                             logError(ex, "Error retrieving User-To-Group AssignmentList. ", True, True)
