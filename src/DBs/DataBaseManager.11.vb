@@ -192,6 +192,8 @@ Partial Public Class DataBaseManager
         Dim ConnectionString As String = DBDictionary(RootNameSpace).Config.ConnectionString
         Dim WiWaConnectionString As String = DBDictionary(RootNameSpace).Config.WiWaConnectionString
         Dim counter As Integer = 0
+        If String.IsNullOrEmpty(ConnectionString) Then ConnectionString = WiWaConnectionString
+        If String.IsNullOrEmpty(WiWaConnectionString) Then WiWaConnectionString = ConnectionString
 
         For Each query As queryStruct In specialQueries
             counter += 1

@@ -325,6 +325,8 @@ Partial Public Class DataBaseManager
                 Else
                     Dim dbConStringOnline As String = DBDictionary(RootNameSpace).Config.ConnectionString
                     Dim dbConStringOffline As String = DBDictionary(RootNameSpace).Config.WiWaConnectionString
+                    If String.IsNullOrEmpty(dbConStringOnline) Then dbConStringOnline = dbConStringOffline
+                    If String.IsNullOrEmpty(dbConStringOffline) Then dbConStringOffline = dbConStringOnline
                     Dim queryStruct = FindInQueryStructs(RootNameSpace, tableName)
                     Dim dbType As DataBaseType
                     ' When the query struct has no database type, it is looked up in the table

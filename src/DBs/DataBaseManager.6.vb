@@ -10,6 +10,7 @@ Namespace DBs
         Private Shared Sub DoTableList(ByVal RootNameSpace As String, ByVal tableList As List(Of queryStruct), Optional ByVal createLocal As Boolean = False, Optional ByRef targetDataset As DataSet = Nothing, Optional ByVal onlyOnline As Boolean = False, Optional ByVal useModifyTimeInsteadOfID As Boolean = False)
             Dim connStringAcc As String = DBDictionary.Item(RootNameSpace).Config.ConnectionString
             Dim connStringCloud As String = DBDictionary.Item(RootNameSpace).Config.WiWaConnectionString
+            If String.IsNullOrEmpty(connStringAcc) Then connStringAcc = connStringCloud
             Dim counter As Integer = 0
             For Each listItem In tableList
                 counter += 1
@@ -66,6 +67,7 @@ Namespace DBs
         Private Shared Function GetDataByID(ByVal RootNameSpace As String, ByVal tableInfo As queryStruct, ByVal ID As Integer, ByVal isoLevel As IsolationLevel) As DataSet
             Dim connStringAcc As String = DBDictionary.Item(RootNameSpace).Config.ConnectionString
             Dim connStringCloud As String = DBDictionary.Item(RootNameSpace).Config.WiWaConnectionString
+            If String.IsNullOrEmpty(connStringAcc) Then connStringAcc = connStringCloud
             Dim tableName As String = tableInfo.tableName
             If String.IsNullOrEmpty(tableInfo.dataSetTableName) = False And String.IsNullOrEmpty(tableName) = True Then
                 tableName = tableInfo.dataSetTableName
@@ -118,6 +120,7 @@ Namespace DBs
         Private Shared Function GetDataByRowFilter(ByVal RootNameSpace As String, ByVal tableInfo As queryStruct, ByVal rowFilter As String, Optional ByVal offset As Integer = 0, Optional ByVal fetchNext As Integer = 0, Optional ByVal isoLevel As Data.IsolationLevel = Data.IsolationLevel.ReadCommitted) As DataSet
             Dim connStringAcc As String = DBDictionary.Item(RootNameSpace).Config.ConnectionString
             Dim connStringCloud As String = DBDictionary.Item(RootNameSpace).Config.WiWaConnectionString
+            If String.IsNullOrEmpty(connStringAcc) Then connStringAcc = connStringCloud
             Dim tableName As String = tableInfo.tableName
             If String.IsNullOrEmpty(tableInfo.dataSetTableName) = False Then
                 tableName = tableInfo.dataSetTableName
