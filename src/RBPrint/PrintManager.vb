@@ -523,7 +523,7 @@ Partial Public Class PrintManager
                                     End If
                                 Next
                             Catch s As SystemException
-                                LogManager.logError(ex, "Failed to do printer exception handling", True, True)
+                                LogManager.logError(s, "Failed to do printer exception handling", True, True)
                             End Try
 
                             If String.IsNullOrEmpty(PrintDoc.PrinterSettings.PrinterName) Then
@@ -596,6 +596,7 @@ Partial Public Class PrintManager
         End If
 
         Dim lstObjectsToPrint As List(Of BaseClassData) = Nothing
+        Dim printReport As ReportDocument = Nothing
         Try
             lstObjectsToPrint = getObjectListFromParameter(dataToPrint)
             If lstObjectsToPrint.Count = 0 Then
@@ -669,7 +670,7 @@ Partial Public Class PrintManager
             ' token still comes from the requested name even when the PDF report is used.
             If Not String.IsNullOrEmpty(PrintRelationPath) AndAlso System.IO.File.Exists(PrintRelationPath) Then
 
-                Dim printReport = New ReportDocument()
+                printReport = New ReportDocument()
                 printReport.Load(PrintRelationPath)
                 setDataBase(printReport, DataBaseManager.DataBaseType.Standard, lstObjectsToPrint.First.RootNameSpace)
 
@@ -717,12 +718,12 @@ Partial Public Class PrintManager
                                     LogManager.logDebug(" - " & printername, True, Nothing)
                                     If printername.ToUpper().Equals(PrinterPath.ToUpper()) Then
                                         LogManager.logDebug("Try setting printer to " & printername, True, Nothing)
-                                        PrintDoc.PrinterSettings.PrinterName = PrinterPath
-                                        printReport.PrintOptions.PrinterName = PrinterPath
+                                        PrintDoc.PrinterSettings.PrinterName = printername
+                                        printReport.PrintOptions.PrinterName = printername
                                     End If
                                 Next
                             Catch s As SystemException
-                                LogManager.logError(ex, "Failed to do printer exception handling", True, True)
+                                LogManager.logError(s, "Failed to do printer exception handling", True, True)
                             End Try
 
                             ' Unlike printing, the preview does not throw here and falls back to
@@ -751,6 +752,7 @@ Partial Public Class PrintManager
             End If
         Catch e As Exception
             LogManager.logError(e, "Vorschaudruck " & If(Not IsNothing(lstObjectsToPrint) AndAlso lstObjectsToPrint.Count > 0, " für " + CStr(lstObjectsToPrint.Count) + " Dokumente vom Typ " + lstObjectsToPrint.First.GetType.Name, "") & " konnte nicht erstellt werden.", True, True)
+            If Not IsNothing(printReport) Then printReport.Close()
         End Try
 
         Return False
