@@ -49,9 +49,12 @@ Public Class windowEditStockLocation
         Me.ShowDialog()
     End Sub
 
+    Private _existsCheckFailed As Boolean
+
     ' Durchsucht die Tabelle des Lagerorts nach dem Namen, wenn da Lagerort existiert, ist die Rückgabe TRUE, sonst false
     ' Wird benötigt, um einen Lagerort nicht zweimal hinzuzufügen
     Public Function stockLocationExists() As Boolean
+        _existsCheckFailed = False
         Try
             ' The input is trimmed of spaces, uppercased and has single quotes doubled before
             ' going into the SQL text, e.g. " lager 1 " becomes 'LAGER 1'.
@@ -61,8 +64,9 @@ Public Class windowEditStockLocation
             Dim stockLocations As List(Of StockLocation) = ObjectCreationManager.GetObjectsByQuery(GetType(StockLocation), query, Configs.GalveToConfig.RootNameSpace, "", IsolationLevel.ReadCommitted).Cast(Of StockLocation).ToList
             ' In edit mode the edited location itself does not count as a duplicate.
             Return stockLocations.Where(Function(x) IsNothing(Me.stockLocation) OrElse x.ID <> Me.stockLocation.ID).Count > 0
-        Catch
-            LogManager.logInfo("StockLocationExists Error", True, True)
+        Catch ex As Exception
+            _existsCheckFailed = True
+            LogManager.logError(ex, "Prüfung auf vorhandenen Stellplatz fehlgeschlagen.", True, True)
 
         End Try
         ' Reached only when the query failed. The name then counts as taken, so nothing is saved.
@@ -154,6 +158,7 @@ Public Class windowEditStockLocation
 
         'Prüfen, dass Stellplatz nicht schon existiert
         If stockLocationExists() Then
+            If _existsCheckFailed Then Return
             ' The window closes before the message appears, and result keeps its default value.
             LogManager.logInfo("Stellplatzname bereits vergeben.", True, True)
             Me.closeWindow()
