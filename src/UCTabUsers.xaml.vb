@@ -58,7 +58,7 @@ Public Class UCTabUsers
 
             'ActualizeFilter einmalig beim Programmstart, auch wenn die Daten noch nicht initialisert sind
             If IsNothing(lboxAllGroups) OrElse lboxAllGroups.Items.Count <= 0 Then
-                AddHandler txtSearchGroup.KeyDown, AddressOf TxtSearchtext_KeyDown
+                AddHandler txtSearchGroup.KeyUp, AddressOf TxtSearchtext_KeyDown
                 AddHandler btnClearGroupSearch.Click, AddressOf Me.BtnLeftNavClearSearch_Click
 
                 'Filtern nach aktuellem User
