@@ -1579,8 +1579,8 @@ Public MustInherit Class L3DranoLorTabContent
 
     Protected Function storeDataGridDimensions() As Boolean
         Try
-            storeDataGridDimensionsForDataGrid(Me.datagridOverview, "Overview")
-            storeDataGridDimensionsForDataGrid(Me.datagridPositionsEdit, "Positions")
+            Return storeDataGridDimensionsForDataGrid(Me.datagridOverview, "Overview") And
+                storeDataGridDimensionsForDataGrid(Me.datagridPositionsEdit, "Positions")
         Catch e As Exception
             LogManager.logError(e, "Failed to store DataGrid Dimensions", True, True)
         End Try
