@@ -144,7 +144,7 @@ Public Class PrintRelation : Inherits BaseClassData
         End Get
         Set(value As Integer?)
             If Not Object.Equals(_printerPathID, value) Then
-                _printerPathID = value
+                _printerPathID = If(value < 0, Nothing, value)
 
                 Try
                     ' A negative ID clears the path without a lookup. A null ID does not compare
@@ -195,7 +195,7 @@ Public Class PrintRelation : Inherits BaseClassData
         End Get
         Set(value As Integer?)
             If Not Object.Equals(_reportPathID, value) Then
-                _reportPathID = value
+                _reportPathID = If(value < 0, Nothing, value)
 
                 Try
                     ' Same rules as printerPathID: a negative ID clears the report, a lookup

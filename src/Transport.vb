@@ -174,7 +174,7 @@ Public Class Transport : Inherits BaseClassData
         End Get
         Set(value As Integer?)
             If Not Object.Equals(_originSiteID, value) Then
-                _originSiteID = value
+                _originSiteID = If(value < 0, Nothing, value)
 
                 ' Views are notified before the site is loaded. Loading then goes through
                 ' originSite, which may raise originSiteID again with the loaded site's ID.
@@ -223,7 +223,7 @@ Public Class Transport : Inherits BaseClassData
         End Get
         Set(value As Integer?)
             If Not Object.Equals(_targetSiteID, value) Then
-                _targetSiteID = value
+                _targetSiteID = If(value < 0, Nothing, value)
 
                 OnPropertyChanged(Me, New PropertyChangedEventArgs("targetSiteID"))
 
