@@ -166,6 +166,10 @@ Public Class AclTests
         Assert.DoesNotContain(newGroup, member.assignedGroupList)
         Assert.False(member.removeUserFromGroup(group(1)))
         Assert.Contains(group(1), member.assignedGroupList)
+        ' A new user, as the users page puts it into the default group.
+        Dim fresh As New Users(True) With {.RootNameSpace = RNS, .surName = "Neu", .windowsUserName = "acl.neu"}
+        Assert.True(fresh.addUserToGroup(group(1)))
+        Assert.Contains(group(1), fresh.assignedGroupList)
     End Sub
 
     <Fact>

@@ -67,6 +67,8 @@ Public Class ArticleTests
     Public Sub UnderMinimumAmountComparesThePlatesInStockWithTheMinimum()
         ' Without a minimum there is no check, and no count is read.
         Assert.False(article(623).amountUnderMinimumAmount)
+        ' A new article has no plates yet.
+        Assert.True(New Article(True) With {.minimumAmount = 5}.amountUnderMinimumAmount)
         ' amountPlates counts with SQL on the server; the test gives the count it would read.
         Dim a As Article = article(621)
         Dim count As FieldInfo = GetType(Article).GetField("_amountPlate", BindingFlags.Instance Or BindingFlags.NonPublic)

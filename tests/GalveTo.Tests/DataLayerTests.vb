@@ -60,6 +60,34 @@ Public Class DataLayerTests
         Dim delete As SqlCommand = BaseDB.BuildDeleteCommand(s)
         Assert.Equal("DELETE FROM [dbo].Site WHERE SiteID = @SiteID", delete.CommandText)
         Assert.Equal(3, parameters(delete)("@SiteID"))
+
+        ' An extra field table's key is not written by its UPDATE, also where it is the last column.
+        Dim extra As New DataTable("Order_Extra")
+        extra.Columns.Add("A", GetType(String))
+        extra.Columns.Add("ExtraKey", GetType(Integer))
+        extra.PrimaryKey = {extra.Columns("ExtraKey")}
+        Dim commands As DataTable = DataBaseManager.GetExtraFieldCommands(extra, "Order_Extra", "GalveTo")
+        Assert.Equal("UPDATE Order_Extra SET A = {0} WHERE ExtraKey = {1}", CStr(commands.Select("CommandType = 'Update'")(0)("CommandText")))
+    End Sub
+
+    <Fact>
+    Public Sub ASecondDatabaseTableIsReadThroughTheMainConnectionWhileItsOwnIsEmpty()
+        TestData.Prepare()
+        Dim db As BaseDB = CType(DataBaseManager.DataBase("GalveTo"), BaseDB)
+        Dim wiwa As String = Configs.GalveToConfig.WiWaConnectionString
+        Dim wiwaList As New DataTable("TableList_WiWa")
+        wiwaList.Columns.Add("TABLE_NAME", GetType(String))
+        wiwaList.Rows.Add("InventoryValuation")
+        db.dsData.Tables.Add(wiwaList)
+        Configs.GalveToConfig.WiWaConnectionString = ""
+        Try
+            Dim t As DataTable = CType(DataBaseManager.DataBase("GalveTo").getTable("InventoryValuation"), DataTable)
+            Assert.True(t.Columns.Contains("InventoryValuationID"))
+        Finally
+            Configs.GalveToConfig.WiWaConnectionString = wiwa
+            db.dsData.Tables.Remove(wiwaList)
+            If db.dsData.Tables.Contains("InventoryValuation") Then db.dsData.Tables.Remove("InventoryValuation")
+        End Try
     End Sub
 
     <Fact>

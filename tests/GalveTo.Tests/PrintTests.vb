@@ -72,6 +72,11 @@ Public Class PrintTests
             Assert.Contains("UserTransport.rpt)", pdf)
             Assert.Contains("(Parameter 0: 2)", pdf)
             Assert.DoesNotContain("Transport.rpt)", pdf.Replace("UserTransport.rpt)", ""))
+
+            ' A relation stored later counts once the relations are read again.
+            TestData.AddRow("PrintRelation", "PrintRelationID", 703, "UsersID", 700, "ReportPathID", 700, "PrinterPathID", 701, "NumberOfCopies", 1)
+            PrintManager.reloadPrintRelationsFromDB()
+            Assert.Equal({700, 701, 703}, PrintManager.getPrintRelations(ReportName.TransportPDF).Select(Function(r) r.ID.Value).OrderBy(Function(i) i))
         Finally
             setPrintUser(Nothing)
         End Try
