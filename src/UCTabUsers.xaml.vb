@@ -15,6 +15,7 @@ Public Class UCTabUsers
     Private needsInitialization As Boolean = True
 
     Public Delegate Sub loadUsersDelegate()
+    Private ReadOnly aclInitializedHandler As ACLManager.ACLInitializedEventHandler = AddressOf loadUsersAndGroups
 
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
@@ -30,8 +31,13 @@ Public Class UCTabUsers
         If ACLManager.isACLInitialized(GalveToConfig.RootNameSpace) AndAlso needsInitialization Then
             loadUsersAndGroups()
         Else
-            AddHandler ACLManager.ACLInitialized, AddressOf loadUsersAndGroups
+            RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
+            AddHandler ACLManager.ACLInitialized, aclInitializedHandler
         End If
+    End Sub
+
+    Private Sub Me_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ACLManager.ACLInitialized, aclInitializedHandler
     End Sub
 
     Private Sub loadUsersAndGroups()
@@ -52,7 +58,7 @@ Public Class UCTabUsers
 
             'ActualizeFilter einmalig beim Programmstart, auch wenn die Daten noch nicht initialisert sind
             If IsNothing(lboxAllGroups) OrElse lboxAllGroups.Items.Count <= 0 Then
-                AddHandler txtSearchGroup.KeyDown, AddressOf TxtSearchtext_KeyDown
+                AddHandler txtSearchGroup.KeyUp, AddressOf TxtSearchtext_KeyDown
                 AddHandler btnClearGroupSearch.Click, AddressOf Me.BtnLeftNavClearSearch_Click
 
                 'Filtern nach aktuellem User
@@ -73,9 +79,11 @@ Public Class UCTabUsers
 
     Protected Overrides Function BtnOverviewSave_Click(sender As Object, e As RoutedEventArgs) As Nullable(Of Integer)
         ' Contexts are reloaded only when the base save reports more than zero.
-        If MyBase.BtnOverviewSave_Click(sender, e) > 0 Then
+        Dim result As Nullable(Of Integer) = MyBase.BtnOverviewSave_Click(sender, e)
+        If result > 0 Then
             loadGUIContexts()
         End If
+        Return result
     End Function
 
     Private Sub loadGUIContexts()
@@ -178,7 +186,9 @@ Public Class UCTabUsers
                     Case ButtonTypeDranolor.OverviewCopy
                         ' Nothing with cloneObject True also makes the override switch to the user
                         ' settings tab. The lines below treat Me.baseObject as the copy to edit.
+                        Dim copySource As BaseClassData = Me.baseObject
                         Me.SetBaseObject(Nothing, True, True)
+                        If ReferenceEquals(copySource, Me.baseObject) Then Exit Select
                         Dim user As Users = Me.baseObject
                         ' Marks the copy, e.g. surName "X" becomes "X (Kopie)".
                         user.windowsUserName &= " (Kopie)"

@@ -104,7 +104,8 @@ Namespace ACLs
             For Each entry As ACL In ACLList
                 If entry.BeginNestedEdit(editedByObject, False, True, False) Then
                     listOfObjectsToEndEdit.Add(entry)
-                    AddHandler entry.ObjectModified, AddressOf PropertyHasChanged
+                    RemoveHandler entry.ObjectModified, AddressOf PositionHasChanged
+                    AddHandler entry.ObjectModified, AddressOf PositionHasChanged
                 End If
             Next
         End Sub
@@ -381,7 +382,7 @@ Namespace ACLs
                 If IsNothing(_userToGroupAssignments) OrElse _userToGroupAssignments.Count = 0 Then
                     If usersID.HasValue Then
                         Try
-                            Dim _tempList As List(Of Assignment) = ObjectCreationManager.getListByFilter(usersID, "UsersID", GetType(Assignment), ObjectCreationManager.defaultRootNameSpace, False).Cast(Of Assignment).ToList
+                            Dim _tempList As List(Of Assignment) = ObjectCreationManager.getListByFilter(usersID, "UsersID", GetType(Assignment), Me.RootNameSpace, False).Cast(Of Assignment).ToList
                             _userToGroupAssignments = _tempList.FindAll(Function(x) Not IsNothing(x) AndAlso Not IsNothing(x.referencedObject) AndAlso Not IsNothing(x.assignmentType) AndAlso x.assignmentType.assignmentTypeEnum = AssignmentType.AssignmentTypes.AssignedToGroup AndAlso Not x.isDeleted)
                         Catch ex As Exception
                             logError(ex, "Error retrieving User-To-Group AssignmentList. ", True, True)
@@ -438,7 +439,7 @@ Namespace ACLs
             ' A group the user already has is not added again, and the call returns False.
             If Not isUserAssignedToGroup(assignmentToGroup) Then
                 Try
-                    _userToGroupAssignments.Add(assignmentToGroup)
+                    userToGroupAssignments.Add(assignmentToGroup)
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("userToGroupAssignments"))
                     OnPropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("assignedGroupList"))
                     Return True
