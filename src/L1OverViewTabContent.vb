@@ -352,7 +352,7 @@ DependencyProperty.Register(name:="overViewEditMode",
         End Try
     End Sub
 
-    Public Property detailEditMode As Boolean '#2290
+    Public Property detailEditMode As Boolean
         Get
             Return GetValue(detailEditModeProperty)
         End Get

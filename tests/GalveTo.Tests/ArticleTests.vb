@@ -4,7 +4,7 @@ Imports GalveTo
 Imports GalveTo.DBs
 
 ''' <summary>
-''' The article page (issue 12), without WPF: the steps of windowEditArticle, UCTabArticle and
+''' The article page, without WPF: the steps of windowEditArticle, UCTabArticle and
 ''' windowStockUpdate taken on the records, and the write command the object writer sends for them
 ''' (no server here). Rows: material type 621, articles 621-623, stock location 621 (site 2).
 ''' </summary>

@@ -3,7 +3,7 @@ Imports GalveTo
 Imports GalveTo.DBs
 
 ''' <summary>
-''' The records (issue 5) as the screens use them: built from the data layer's rows and read back with
+''' The records as the screens use them: built from the data layer's rows and read back with
 ''' their references, the equality rule for editing several plates at once, the Error texts that stop
 ''' Save, Save going through the database class, and a copy for a new record losing its ID.
 ''' Rows use the IDs 200-299.

@@ -3,7 +3,7 @@ Imports GalveTo
 Imports GalveTo.DBs
 
 ''' <summary>
-''' Stock locations and material types (issue 10), without WPF: the steps of windowEditStockLocation,
+''' Stock locations and material types, without WPF: the steps of windowEditStockLocation,
 ''' UCTabStockLocation, windowEditMaterialType and UCTabMaterialList taken on the records, and the
 ''' write command the object writer sends for them (no server here). Rows: stock location 611,
 ''' material type 611.

@@ -3,7 +3,7 @@ Imports GalveTo
 Imports GalveTo.DBs
 
 ''' <summary>
-''' The plate jobs of the stock, plate list and production pages (issue 9), without WPF: the steps of
+''' The plate jobs of the stock, plate list and production pages, without WPF: the steps of
 ''' BaseTabGalveTo, windowReservePlate, windowChangeStockLocation and windowReturnPlate taken on the
 ''' records, and the write command the object writer sends for them (no server here, so the write
 ''' itself is not run). Rows: stock location 601 (site 1), production location 602 (site 1),
