@@ -361,13 +361,7 @@ Public MustInherit Class BaseTabGalveTo
 
         Catch ex As Exception
             LogManager.logError(ex, "Fehlgeschlagen: Reservierung löschen.", True, True)
-            If Not IsNothing(plateList) Then
-                For Each pl As Plate In plateList
-                    If pl.editMode Then
-                        pl.CancelEdit(pl)
-                    End If
-                Next
-            End If
+            cancelEditOfPlates(plateList)
 
         Finally
             Me.isEditMode = False
@@ -532,18 +526,25 @@ Public MustInherit Class BaseTabGalveTo
             LogManager.logError(ex, "Platte " & deletedString & " fehlgeschlagen", True, True)
         Finally
             'Reset Edit
-            If Not IsNothing(plateList) Then
-                ' The Finally runs on every exit, early returns included, and rolls back any plate
-                ' still in edit mode.
-                For Each plate As Plate In plateList
-                    If plate.editMode Then
-                        plate.CancelEdit(plate)
-                    End If
-                Next
-            End If
+            ' The Finally runs on every exit, early returns included, and rolls back any plate
+            ' still in edit mode.
+            cancelEditOfPlates(plateList)
         End Try
         Return False
     End Function
+
+    ''' <summary>
+    ''' Cancels the edit of every plate of the list that is still in edit mode.
+    ''' </summary>
+    Private Shared Sub cancelEditOfPlates(plateList As List(Of Plate))
+        If Not IsNothing(plateList) Then
+            For Each plate As Plate In plateList
+                If plate.editMode Then
+                    plate.CancelEdit(plate)
+                End If
+            Next
+        End If
+    End Sub
 
     Protected Function transferInTransport() As Boolean
 
