@@ -53,17 +53,19 @@ Public Class ACLController
         If Not ACLForGroups.ContainsKey(RNS) Then ACLForGroups.Add(RNS, New AccessControlList)
         AccessControlListAdapter.Load(ACLForGroups(RNS), ACLListAll.FindAll(Function(x) x.RootNameSpace = RNS AndAlso x.isUserACL = False AndAlso x.isInactive = False AndAlso x.isDeleted = False))
 
-        ' Set only after both lists have been loaded.
+        ' Set only after both lists have been loaded. Cached answers from the old rules are dropped.
         _isInitialized(RNS) = True
+        If RNS = ObjectCreationManager.defaultRootNameSpace Then grantedFunctionals.Clear()
 
     End Sub
 
     ''' <summary>
     ''' Caches results for functional resources by operation, then resource, and only in the default
-    ''' RNS. The key holds no user, so the first stored result for a pair is returned for every
-    ''' user. Entries are never removed here, so later rule changes are not seen for cached pairs.
+    ''' RNS. The results are those of the user in grantedFunctionalsUserID; another current user, or
+    ''' reloaded rules (initialize), empty the cache.
     ''' </summary>
     Shared grantedFunctionals As New Dictionary(Of ACLs.ACLOperation.ACLOperationType, Dictionary(Of ACLResource.ACLFunctionalResource, Boolean))
+    Shared grantedFunctionalsUserID As Integer?
 
     Public Shared Function IsGranted(operation As ACLOperation.ACLOperationType, resource As String) As Boolean
         Return IsGranted(operation, resource, Configs.GalveToConfig.RootNameSpace)
@@ -86,7 +88,12 @@ Public Class ACLController
 
             If String.IsNullOrEmpty(RNS) Then RNS = ObjectCreationManager.defaultRootNameSpace
             Dim result As Boolean
+            Dim currentUser As Users = ACLManager.getCurrentUser(RNS)
             If RNS = ObjectCreationManager.defaultRootNameSpace Then
+                If Not Nullable.Equals(grantedFunctionalsUserID, currentUser.ID) Then
+                    grantedFunctionals.Clear()
+                    grantedFunctionalsUserID = currentUser.ID
+                End If
                 'code for default RNS ( if ACL unit initialized ) with caching
                 If Not grantedFunctionals.ContainsKey(operation) Then
                     grantedFunctionals.Add(operation, New Dictionary(Of ACLResource.ACLFunctionalResource, Boolean))
@@ -98,7 +105,7 @@ Public Class ACLController
                 End If
             End If
 
-            result = IsGranted(ACLManager.getCurrentUser(RNS), operation, resource.ToString(), RNS)
+            result = IsGranted(currentUser, operation, resource.ToString(), RNS)
 
             ' Stores a result only once the RNS is initialized, so a denial caused by a failed
             ' load is not kept. grantedFunctionals(operation) exists here because the default-RNS

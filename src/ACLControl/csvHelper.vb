@@ -54,14 +54,14 @@ Public Class CsvHelper
                             ' Beginning of field
                             ' position at start of field (first nonwhite character)
                             If chFieldSeparator <> CsvControlChars.Tab Then
-                                While Char.IsWhiteSpace(line(iPos))
+                                While iPos < line.Length AndAlso Char.IsWhiteSpace(line(iPos))
                                     iPos += 1
                                 End While
                             Else
                                 ' Tab counts as whitespace, so with a tab separator it must stop
                                 ' the skip. Otherwise an empty field would be swallowed together
                                 ' with its separator.
-                                While (line(iPos) <> CsvControlChars.Tab) AndAlso Char.IsWhiteSpace(line(iPos))
+                                While iPos < line.Length AndAlso (line(iPos) <> CsvControlChars.Tab) AndAlso Char.IsWhiteSpace(line(iPos))
                                     iPos += 1
                                 End While
                             End If

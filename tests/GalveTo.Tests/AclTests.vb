@@ -6,14 +6,14 @@ Imports Op = GalveTo.ACLs.ACLOperation.ACLOperationType
 
 ''' <summary>
 ''' Permissions: ACL entries from the offline snapshot, read by ACLController as the screens ask it;
-''' group membership of users and groups; the Error rules of Users and UserGroup. IDs 300-399.
+''' group membership of users and groups; the Error rules of Users and UserGroup; the CSV reader. IDs 300-399.
 ''' </summary>
 Public Class AclTests
     Private Shared ReadOnly RNS As String = GalveToConfig.RootNameSpace
     Private Shared ReadOnly rowsLock As New Object
     Private Shared rowsAdded As Boolean = False
 
-    ' Users 301-309, groups 311-316, operations 321-324, resources 331-334, assignments 351-358, ACL entries 361-371;
+    ' Users 301-309, groups 311-316, operations 321-324, resources 331-335, assignments 351-358, ACL entries 361-372;
     ' from the schema script's seed: group 1 Default, assignment type 1 AssignedToGroup, the SuperAdmin rule and user 1's
     ' membership of SuperAdmin (user 1 itself is added here, as the script takes its name from the server).
     Private Shared Sub Prepare()
@@ -32,7 +32,7 @@ Public Class AclTests
             For Each o In {New Object() {321, "Read"}, New Object() {322, "Edit"}, New Object() {323, "Delete"}, New Object() {324, "Any"}}
                 TestData.AddRow("ACLOperation", "ACLOperationID", o(0), "Name", o(1))
             Next
-            For Each r In {New Object() {331, "Plate"}, New Object() {332, "Transport"}, New Object() {333, "ANY"}, New Object() {334, "MaterialType"}}
+            For Each r In {New Object() {331, "Plate"}, New Object() {332, "Transport"}, New Object() {333, "ANY"}, New Object() {334, "MaterialType"}, New Object() {335, "Cost"}}
                 TestData.AddRow("ACLResource", "ACLResourceID", r(0), "Name", r(1))
             Next
             ' user -> group
@@ -73,6 +73,11 @@ Public Class AclTests
         Prepare()
         Assert.True(ACLController.IsGranted(Op.Read, "Plate"))
         Assert.False(ACLController.IsGranted(Op.Edit, "Plate"))
+        ' A functional resource's answer is kept until the rules are read again.
+        Assert.False(ACLController.IsGranted(Op.Read, ACLResource.ACLFunctionalResource.Cost, RNS))
+        TestData.AddRow("ACL", "ACLID", 372, "ACLOperationID", 321, "ACLResourceID", 335, "UsersID", 309, "IsUserACL", True, "IsDenied", False, "IsInactive", False)
+        ACLController.initialize(RNS)
+        Assert.True(ACLController.IsGranted(Op.Read, ACLResource.ACLFunctionalResource.Cost, RNS))
         GalveToConfig.isDefaultConfig = True
         Try
             Assert.False(ACLController.IsGranted(Op.Read, "Plate"))
@@ -208,5 +213,13 @@ Public Class AclTests
         Assert.Contains("(ID: 311)", New UserGroup(True) With {.RootNameSpace = RNS, .name = "Acl Lager"}.Error)
         Assert.Equal("", New UserGroup(True) With {.RootNameSpace = RNS, .name = "Acl Neu"}.Error)
         Assert.Equal("", group(311).Error)
+    End Sub
+
+    <Fact>
+    Public Sub ACsvLineEndingInSpacesAndALineOfSpacesAreRead()
+        Dim text As String = "Name,Wert" & vbCrLf & "a, " & vbCrLf & "   " & vbCrLf & "b,2"
+        Dim t As DataTable = New CsvHelper().Read(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(text)), System.Text.Encoding.UTF8)
+        Assert.Equal("a||b", String.Join("|", t.Rows.Cast(Of DataRow).Select(Function(r) r("Name").ToString)))
+        Assert.Equal("2", t.Rows(2)("Wert"))
     End Sub
 End Class
