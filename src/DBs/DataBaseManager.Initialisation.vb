@@ -119,7 +119,7 @@ Partial Public Class DataBaseManager
     ''' <remarks>here, the master-dataset will be replaced by a fresh copy reloaded from the database. 
     ''' all further fills and refills will be relative to the full data</remarks>
     Public Shared Sub RefreshData(RootNameSpace As String, Optional tableList As List(Of String) = Nothing, Optional refreshAll As Boolean = False)
-
+        Dim refreshing As Boolean = False
         Try
 
             ' Runs only for an initialised namespace. isInitInProgress also serves as the busy
@@ -130,6 +130,7 @@ Partial Public Class DataBaseManager
                     DBStateDictionary.ContainsKey(RootNameSpace) AndAlso DBStateDictionary(RootNameSpace).isDBInitialised)) Then
 
                 DBStateDictionary(RootNameSpace).isInitInProgress = True
+                refreshing = True
 
                 ' With no list, refreshAll decides between a full and a partial refresh. With a
                 ' list, only the named tables are reloaded.
@@ -142,6 +143,8 @@ Partial Public Class DataBaseManager
                 DBStateDictionary(RootNameSpace).isInitInProgress = False
             End If
         Catch ex As Exception
+            ' A failed refresh frees the busy flag it set, so later refreshes run again.
+            If refreshing Then DBStateDictionary(RootNameSpace).isInitInProgress = False
             LogManager.logDebug("Could not reload Data: " & ex.Message, True, Nothing)
         End Try
 
@@ -311,11 +314,11 @@ Partial Public Class DataBaseManager
                                 Dim intdigits As Integer = prec - scale
                                 Dim CurrencyDecimalSeparator As String = System.Globalization.NumberFormatInfo.CurrentInfo.CurrencyDecimalSeparator
                                 ' The separator is looked up in result.ToString, which uses the
-                                ' current culture. With no separator, numdecimals and numints are
-                                ' both 0, and only the total length is checked against prec.
+                                ' current culture. With no separator, numdecimals is 0 and the
+                                ' whole text counts as integer digits.
                                 Dim SpIndex As Integer = result.ToString.IndexOf(CurrencyDecimalSeparator)
                                 Dim numdecimals As Integer = If(SpIndex > 0, result.ToString.Substring(result.ToString.IndexOf(CurrencyDecimalSeparator) + 1).Length, 0)
-                                Dim numints As Integer = If(SpIndex > 0, result.ToString.Remove(result.ToString.IndexOf(CurrencyDecimalSeparator)).Length, 0)
+                                Dim numints As Integer = If(SpIndex > 0, result.ToString.Remove(result.ToString.IndexOf(CurrencyDecimalSeparator)).Length, result.ToString.Length)
 
                                 If (numdecimals <= scale) And (result.ToString.Replace(CurrencyDecimalSeparator, "").Length <= prec) And (numints <= intdigits) Then
                                     Return ""

@@ -91,6 +91,22 @@ Public Class DataLayerTests
     End Sub
 
     <Fact>
+    Public Sub ARefreshThatFailsLetsTheNextRefreshRun()
+        TestData.Prepare()
+        Dim refreshed As New List(Of String)
+        Dim handler As New DataBaseManager.refreshCompleteEventHandler(Sub(ns, table) refreshed.Add(table))
+        AddHandler DataBaseManager.refreshComplete, handler
+        Try
+            ' The merge of a whole refresh needs the program's dispatcher, which the tests have not: it fails.
+            DataBaseManager.RefreshData("GalveTo", New List(Of String) From {"Site"})
+            DataBaseManager.RefreshData("GalveTo", "Site", 1)
+            Assert.Equal({"Site"}, refreshed)
+        Finally
+            RemoveHandler DataBaseManager.refreshComplete, handler
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OfflineSnapshotFillsTheCallersDataSetAndLeavesTheCache()
         TestData.Prepare()
         Dim cached As DataTable = TestData.Table("Site")
