@@ -34,33 +34,34 @@ Partial Public Class DataBaseManager
             ' string is treated as SQL Server.
             If ConnectionString.StartsWith("Provider") Then
                 ' Eine OleDB-Verbindung wird nur auf Existenz geprüft.
-                Dim conMachine As New OleDbConnection
-                Dim cmdMachine As New OleDbCommand
+                Using conMachine As New OleDbConnection
+                    Dim cmdMachine As New OleDbCommand
 
-                If conMachine.State <> ConnectionState.Open Then
-                    conMachine.ConnectionString = ConnectionString
-                    cmdMachine.Connection = conMachine
-                    ' MSysObjects is an Access system table, so a row proves the file opens and
-                    ' can be queried. Reading it needs read permission on that table.
-                    cmdMachine.CommandText = "SELECT TOP 1 Date() FROM MSysObjects"
-                    conMachine.Open()
-                Else
-                    RaiseEvent connectionStringOnline(ConnectionString)
-                    Return True
-                End If
+                    If conMachine.State <> ConnectionState.Open Then
+                        conMachine.ConnectionString = ConnectionString
+                        cmdMachine.Connection = conMachine
+                        ' MSysObjects is an Access system table, so a row proves the file opens and
+                        ' can be queried. Reading it needs read permission on that table.
+                        cmdMachine.CommandText = "SELECT TOP 1 Date() FROM MSysObjects"
+                        conMachine.Open()
+                    Else
+                        RaiseEvent connectionStringOnline(ConnectionString)
+                        Return True
+                    End If
 
-                Dim reMachine As OleDbDataReader = cmdMachine.ExecuteReader
-                reMachine.Read()
+                    Dim reMachine As OleDbDataReader = cmdMachine.ExecuteReader
+                    reMachine.Read()
 
-                If Not IsDBNull(reMachine.GetValue(0)) Then
-                    conMachine.Close()
-                    RaiseEvent connectionStringOnline(ConnectionString)
-                    Return True
-                Else
-                    conMachine.Close()
-                    RaiseEvent connectionStringOffline(ConnectionString)
-                    Return False
-                End If
+                    If Not IsDBNull(reMachine.GetValue(0)) Then
+                        conMachine.Close()
+                        RaiseEvent connectionStringOnline(ConnectionString)
+                        Return True
+                    Else
+                        conMachine.Close()
+                        RaiseEvent connectionStringOffline(ConnectionString)
+                        Return False
+                    End If
+                End Using
 
             Else
                 ' Eine SQLO-Verbindung wird auf grundlegende Funktional geprüft.
@@ -357,16 +358,16 @@ Partial Public Class DataBaseManager
     ''' <remarks></remarks>
     Public Shared Sub CheckForOfflineDataChanges(ByVal RootNameSpace As String)
         ' A set counts as pending as soon as it holds any table, even one with no rows. Or
-        ' evaluates all five sets, so each must already be assigned. The flag is shared by all
-        ' namespaces, so the last call decides its value.
+        ' evaluates all five sets, so each must already be assigned. Each namespace keeps its own
+        ' flag.
         If DBDictionary(RootNameSpace).writeOfflineData.Tables.Count > 0 Or
             DBDictionary(RootNameSpace).updateOfflineData.Tables.Count > 0 Or
             DBDictionary(RootNameSpace).deleteOfflineData.Tables.Count > 0 Or
             DBDictionary(RootNameSpace).extraFieldOfflineQueries.Tables.Count > 0 Or
             DBDictionary(RootNameSpace).dictionaryOfflineQueries.Tables.Count > 0 Then
-            offlineDataChangesAvailable = True
+            offlineDataChangesAvailable(RootNameSpace) = True
         Else
-            offlineDataChangesAvailable = False
+            offlineDataChangesAvailable(RootNameSpace) = False
         End If
 
     End Sub

@@ -62,7 +62,7 @@ Namespace DBs
         Private Shared WithEvents tmeRetry As New Timers.Timer
         Private Shared _isAllOnline As Boolean = False
         Private Shared isRetryInProgress As Boolean = False
-        Private Shared offlineDataChangesAvailable As Boolean = False
+        Private Shared offlineDataChangesAvailable As New Dictionary(Of String, Boolean)
         Private Shared offlineConnectionStrings As New List(Of String)
         Private Shared onlineConnectionStrings As New List(Of String)
         Private Shared _forceOnlineMode As Boolean = False
