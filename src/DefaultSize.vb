@@ -47,11 +47,14 @@ Public Class DefaultSize
 
         Try
             With defaultSizeRow
-                ' A missing value maps to Nothing for the ID, an empty string for text, and False
-                ' for the flag, so no DBNull reaches the fields.
+                ' A missing value maps to Nothing for the ID, an empty string for text, 0 for a
+                ' size and False for the flag, so no DBNull reaches the fields.
                 _defaultSizeID = If(IsDBNull(.Item("DefaultSizeID")), Nothing, .Item("DefaultSizeID"))
                 _name = If(IsDBNull(.Item("Description")), String.Empty, .Item("Description"))
                 _description = If(IsDBNull(.Item("Description")), String.Empty, .Item("Description"))
+                _sizeX = If(IsDBNull(.Item("SizeX")), 0, .Item("SizeX"))
+                _sizeY = If(IsDBNull(.Item("SizeY")), 0, .Item("SizeY"))
+                _sizeZ = If(IsDBNull(.Item("SizeZ")), 0, .Item("SizeZ"))
                 _isInactive = If(IsDBNull(.Item("IsInactive")), False, .Item("IsInactive"))
             End With
 

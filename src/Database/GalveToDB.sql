@@ -184,6 +184,9 @@ CREATE TABLE dbo.PrintRelation (
 CREATE TABLE dbo.DefaultSize (
    DefaultSizeID int IDENTITY(1,1) PRIMARY KEY,
    Description nvarchar(255) NULL,
+   SizeX int NULL,
+   SizeY int NULL,
+   SizeZ int NULL,
    IsInactive bit NOT NULL DEFAULT 0,
    CreateTime datetime NULL DEFAULT GETDATE(),
    ModifyTime datetime NULL DEFAULT GETDATE(),

@@ -58,6 +58,9 @@ Public Class RecordsTests
         Assert.Equal("Straubing", p.site.name)
         Assert.Equal("Straubing", p.stockLocation.site.name)
         Assert.Equal(1500.5D, p.sizeY)
+        ' A default size reads its three sizes from its row.
+        Dim size As New DefaultSize(TestData.AddRow("DefaultSize", "DefaultSizeID", 201, "Description", "Großformat", "SizeX", 3000, "SizeY", 1500, "SizeZ", 5, "IsInactive", False))
+        Assert.Equal({3000, 1500, 5}, {size.sizeX, size.sizeY, size.sizeZ})
         ' NULL columns: the stock tab counts the reservation text; only a deleted plate has a deletedComment.
         Assert.Equal("", p.reservedComment)
         Assert.Null(p.deletedComment)
